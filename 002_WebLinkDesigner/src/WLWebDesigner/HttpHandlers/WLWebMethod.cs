@@ -1,0 +1,9 @@
+using System;
+
+namespace WLWebDesigner.HttpHandlers
+{
+	public class WLWebMethod : System.Attribute
+	{
+
+	}
+}
