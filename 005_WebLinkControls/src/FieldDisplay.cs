@@ -13,6 +13,9 @@ using WebLinkCommon;
 using Util;
 
 [assembly: System.Security.AllowPartiallyTrustedCallers]
+[assembly: System.Web.UI.WebResource("WebLinkControls.javascript.resources.jQuery.res.js", "application/x-javascript")]
+[assembly: System.Web.UI.WebResource("WebLinkControls.javascript.resources.tether.res.js", "application/x-javascript")]
+[assembly: System.Web.UI.WebResource("WebLinkControls.javascript.resources.bootstrap.res.js", "application/x-javascript")]
 namespace WebLinkControls
 {
 	/// <summary>
