@@ -1,0 +1,19 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="WebLink.DocViewer" %>
+<%@ Register TagPrefix="wl" Namespace="WebLinkControls" Assembly="WebLinkControls" %>
+<!DOCTYPE html>
+<html>
+<head>
+    <meta charset="utf-8" />
+    <meta name="viewport" content="width=device-width, initial-scale=1" />
+    <title></title>
+    <%= GetStyleSheetDeclaration() %>
+</head>
+<body id="docPage" runat="server">
+    <form runat="server">
+        <div class="DocViewerApp"></div>
+        <script type="application/json" id="PageParams" nonce="<%= PageNonce %>"><%= Str_JSON %></script>
+        <wl:MediaDisplay ID="mediaDisplay" runat="server" />
+        <wl:CrawlerPreRender ID="CrawlerPreRender" runat="server" />
+    </form>
+</body>
+</html>

@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="WebLink.GeneratePDF" %><%@ Register TagPrefix="wl" Namespace="WebLinkControls" Assembly="WebLinkControls" %><form id="Form1" runat="server"><wl:PDFInitiator ID="ThePDFInitiator" runat="server" /></form>

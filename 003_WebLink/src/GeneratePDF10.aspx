@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="WebLink.GeneratePDF10" %><%@ Register TagPrefix="wl" Namespace="WebLinkControls" Assembly="WebLinkControls" %><wl:PDFInitiator10 ID="ThePDFInitiator10" runat="server" />
