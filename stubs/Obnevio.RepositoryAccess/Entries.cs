@@ -421,7 +421,7 @@ namespace Obnevio.RepositoryAccess
 
         public static FolderInfo GetRootFolder(Session session)
         {
-            return GetFolderInfo(1, session);
+            return GetFolderInfo(RepositoryStore.RootId, session);
         }
     }
 

@@ -302,9 +302,10 @@ namespace Obnevio.RepositoryAccess
 
     public enum NativeSystemColumn { SC_EDOC_EXT = 1001, SC_EDOC_OCR_STATE = 1000 }
 
+    /// <summary>Kinds of entries; the callers test Document as -2 and Shortcut as -1. The root folder is a Folder.</summary>
     public enum EntryType
     {
-        Folder = 0, Document = 1, Shortcut = 2, RecordSeries = 3, RootFolder = 4,
+        Folder = 0, Document = -2, Shortcut = -1, RecordSeries = -3, RootFolder = Folder,
         eEntryFolder = Folder, eEntryDocument = Document, eEntryShortcut = Shortcut, eEntryRecordSeries = RecordSeries
     }
 

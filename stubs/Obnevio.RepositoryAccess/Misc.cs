@@ -476,12 +476,3 @@ namespace Obnevio.RepositoryAccess.Records
         }
     }
 }
-
-namespace Obnevio.RepositoryAccess.Constants
-{
-    /// <summary>Names of the repository options.</summary>
-    public static class OptionNames
-    {
-        public const string DisplayName = "DisplayName";
-    }
-}

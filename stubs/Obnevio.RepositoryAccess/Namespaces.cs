@@ -1,4 +1,9 @@
 // Stand-in for the repository server's SDK: namespaces the callers import without using a type from them.
+namespace Obnevio.RepositoryAccess.Constants
+{
+    internal static class NamespaceAnchor { }
+}
+
 namespace Obnevio.RepositoryAccess.Exceptions
 {
     internal static class NamespaceAnchor { }

@@ -143,7 +143,6 @@ namespace Obnevio.RepositoryAccess
         public int ImageYResolution { get { return HasImage ? m_page.YResolution : 0; } }
         public PageRotation ImageRotation { get { return PageRotation.None; } }
         public int ImageRotationAngle { get { return 0; } }
-        public string ImageMimeType { get { return HasImage ? "image/png" : ""; } }
 
         private Size ImageSize
         {

@@ -25,12 +25,14 @@ namespace Obnevio.RepositoryAccess
         public Search(Session session, string command)
         {
             Session = session;
+            UserName = session.UserName;
             Command = command;
             m_uuid = Guid.NewGuid();
             s_searches[m_uuid] = this;
         }
 
         public Session Session { get; private set; }
+        private string UserName { get; set; }
         public string Command { get; set; }
         /// <summary>The search's handle for Get (a Guid, also read as its text).</summary>
         public SearchGuid SearchUuid { get { return new SearchGuid(m_uuid); } }
@@ -48,6 +50,9 @@ namespace Obnevio.RepositoryAccess
             if (!s_searches.TryGetValue(searchUuid, out search) || search.Session.Repository == null || session.Repository == null
                 || !string.Equals(search.Session.Repository.ToString(), session.Repository.ToString(), StringComparison.OrdinalIgnoreCase))
                 throw new ObjectNotFoundException("Search " + searchUuid + " was not found.");
+            // A search outlives a session of the same user that timed out: it goes on with the new one.
+            if (!search.Session.IsConnected && session.IsConnected && string.Equals(search.UserName, session.UserName, StringComparison.OrdinalIgnoreCase))
+                search.Session = session;
             return search;
         }
 
@@ -366,7 +371,7 @@ namespace Obnevio.RepositoryAccess
             var result = new Result();
             foreach (EntryRecord e in m_store.Entries.Values.OrderBy(x => x.Id))
             {
-                if (e.Type == EntryType.RootFolder || !m_store.CanRead(m_session.User, e))
+                if (e.Id == RepositoryStore.RootId || !m_store.CanRead(m_session.User, e))
                     continue;
                 if (e.Type == EntryType.Shortcut && !m_search.WillIncludeShortcuts)
                     continue;
@@ -865,16 +870,19 @@ namespace Obnevio.RepositoryAccess
             return t == null ? "" : t.Name;
         }
 
-        /// <summary>A field condition: [Field] (or [] for any field) against the entry's values.</summary>
+        /// <summary>
+        /// A field condition: [Field] (or [] for any field) against the entry's values. &lt;&gt; holds when the entry
+        /// has the field and none of its values is equal.
+        /// </summary>
         private bool MatchField(EntryRecord e, EntryRecord content, Cond c)
         {
-            IEnumerable<KeyValuePair<string, List<object>>> fields = c.Name.Length == 0
-                ? content.FieldValues
-                : content.FieldValues.Where(kv => string.Equals(kv.Key, c.Name, StringComparison.OrdinalIgnoreCase));
             if (c.Name.Length > 0 && m_store.FieldByName(c.Name) == null)
                 throw new ObnevioRepositoryException(ErrorCodes.InvalidSearch, "The search expression is invalid: unknown field " + c.Name + ".");
+            List<KeyValuePair<string, List<object>>> fields = content.FieldValues
+                .Where(kv => kv.Value.Count > 0 && (c.Name.Length == 0 || string.Equals(kv.Key, c.Name, StringComparison.OrdinalIgnoreCase)))
+                .ToList();
             if (c.Op == "<>")
-                return !fields.Any(kv => kv.Value.Any(v => MatchFieldValue(e, kv.Key, v, new Cond { Op = "=", Value = c.Value }, false)));
+                return fields.Count > 0 && !fields.Any(kv => kv.Value.Any(v => MatchFieldValue(e, kv.Key, v, new Cond { Op = "=", Value = c.Value }, false)));
             bool any = false;
             foreach (KeyValuePair<string, List<object>> kv in fields)
                 foreach (object v in kv.Value)
@@ -882,22 +890,42 @@ namespace Obnevio.RepositoryAccess
             return any;
         }
 
+        /// <summary>Numbers and dates compare by value when the wanted value reads as one, else as text.</summary>
         private bool MatchFieldValue(EntryRecord e, string fieldName, object value, Cond c, bool recordHit = true)
         {
             FieldRecord field = m_store.FieldByName(fieldName);
             bool match;
-            if (value is DateTime && c.Op != "~=")
+            decimal number;
+            bool hasTime;
+            DateTime date;
+            if (value is DateTime && c.Op != "~=" && TryParseDate(c.Value, out date, out hasTime))
                 match = CompareDate((DateTime)value, c);
-            else if (value is decimal || value is long)
-                match = c.Op == "~=" ? CompareText(Convert.ToString(value, CultureInfo.InvariantCulture), c) : CompareNumber(Convert.ToDecimal(value, CultureInfo.InvariantCulture), c);
+            else if ((value is decimal || value is long) && c.Op != "~=" && TryParseNumber(c.Value, out number))
+                match = CompareNumber(Convert.ToDecimal(value, CultureInfo.InvariantCulture), c);
             else
-                match = CompareText(Convert.ToString(value, CultureInfo.InvariantCulture), c);
+                match = CompareText(FieldText(value, CultureInfo.InvariantCulture), c) || CompareText(FieldText(value, CultureInfo.CurrentCulture), c);
             if (match && recordHit)
             {
-                string text = value is DateTime ? ((DateTime)value).ToString("d", CultureInfo.CurrentCulture) : Convert.ToString(value, CultureInfo.CurrentCulture);
+                string text = FieldText(value, CultureInfo.CurrentCulture);
                 AddHit(new Hit { EntryId = e.Id, Type = HitType.Field, FieldName = field != null ? field.Name : fieldName, Text = text, Length = text.Length });
             }
             return match;
+        }
+
+        private static string FieldText(object value, CultureInfo culture)
+        {
+            if (value is DateTime)
+            {
+                DateTime d = (DateTime)value;
+                return d.TimeOfDay == TimeSpan.Zero ? d.ToString("d", culture) : d.ToString("g", culture);
+            }
+            return Convert.ToString(value, culture);
+        }
+
+        private static bool TryParseNumber(string text, out decimal number)
+        {
+            return decimal.TryParse(text, NumberStyles.Number, CultureInfo.InvariantCulture, out number)
+                || decimal.TryParse(text, NumberStyles.Number, CultureInfo.CurrentCulture, out number);
         }
 
         private static bool CompareText(string actual, Cond c)
@@ -936,8 +964,7 @@ namespace Obnevio.RepositoryAccess
             if (c.Value.Trim() == "*")
                 return c.Op != "<>";
             decimal wanted;
-            if (!decimal.TryParse(c.Value, NumberStyles.Number, CultureInfo.InvariantCulture, out wanted)
-                && !decimal.TryParse(c.Value, NumberStyles.Number, CultureInfo.CurrentCulture, out wanted))
+            if (!TryParseNumber(c.Value, out wanted))
                 throw new ObnevioRepositoryException(ErrorCodes.InvalidSearch, "The search expression is invalid: " + c.Value + " is no number.");
             return Ordered(actual.CompareTo(wanted), c.Op == "~=" ? "=" : c.Op);
         }
@@ -957,9 +984,17 @@ namespace Obnevio.RepositoryAccess
 
         private DateTime ParseDate(string text, out bool hasTime)
         {
+            DateTime d;
+            if (!TryParseDate(text, out d, out hasTime))
+                throw new ObnevioRepositoryException(ErrorCodes.InvalidSearch, "The search expression is invalid: " + text + " is no date.");
+            return d;
+        }
+
+        /// <summary>A date in the search's DateFormat order (such as MDY), ISO, or the session's culture.</summary>
+        private bool TryParseDate(string text, out DateTime result, out bool hasTime)
+        {
             string s = text.Trim();
             hasTime = Regex.IsMatch(s, @"\d:\d");
-            DateTime d;
             string order = (m_search.DateFormat ?? "").ToUpperInvariant().Replace("%", "");
             Match m = Regex.Match(s, @"^(\d{1,4})[-/.](\d{1,2})[-/.](\d{1,4})(.*)$");
             if (m.Success && order.Length == 3 && !Regex.IsMatch(m.Groups[1].Value, @"^\d{4}$"))
@@ -967,21 +1002,21 @@ namespace Obnevio.RepositoryAccess
                 var parts = new Dictionary<char, int>();
                 for (int i = 0; i < 3; i++)
                     parts[order[i]] = int.Parse(m.Groups[i + 1].Value, CultureInfo.InvariantCulture);
-                if (parts.ContainsKey('Y') && parts.ContainsKey('M') && parts.ContainsKey('D'))
+                int year, month, day;
+                if (parts.TryGetValue('Y', out year) && parts.TryGetValue('M', out month) && parts.TryGetValue('D', out day)
+                    && month >= 1 && month <= 12 && day >= 1 && day <= DateTime.DaysInMonth(year < 100 ? 2000 + year : year, month))
                 {
                     DateTime time;
-                    DateTime date = new DateTime(parts['Y'] < 100 ? 2000 + parts['Y'] : parts['Y'], parts['M'], parts['D']);
+                    result = new DateTime(year < 100 ? 2000 + year : year, month, day);
                     if (hasTime && DateTime.TryParse(m.Groups[4].Value.Trim(), CultureInfo.InvariantCulture, DateTimeStyles.None, out time))
-                        date = date.Add(time.TimeOfDay);
-                    return date;
+                        result = result.Add(time.TimeOfDay);
+                    return true;
                 }
             }
-            if (DateTime.TryParseExact(s, new[] { "yyyy-MM-dd", "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out d))
-                return d;
-            if (DateTime.TryParse(s, m_session.Locale, DateTimeStyles.None, out d) || DateTime.TryParse(s, CultureInfo.CurrentCulture, DateTimeStyles.None, out d)
-                || DateTime.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, out d))
-                return d;
-            throw new ObnevioRepositoryException(ErrorCodes.InvalidSearch, "The search expression is invalid: " + text + " is no date.");
+            return DateTime.TryParseExact(s, new[] { "yyyy-MM-dd", "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out result)
+                || DateTime.TryParse(s, m_session.Locale, DateTimeStyles.None, out result)
+                || DateTime.TryParse(s, CultureInfo.CurrentCulture, DateTimeStyles.None, out result)
+                || DateTime.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, out result);
         }
     }
 }

@@ -10,6 +10,7 @@ namespace Obnevio.RepositoryAccess
     /// A repository server. Only this machine's server is served (localhost, 127.0.0.1 or the machine name);
     /// its repositories are the folders of RepositoryStore.DataFolder that hold a repository.xml.
     /// </summary>
+    [Serializable]
     public class Server
     {
         private static readonly string[] s_features = { "Watermark", "Audit Trail" };
@@ -54,6 +55,7 @@ namespace Obnevio.RepositoryAccess
         }
     }
 
+    [Serializable]
     public class RepositoryRegistration
     {
         private Server m_server;

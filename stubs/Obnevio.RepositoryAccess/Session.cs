@@ -28,16 +28,36 @@ namespace Obnevio.RepositoryAccess
         public IDictionary<Guid, ISession> AllKeepAliveSessions { get; private set; }
     }
 
-    /// <summary>A user's connection to a repository.</summary>
+    /// <summary>
+    /// A user's connection to a repository. It can be serialized: a copy read back in this process
+    /// stands for the same connection (and LogOut ends it).
+    /// </summary>
+    [Serializable]
     public class Session : ISession
     {
         private static readonly Dictionary<int, Session> s_open = new Dictionary<int, Session>();
         private static int s_lastId;
         private static System.Threading.Timer s_pingTimer;
 
+        [NonSerialized]
         private RepositoryStore m_store;
+        [NonSerialized]
         private UserRecord m_user;
+        [NonSerialized]
         private SessionLocale m_locale;
+
+        [System.Runtime.Serialization.OnDeserialized]
+        private void Reattach(System.Runtime.Serialization.StreamingContext context)
+        {
+            Session live;
+            lock (s_open)
+                s_open.TryGetValue(Id, out live);
+            if (live != null && live.Guid == Guid)
+            {
+                m_store = live.m_store;
+                m_user = live.m_user;
+            }
+        }
 
         /// <summary>Raised about every minute with the open sessions that are kept alive.</summary>
         public static event EventHandler<SessionsPingedEventArgs> RASessionsPinged
@@ -158,11 +178,24 @@ namespace Obnevio.RepositoryAccess
             }
         }
 
+        /// <summary>Ends the connection (every copy of this session).</summary>
         public void Close()
         {
             m_user = null;
             lock (s_open)
-                s_open.Remove(Id);
+            {
+                Session live;
+                if (s_open.TryGetValue(Id, out live) && live.Guid == Guid)
+                {
+                    live.m_user = null;
+                    s_open.Remove(Id);
+                }
+            }
+        }
+
+        public void LogOut()
+        {
+            Close();
         }
 
         internal static void CloseById(int id)

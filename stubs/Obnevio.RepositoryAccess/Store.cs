@@ -13,11 +13,24 @@ namespace Obnevio.RepositoryAccess
     /// One repository kept in a folder: repository.xml (users, fields, templates, tags, link types, volumes,
     /// entries with their field values, tags and pages, links, annotations, audit reasons, options), the page
     /// images and texts and electronic files it names (paths relative to the folder), attributes.xml (trustee
-    /// attributes, written by Save) and audit.log (one tab-separated line per audit event).
+    /// attributes, written by Save) and audit.log (one tab-separated line per audit event: UTC time, user,
+    /// event, entry id, reason id, comment, format).
+    /// repository.xml: &lt;repository name&gt; with options/option(name, value); users/user(name, password, sid,
+    /// features, privileges, denyFolders, type="group"); volumes/volume(id, name); fields/field(id, name, type,
+    /// length, format, pattern, currency, constraint, default, required, multiValue; item children);
+    /// templates/template(id, name, color; field(name, group) and group(id, name) children); tags/tag(id, name,
+    /// description, secure, watermark); linktypes/linktype(id, source, target, description); entries/folder,
+    /// document, shortcut(id, name, parent, creator, created, modified, template, volume, target, edoc,
+    /// extension, mime, versionGroup, version, versionNote; field(name) values, tag(id, comment) and
+    /// page(number, image, text, dpi, left, top, charWidth, lineHeight) children); links/link(id, type, source,
+    /// target); annotations/annotation(id, entry, page, type, color, text, comment, creator, created,
+    /// textStart, textEnd, x, y, width, height, reason, file, fileName, mime); auditreasons/reason(id, event,
+    /// text); watermarks/watermark(text). Values are invariant culture, dates ISO 8601 (UTC for times).
     /// </summary>
     internal class RepositoryStore
     {
         internal const string DataFolderSetting = "ObnevioRepositoryData";
+        internal const int RootId = 1;
         private static readonly Dictionary<string, RepositoryStore> s_stores = new Dictionary<string, RepositoryStore>(StringComparer.OrdinalIgnoreCase);
         private static readonly string[] s_localNames = { "localhost", "127.0.0.1", "::1", "." };
 
@@ -225,7 +238,7 @@ namespace Obnevio.RepositoryAccess
                     Id = I(e, "id"),
                     ParentId = I(e, "parent"),
                     Name = A(e, "name", ""),
-                    Type = e.Name.LocalName == "folder" ? (I(e, "id") == 1 ? EntryType.RootFolder : EntryType.Folder)
+                    Type = e.Name.LocalName == "folder" ? EntryType.Folder
                         : e.Name.LocalName == "shortcut" ? EntryType.Shortcut : EntryType.Document,
                     Creator = A(e, "creator", "admin"),
                     Created = D(e, "created"),
@@ -354,11 +367,11 @@ namespace Obnevio.RepositoryAccess
         {
             if (e == null)
                 return null;
-            if (e.Type == EntryType.RootFolder)
+            if (e.Id == RootId)
                 return "\\";
             var parts = new List<string>();
             var seen = new HashSet<int>();
-            while (e != null && e.Type != EntryType.RootFolder && seen.Add(e.Id))
+            while (e != null && e.Id != RootId && seen.Add(e.Id))
             {
                 parts.Insert(0, e.Name);
                 e = Entry(e.ParentId);
@@ -507,6 +520,9 @@ namespace Obnevio.RepositoryAccess
                 case FieldType.DateTime:
                     DateTime dt;
                     return DateTime.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, out dt) ? (object)dt : s;
+                case FieldType.Time:
+                    TimeSpan t;
+                    return TimeSpan.TryParse(s, CultureInfo.InvariantCulture, out t) ? (object)new Common.TimeOfDay(t.Hours, t.Minutes, t.Seconds) : s;
                 default:
                     return s;
             }
@@ -541,7 +557,7 @@ namespace Obnevio.RepositoryAccess
         internal List<PageRecord> Pages = new List<PageRecord>();
         internal List<EntryRecord> Children = new List<EntryRecord>();
 
-        internal bool IsFolder { get { return Type == EntryType.Folder || Type == EntryType.RootFolder || Type == EntryType.RecordSeries; } }
+        internal bool IsFolder { get { return Type == EntryType.Folder || Type == EntryType.RecordSeries; } }
 
         internal bool HasEdoc { get { return Type == EntryType.Document && !string.IsNullOrEmpty(EdocFile); } }
     }

@@ -27,6 +27,24 @@ namespace Obnevio.RepositoryAccess.Tests
         }
 
         [Fact]
+        public void ASerializedCopyOfASessionLogsTheSessionOut()
+        {
+            // WLConnectionManager keeps the sessions serialized and later logs the copies out.
+            Session session = SampleRepository.Connect("admin", "admin");
+            var formatter = new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter();
+            using (var stream = new MemoryStream())
+            {
+                formatter.Serialize(stream, new List<Session> { session });
+                stream.Position = 0;
+                var copies = (List<Session>)formatter.Deserialize(stream);
+                Assert.True(copies[0].IsConnected);
+                copies[0].LogOut();
+            }
+            Assert.False(session.IsConnected);
+            Assert.Throws<NoConnectionException>(() => Folder.GetRootFolder(session));
+        }
+
+        [Fact]
         public void OnlyThisMachinesServerIsServed()
         {
             var ex = Assert.Throws<ObnevioRepositoryException>(() => new Server("repo.example.com").GetRepositories());

@@ -23,6 +23,7 @@ namespace Obnevio.RepositoryAccess.Tests
                 File.Copy(file, target);
             }
             Environment.SetEnvironmentVariable("ObnevioRepositoryData", Folder);
+            AppDomain.CurrentDomain.DomainUnload += (s, e) => Directory.Delete(Folder, true);
         }
 
         internal static Session Connect(string user, string password)

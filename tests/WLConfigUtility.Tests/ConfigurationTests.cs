@@ -28,11 +28,11 @@ namespace WLConfigUtility.Tests
             WLVirtualDirectory vdir = new WLVirtualDirectory(config.DefaultSettings, "WebLink", 1);
             vdir.AddRepository(SampleRepository(0, IConfigurationData.Encrypt("s3cret")));
             vdir.AddRepository(new RepositoryInfo(1, "Other", "localhost", "Other", null, null, true, null, true, false, true, false));
-            vdir.DefaultDBID = 1;
+            vdir.AssignedDefaultDBID = 1;
             config.VirtualDirectories = new List<WLVirtualDirectory> { vdir };
             config.Save();
 
-            string file = Path.Combine(InstallFolder.Path_, ConfigurationData.CONFIG_FILE_NAME);
+            string file = Path.Combine(InstallFolder.InstallPath, ConfigurationData.CONFIG_FILE_NAME);
             Assert.DoesNotContain("s3cret", File.ReadAllText(file));
 
             ConfigurationData reread = new ConfigurationData(file);
@@ -67,7 +67,7 @@ namespace WLConfigUtility.Tests
         {
             WLConfig config = ConfigurationData.LocalConfiguration;
             config.DefaultSettings.ShowHomeLink = false;
-            config.DefaultSettings.SMTPServer = "mail.example";
+            config.DefaultSettings.AssignedSMTPServer = "mail.example";
             WLVirtualDirectory vdir = new WLVirtualDirectory(config.DefaultSettings, "WebLink", 1);
             vdir.AssignedSMTPServer = "smtp.local";
             vdir.AssignedMinFieldsInTemplateSearch = 3;
@@ -143,7 +143,7 @@ namespace WLConfigUtility.Tests
             vdir.AssignedLogLevel = null;
             Logger.WriteLogEntry("dropped-warning-at-default-level", WLLogLevel.Warning);
 
-            Assert.StartsWith(InstallFolder.Path_, Logger.LogFilePath);
+            Assert.StartsWith(InstallFolder.InstallPath, Logger.LogFilePath);
             string log = File.ReadAllText(Logger.LogFilePath);
             Assert.Contains("kept-errors", log);
             Assert.Contains("kept-exception", log);

@@ -13,21 +13,34 @@ namespace WLConfigUtility.Tests
     internal static class InstallFolder
     {
         public static readonly string Root = Path.Combine(Path.GetTempPath(), "wlconfig-tests-" + Guid.NewGuid().ToString("N"));
-        public static readonly string Path_ = System.IO.Path.Combine(Root, "install") + System.IO.Path.DirectorySeparatorChar;
+        public static readonly string InstallPath = Path.Combine(Root, "install") + Path.DirectorySeparatorChar;
 
         static InstallFolder()
         {
-            Directory.CreateDirectory(Path_);
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", System.IO.Path.Combine(Root, "registry"));
+            Directory.CreateDirectory(InstallPath);
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"));
             using (RegistryKey key = Registry.LocalMachine.CreateSubKey(InstallDir.PROGRAM_KEY))
             {
-                key.SetValue(InstallDir.INSTALL_PATH_VALUE, Path_);
+                key.SetValue(InstallDir.INSTALL_PATH_VALUE, InstallPath);
+            }
+            AppDomain.CurrentDomain.DomainUnload += delegate { Remove(); };
+            AppDomain.CurrentDomain.ProcessExit += delegate { Remove(); };
+        }
+
+        private static void Remove()
+        {
+            try
+            {
+                Directory.Delete(Root, true);
+            }
+            catch (IOException)
+            {
             }
         }
 
         public static void EnsureSet()
         {
-            Assert.Equal(Path_, InstallDir.Path);
+            Assert.Equal(InstallPath, InstallDir.Path);
         }
     }
 

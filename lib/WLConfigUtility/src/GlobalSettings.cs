@@ -29,27 +29,23 @@ namespace WLConfigUtility
         public bool DisableGzipOnEdocDownload
         {
             get { return GetBool("DisableGzipOnEdocDownload", false); }
-            set { m_values["DisableGzipOnEdocDownload"] = value.ToString(); }
         }
 
         public bool UseSecurityHeaders
         {
             get { return GetBool("UseSecurityHeaders", true); }
-            set { m_values["UseSecurityHeaders"] = value.ToString(); }
         }
 
-        /// <summary>Search hits in documents are drawn in one colour (1) or in colours (0).</summary>
+        /// <summary>The style of search-hit highlighting in documents (the designer's highlightStyle).</summary>
         public int MonochromeDocumentSearchHighlighting
         {
             get { return GetInt("MonochromeDocumentSearchHighlighting", 0); }
-            set { m_values["MonochromeDocumentSearchHighlighting"] = value.ToString(); }
         }
 
-        /// <summary>Page text is shown in a fixed-width font, spaces kept.</summary>
+        /// <summary>Page text is shown as it is, in a pre block, instead of as spans.</summary>
         public bool FixedSpaceText
         {
             get { return GetBool("FixedSpaceText", false); }
-            set { m_values["FixedSpaceText"] = value.ToString(); }
         }
 
         internal XElement ToXml(string elementName)

@@ -16,6 +16,8 @@ namespace WLConfigUtility
         public const string DESIGNER_SOURCE_NAME = "WebLinkDesigner";
 
         private static readonly object m_lock = new object();
+        // one name per level value (the enum has several spellings for each)
+        private static readonly string[] s_levelNames = { "Critical", "Error", "Warning", "Info", "Debug", "Trace" };
 
         [ThreadStatic]
         private static bool t_readingLevel;
@@ -34,7 +36,7 @@ namespace WLConfigUtility
                 return;
             }
             StringBuilder entry = new StringBuilder();
-            entry.AppendFormat("{0:yyyy-MM-dd HH:mm:ss.fff} [{1}] {2}", DateTime.Now, level, message);
+            entry.AppendFormat("{0:yyyy-MM-dd HH:mm:ss.fff} [{1}] {2}", DateTime.Now, s_levelNames[(int)level], message);
             entry.AppendLine();
             try
             {

@@ -1,11 +1,11 @@
 namespace WLConfigUtility
 {
     // Search-form vocabulary shared by the designer (which writes it into the designer XML), the
-    // compiler and the custom-search page. The names that the parts spell two ways stand as equal values.
-
-    // The designer writes these with Enum.ToString, so every name has its own value (the name
-    // of an aliased value is not fixed); the custom-search service's names for the same meaning
-    // (BasicSearchType, CommonField; DropdownList, Buttons) are values of their own.
+    // compiler and the custom-search page.
+    // The designer writes BindType, InputType and ListAppearanceType with Enum.ToString, so every
+    // name of these has its own value (which name ToString gives for a shared value is not fixed);
+    // the custom-search service's names for the same meaning (BasicSearchType, CommonField;
+    // DropdownList, Buttons) are values of their own.
 
     /// <summary>What a search-form input is bound to.</summary>
     public enum BindType
@@ -103,7 +103,8 @@ namespace WLConfigUtility
     /// <summary>
     /// The basic searches a form input or constraint names. The designer's names are numbered 1 to
     /// 20 (its strings BasicSearchType_&lt;name&gt;); the custom-search query builder's names for
-    /// the same searches are equal values.
+    /// the same searches are equal values (AnyText is its Basic search of text, names, fields and
+    /// annotations, Text its UDGroupName search of the text alone).
     /// </summary>
     public enum BasicSearchType
     {

@@ -72,21 +72,20 @@ namespace WLConfigUtility
         {
             lock (m_lock)
             {
-                XElement root = null;
+                XElement root;
                 try
                 {
-                    if (File.Exists(m_filePath))
-                    {
-                        root = XDocument.Load(m_filePath).Root;
-                    }
+                    root = File.Exists(m_filePath) ? XDocument.Load(m_filePath).Root : new XElement(ROOT_ELEMENT);
                 }
                 catch (Exception ex)
                 {
                     Logger.WriteLogEntry("Error reading configuration " + m_filePath, WLLogLevel.Error);
                     Logger.WriteLogEntry(ex, WLLogLevel.Error);
-                }
-                if (root == null)
-                {
+                    if (m_defaultSettings != null)
+                    {
+                        // keep what was read before
+                        return;
+                    }
                     root = new XElement(ROOT_ELEMENT);
                 }
 
@@ -118,13 +117,17 @@ namespace WLConfigUtility
                 }
                 string folder = Path.GetDirectoryName(Path.GetFullPath(m_filePath));
                 Directory.CreateDirectory(folder);
+                // written beside it and swapped in, so a reader never finds the file missing or half written
                 string tempFile = m_filePath + ".tmp";
                 new XDocument(root).Save(tempFile);
                 if (File.Exists(m_filePath))
                 {
-                    File.Delete(m_filePath);
+                    File.Replace(tempFile, m_filePath, null);
                 }
-                File.Move(tempFile, m_filePath);
+                else
+                {
+                    File.Move(tempFile, m_filePath);
+                }
             }
         }
     }

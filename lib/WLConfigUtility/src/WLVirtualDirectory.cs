@@ -152,35 +152,35 @@ namespace WLConfigUtility
         /// <summary>PAN or ZOOM.</summary>
         public string ImageViewerCursor { get { return GetString("ImageViewerCursor", "PAN"); } set { Set("ImageViewerCursor", value); } }
         public string AssignedImageViewerCursor { get { return GetAssigned("ImageViewerCursor"); } set { Set("ImageViewerCursor", value); } }
-        public string ImageViewerZoom { get { return GetString("ImageViewerZoom", string.Empty); } set { Set("ImageViewerZoom", value); } }
+        public string ImageViewerZoom { get { return GetString("ImageViewerZoom", string.Empty); } }
         public string AssignedImageViewerZoom { get { return GetAssigned("ImageViewerZoom"); } set { Set("ImageViewerZoom", value); } }
-        public bool ShowDocViewBreadcrumb { get { return GetBool("ShowDocViewBreadcrumb", true); } set { Set("ShowDocViewBreadcrumb", value); } }
+        public bool ShowDocViewBreadcrumb { get { return GetBool("ShowDocViewBreadcrumb", true); } }
         public bool? AssignedShowDocViewBreadcrumb { get { return GetAssignedBool("ShowDocViewBreadcrumb"); } set { Set("ShowDocViewBreadcrumb", value); } }
-        public bool HighlightSearchEngineParameters { get { return GetBool("HighlightSearchEngineParameters", true); } set { Set("HighlightSearchEngineParameters", value); } }
+        public bool HighlightSearchEngineParameters { get { return GetBool("HighlightSearchEngineParameters", true); } }
         public bool? AssignedHighlightSearchEngineParameters { get { return GetAssignedBool("HighlightSearchEngineParameters"); } set { Set("HighlightSearchEngineParameters", value); } }
-        public bool DisableDocViewerAnnDefault { get { return GetBool("DisableDocViewerAnnDefault", false); } set { Set("DisableDocViewerAnnDefault", value); } }
+        public bool DisableDocViewerAnnDefault { get { return GetBool("DisableDocViewerAnnDefault", false); } }
         public bool? AssignedDisableDocViewerAnnDefault { get { return GetAssignedBool("DisableDocViewerAnnDefault"); } set { Set("DisableDocViewerAnnDefault", value); } }
-        public bool EnableWM { get { return GetBool("EnableWatermark", false); } set { Set("EnableWatermark", value); } }
+        public bool EnableWM { get { return GetBool("EnableWatermark", false); } }
         public bool? AssignedEnableWatermark { get { return GetAssignedBool("EnableWatermark"); } set { Set("EnableWatermark", value); } }
-        public string WatermarkText { get { return GetString("WatermarkText", string.Empty); } set { Set("WatermarkText", value); } }
+        public string WatermarkText { get { return GetString("WatermarkText", string.Empty); } }
         public string AssignedWatermarkText { get { return GetAssigned("WatermarkText"); } set { Set("WatermarkText", value); } }
-        public bool PreferEdocOnPDFDownload { get { return GetBool("PreferEdocOnPDFDownload", false); } set { Set("PreferEdocOnPDFDownload", value); } }
+        public bool PreferEdocOnPDFDownload { get { return GetBool("PreferEdocOnPDFDownload", false); } }
 
         #endregion
 
         #region Search
 
-        /// <summary>Letters of the quick-search kinds offered: T text, E entry name, F fields, A annotations.</summary>
-        public string QuickSearchTypes { get { return GetString("QuickSearchTypes", "TEFA"); } set { Set("QuickSearchTypes", value); } }
+        /// <summary>Letters of the quick-search kinds offered: T text, E entry name, F fields, A annotations (default T and E, as QuickSearchOptions without a configuration).</summary>
+        public string QuickSearchTypes { get { return GetString("QuickSearchTypes", "TE"); } }
         public string AssignedQuickSearchTypes { get { return GetAssigned("QuickSearchTypes"); } set { Set("QuickSearchTypes", value); } }
         /// <summary>OFF, LETTERS or PERCENTAGE.</summary>
-        public string SearchFuzzyType { get { return GetString("SearchFuzzyType", "OFF"); } set { Set("SearchFuzzyType", value); } }
+        public string SearchFuzzyType { get { return GetString("SearchFuzzyType", "OFF"); } }
         public string AssignedSearchFuzzyType { get { return GetAssigned("SearchFuzzyType"); } set { Set("SearchFuzzyType", value); } }
-        public int SearchFuzzyParam { get { return GetInt("SearchFuzzyParam", 0); } set { Set("SearchFuzzyParam", value); } }
+        public int SearchFuzzyParam { get { return GetInt("SearchFuzzyParam", 0); } }
         public int AssignedSearchFuzzyParam { get { return GetInt("SearchFuzzyParam", 0); } set { Set("SearchFuzzyParam", value); } }
-        public bool ResolveShortcuts { get { return GetBool("ResolveShortcuts", true); } set { Set("ResolveShortcuts", value); } }
+        public bool ResolveShortcuts { get { return GetBool("ResolveShortcuts", true); } }
         public bool? AssignedResolveShortcuts { get { return GetAssignedBool("ResolveShortcuts"); } set { Set("ResolveShortcuts", value); } }
-        public int MinFieldsInTemplateSearch { get { return GetInt("MinFieldsInTemplateSearch", 1); } set { Set("MinFieldsInTemplateSearch", value); } }
+        public int MinFieldsInTemplateSearch { get { return GetInt("MinFieldsInTemplateSearch", 1); } }
         public int? AssignedMinFieldsInTemplateSearch { get { return GetAssignedInt("MinFieldsInTemplateSearch"); } set { Set("MinFieldsInTemplateSearch", value); } }
         public string SearchResultsSortColumn { get { return GetString("SearchResultsSortColumn", string.Empty); } set { Set("SearchResultsSortColumn", value); } }
         /// <summary>A (ascending) or D (descending).</summary>
@@ -190,36 +190,36 @@ namespace WLConfigUtility
 
         #region E-mail
 
-        public bool EnableEmail { get { return GetBool("EnableEmail", true); } set { Set("EnableEmail", value); } }
-        public string SMTPServer { get { return GetString("SMTPServer", string.Empty); } set { Set("SMTPServer", value); } }
+        public bool EnableEmail { get { return GetBool("EnableEmail", true); } }
+        public string SMTPServer { get { return GetString("SMTPServer", string.Empty); } }
         public string AssignedSMTPServer { get { return GetAssigned("SMTPServer"); } set { Set("SMTPServer", value); } }
-        public string ReplyAddress { get { return GetString("ReplyAddress", string.Empty); } set { Set("ReplyAddress", value); } }
+        public string ReplyAddress { get { return GetString("ReplyAddress", string.Empty); } }
         public string AssignedReplyAddress { get { return GetAssigned("ReplyAddress"); } set { Set("ReplyAddress", value); } }
-        public string ProviderString { get { return GetString("ProviderString", string.Empty); } set { Set("ProviderString", value); } }
+        public string ProviderString { get { return GetString("ProviderString", string.Empty); } }
         public string AssignedProviderString { get { return GetAssigned("ProviderString"); } set { Set("ProviderString", value); } }
-        public bool SmtpSsl { get { return GetBool("SmtpSsl", false); } set { Set("SmtpSsl", value); } }
+        public bool SmtpSsl { get { return GetBool("SmtpSsl", false); } }
         public bool? AssignedSmtpSsl { get { return GetAssignedBool("SmtpSsl"); } set { Set("SmtpSsl", value); } }
-        public bool PasswordRequired { get { return GetBool("PasswordRequired", false); } set { Set("PasswordRequired", value); } }
+        public bool PasswordRequired { get { return GetBool("PasswordRequired", false); } }
         public bool? AssignedPasswordRequired { get { return GetAssignedBool("PasswordRequired"); } set { Set("PasswordRequired", value); } }
-        public string Username { get { return GetString("Username", string.Empty); } set { Set("Username", value); } }
+        public string Username { get { return GetString("Username", string.Empty); } }
         public string AssignedUsername { get { return GetAssigned("Username"); } set { Set("Username", value); } }
         /// <summary>The SMTP password, encrypted (IConfigurationData.Encrypt).</summary>
-        public string Password { get { return GetString("Password", string.Empty); } set { Set("Password", value); } }
+        public string Password { get { return GetString("Password", string.Empty); } }
         public string AssignedPassword { get { return GetAssigned("Password"); } set { Set("Password", value); } }
-        public bool EnableCAPTCHA { get { return GetBool("EnableCAPTCHA", false); } set { Set("EnableCAPTCHA", value); } }
+        public bool EnableCAPTCHA { get { return GetBool("EnableCAPTCHA", false); } }
         public bool? AssignedEnableCAPTCHA { get { return GetAssignedBool("EnableCAPTCHA"); } set { Set("EnableCAPTCHA", value); } }
-        public bool EnableThrottling { get { return GetBool("EnableThrottling", false); } set { Set("EnableThrottling", value); } }
+        public bool EnableThrottling { get { return GetBool("EnableThrottling", false); } }
         public bool? AssignedEnableThrottling { get { return GetAssignedBool("EnableThrottling"); } set { Set("EnableThrottling", value); } }
 
         #endregion
 
         #region Login, security and logging
 
-        public int DefaultDBID { get { return GetInt("DefaultDBID", 0); } set { Set("DefaultDBID", value); } }
+        public int DefaultDBID { get { return GetInt("DefaultDBID", 0); } }
         public int? AssignedDefaultDBID { get { return GetAssignedInt("DefaultDBID"); } set { Set("DefaultDBID", value); } }
         public bool EnableDefaultDBID { get { return GetBool("EnableDefaultDBID", true); } set { Set("EnableDefaultDBID", value); } }
         /// <summary>A WLLogLevel value: entries at least this severe are logged.</summary>
-        public int LogLevel { get { return GetInt("LogLevel", (int)WLLogLevel.Error); } set { Set("LogLevel", value); } }
+        public int LogLevel { get { return GetInt("LogLevel", (int)WLLogLevel.Error); } }
         public int? AssignedLogLevel { get { return GetAssignedInt("LogLevel"); } set { Set("LogLevel", value); } }
         public bool LFDSEnabled { get { return GetBool("LFDSEnabled", false); } set { Set("LFDSEnabled", value); } }
         public string LFDSIssuerURL { get { return GetString("LFDSIssuerURL", string.Empty); } set { Set("LFDSIssuerURL", value); } }
@@ -235,13 +235,11 @@ namespace WLConfigUtility
         public string TemporaryPDFCache
         {
             get { return GetString("TemporaryPDFCache", DefaultCacheFolder("PDF")); }
-            set { Set("TemporaryPDFCache", value); }
         }
 
         public string TemporaryImageCache
         {
             get { return GetString("TemporaryImageCache", DefaultCacheFolder("Images")); }
-            set { Set("TemporaryImageCache", value); }
         }
 
         private string DefaultCacheFolder(string kind)
