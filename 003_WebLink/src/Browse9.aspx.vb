@@ -63,7 +63,7 @@ Public Class Browse9
             Page.Header.Controls.Add(New LiteralControl(GetStyleSheetDeclaration()))
 
             AboutLink.HRef = Page.ResolveUrl("~/About.aspx")
-            Connected.SetUpAboutLinkScript(AboutLink)
+            SetUpAboutLinkScript(AboutLink)
             ErrorScript.Text = String.Empty
 
             ' Register jQuery and bootstrap

@@ -1,7 +1,7 @@
 Imports System.Web
 Imports System.Web.UI
 Imports Obnevio.RepositoryAccess
-Imports WebLink.WebLinkControls
+Imports WebLinkControls
 Imports WebLinkCommon
 Imports System.Runtime.InteropServices
 Imports System.Collections.Specialized

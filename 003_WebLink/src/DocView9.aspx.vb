@@ -126,7 +126,7 @@ Partial Public Class DocView9
 
             End If
 
-            Dim referrerSearch As Search = Nothing
+            Dim referrerSearch As Obnevio.RepositoryAccess.Search = Nothing
 
             If vdInfo.HighlightSearchEngineParameters _
                 AndAlso WebLinkControls.SEReferrerParser.isSearchEngineReferrer(Request.UrlReferrer) Then
@@ -309,7 +309,7 @@ Partial Public Class DocView9
                         ' A malformed handle makes Guid.Parse throw, and that is skipped the same
                         ' way as a search that no longer exists.
                         Dim UUID As Guid = Guid.Parse(Request.QueryString("searchhandle"))
-                        Dim theRunningSearch As Search = Search.Get(UUID, m_Conn.Session)
+                        Dim theRunningSearch As Obnevio.RepositoryAccess.Search = Obnevio.RepositoryAccess.Search.Get(UUID, m_Conn.Session)
                         DirectCast(Me.TheImageDisplay, DocumentDisplayWithSearch).SourceSearch = theRunningSearch
                     Catch ex As Exception 'search has been cleaned up, so we just skip it
                     End Try

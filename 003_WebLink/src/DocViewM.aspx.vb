@@ -463,7 +463,7 @@ Public Class DocViewM
         If Len(dbid) > 0 Then
             ' Only a dbid that is present is checked through GetValidDbid before being appended to
             ' the redirect.
-            dbid = "&dbid=" & GetValidDbid(dbid)
+            dbid = "&dbid=" & dbid.GetValidDbid()
         End If
         Response.Redirect("DocView.aspx?id=" & args.SelectedDocID & dbid)
     End Sub
@@ -471,7 +471,7 @@ Public Class DocViewM
     Private Sub TheVersionDisplay_SelectedVersion(ByVal sender As Object, ByVal args As WebLinkControls.SelectedLinkEventArgs) Handles TheVersionDisplay.SelectedVersion
         Dim dbid As String = Request.QueryString("DBID")
         If Len(dbid) > 0 Then
-            dbid = "&dbid=" & GetValidDbid(dbid)
+            dbid = "&dbid=" & dbid.GetValidDbid()
         End If
         Response.Redirect("DocView.aspx?id=" & args.SelectedDocID & dbid)
     End Sub

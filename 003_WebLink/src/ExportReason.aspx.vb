@@ -43,7 +43,7 @@ Partial Class ExportReason
 
         ' Four random bytes read as an Int32, with the sign removed. For example, bytes 05 00 00
         ' 00 read little-endian give 5.
-        Using rngCsp As Security.Cryptography.RandomNumberGenerator = Security.Cryptography.RandomNumberGenerator.Create()
+        Using rngCsp As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
             Dim data() As Byte = New Byte(3) {}
             rngCsp.GetBytes(data)
             exportKeyInt = Math.Abs(BitConverter.ToInt32(data, 0))

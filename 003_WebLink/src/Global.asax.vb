@@ -142,7 +142,7 @@ Public Class [Global]
 
         ' Start listening for UntrackedSessionPing messages.
         Try
-            Dim webStorageHelper = New WebStorageHelper()
+            Dim webStorageHelper = New Obnevio.WebAccess.Web.Util.WebStorageHelper()
             Dim cleanup = New UntrackedSessionCleanup(webStorageHelper)
             cleanup.BeginListeningForPingSessions()
         Catch ex As Exception

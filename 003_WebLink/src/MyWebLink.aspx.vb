@@ -56,7 +56,7 @@ Partial Public Class MyWebLink
 
         SetUpAboutLinkScript(AboutLink)
 
-        HelpLink10.HRef = WLPRODUCTUSERGUIDEURL
+        HelpLink10.HRef = h
 
         ' Must run before SetUpPreferencesTypeListScript, which writes one click handler per
         ' letter this adds to OptionsList. It runs on postbacks too, because OptionsList starts
@@ -212,7 +212,7 @@ Partial Public Class MyWebLink
         OptionDStyle = "display: block"
 
         ' Hide the language tab for a user who is not a crawler and whose language is not Arabic.
-        If Not Request.Browser.Crawler AndAlso Web.HttpContext.Current.Request.UserLanguages IsNot Nothing AndAlso System.Web.HttpContext.Current.Request.UserLanguages(0).Substring(0, 2) <> "ar" Then
+        If Not Request.Browser.Crawler AndAlso System.Web.HttpContext.Current.Request.UserLanguages IsNot Nothing AndAlso System.Web.HttpContext.Current.Request.UserLanguages(0).Substring(0, 2) <> "ar" Then
             LanguageOptions.Visible = False
         Else
             AddOptionToList("L")

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using Obnevio.RepositoryAccess;
 using Web.Util;
 using WLConfigUtility;
-using WebStorage;
+using Obnevio.WebAccess.WebStorage;
 
 namespace WebLinkControls
 {

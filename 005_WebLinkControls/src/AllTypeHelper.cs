@@ -27,7 +27,8 @@ namespace WebLinkControls
     {
         SHOW_ALWAYS = 0,
         SHOW_MINIMIZED = 1,
-        SHOW_NONE = 2
+        SHOW_NONE = 2,
+        DISPLAY_PIN = SHOW_ALWAYS
     }
 }
 
@@ -169,7 +170,10 @@ namespace WebLinkControls
     public enum OpenOption
     {
         UseCached = 0,
-        DiscardCached = 1
+        DiscardCached = 1,
+        // The names the site's pages open entries with: each reads the entry through the cache.
+        None = UseCached, Normal = UseCached, @default = UseCached, Read = UseCached, OpenForRead = UseCached,
+        Browse = UseCached, CheckOutOrOpen = UseCached, CheckOutImportImage = UseCached, parentsOnly = UseCached
     }
 
     /// <summary>
@@ -178,7 +182,11 @@ namespace WebLinkControls
     public enum ShortcutOption
     {
         ReturnShortcut = 0,
-        FollowShortcut = 1
+        FollowShortcut = 1,
+        // The names the site's pages open entries with.
+        None = ReturnShortcut, NoFollowShortcut = ReturnShortcut, dontResolve = ReturnShortcut,
+        Follow = FollowShortcut, Resolve = FollowShortcut, AutoResolve = FollowShortcut, ResolveToTarget = FollowShortcut,
+        Target = FollowShortcut, TargetFolder = FollowShortcut, OpenResolvedTarget = FollowShortcut, LinkedEntry = FollowShortcut
     }
 
     /// <summary>

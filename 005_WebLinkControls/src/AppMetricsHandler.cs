@@ -4,7 +4,7 @@ using System.Linq;
 using System.Text;
 using System.Threading.Tasks;
 using System.Web;
-using WebLinkCommon.AppMetrics;
+using static WebLinkCommon.AppMetrics;
 using WLConfigUtility;
 
 namespace WebLinkControls

@@ -34,7 +34,7 @@ namespace WebLinkControls
                     int docid = int.Parse(Request.QueryString["docid"]);
                     // A null connection means the user must sign in first. The login page receives
                     // the original URL plus the selected connection parameters.
-                    WLConnection wlConn = WLConnectionManager.GetConnectionHelper(Session, Request, isReadOnly: true);
+                    WLConnection wlConn = WLConnectionManager.GetConnectionHelper(Session, Request, true);
                     if (wlConn == null)
                     {
                         StringCollection requiredNames = new StringCollection();

@@ -9,6 +9,7 @@ using System.Web.UI;
 using System.Web.UI.WebControls;
 using System.Web.UI.HtmlControls;
 using WLConfigUtility;
+using Util;
 using Obnevio.WebAccess.Common.Util;
 using WebLinkCommon;
 
@@ -250,7 +251,7 @@ namespace WebLinkControls
         /* This is used in this page: it is a version that returns the String names 
          * of columns being used for fields, rather than the Int (which we now use, but don't support for fields)
          */
-        public static ArrayList GetSelectedColumns(Page FormPage, WLConnection Conn, string CookieName, FolderInfo folder)
+        public static ArrayList GetSelectedColumns(Page FormPage, WLConnection Conn, string CookieName, FolderInfo folder = null)
         {
             ArrayList Selected = new ArrayList();
 

@@ -9,9 +9,6 @@ using System.Web.UI.HtmlControls;
 using System.Reflection;
 using System.Text.RegularExpressions;
 using Obnevio.RepositoryAccess;
-using LF.CommonUtility;
-using LF.WebClient.Util;
-using CT = LF.CommonUtility.Tristate;
 
 namespace WebLinkControls
 {

@@ -809,7 +809,7 @@ namespace WebLinkControls
                     // attachment.
                     countT++;
                     // Get the attachment
-                    AttachmentAnnotation c = (AttachmentAnnotation)anTemp;
+                    Obnevio.RepositoryAccess.AttachmentAnnotation c = (Obnevio.RepositoryAccess.AttachmentAnnotation)anTemp;
                     AnnotationDisplayInfo displayInfo = new AnnotationDisplayInfo();
                     displayInfo.annTypeIndex = countT;
                     displayInfo.annPosX = c.Position.X;
@@ -880,7 +880,7 @@ namespace WebLinkControls
                         case AnnotationType.Attachment:
                             attachmentCount++;
                             ai.annTypeIndex = attachmentCount;
-                            AttachmentAnnotation a = (AttachmentAnnotation)ann;
+                            Obnevio.RepositoryAccess.AttachmentAnnotation a = (Obnevio.RepositoryAccess.AttachmentAnnotation)ann;
                             ai.annFileName = a.FileName;
                             ai.annFileSize = PrettyPrintFileSize(a.AttachmentLength);
                             ai.annFileSizeRaw = a.AttachmentLength;

@@ -7,7 +7,6 @@ using System.Web;
 using WLConfigUtility;
 using WebLinkCommon;
 using Obnevio.IdentityModel;
-using Obnevio.WebLink.Utility;
 
 namespace WebLinkControls
 {

@@ -3,6 +3,7 @@ using System.Linq;
 using System.Text;
 using Obnevio.RepositoryAccess;
 using Web.Util;
+using Util;
 using WebLinkCommon;
 using Obnevio.RepositoryAccess.Common;
 

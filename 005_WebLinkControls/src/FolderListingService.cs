@@ -10,13 +10,11 @@ using System.IO;
 using System.Linq;
 using System.Xml.Serialization;
 using Obnevio.WebAccess.Common.Util;
-using WebLinkControls.Util;
 using WebLinkControls.HttpHandlers;
 using WLConfigUtility;
 using System.Web.Configuration;
 using WebLinkControls.Media;
 using WebLinkCommon;
-using Util = WebLinkControls.Util;
 using Obnevio.RepositoryAccess.Common;
 using System.Text.RegularExpressions;
 
@@ -1515,7 +1513,7 @@ namespace WebLinkControls
 			return sb.ToString();
 		}
 
-		public static Util.HyperLinkInfo MarkupURL(string str, WLConnection conn, PageInfo page)
+		public static HyperLinkInfo MarkupURL(string str, WLConnection conn, PageInfo page)
 		{
 			var matches = Regex.Matches(str, urlMatchPattern);
 			List<RectangleInfo[]> matchLocations = new List<RectangleInfo[]>();
@@ -1540,7 +1538,7 @@ namespace WebLinkControls
 			}
 				str = EncodeTextWithLinks(str);
 
-			Util.HyperLinkInfo hlInfo = new Util.HyperLinkInfo();
+			HyperLinkInfo hlInfo = new HyperLinkInfo();
 			hlInfo.text = str;
 			hlInfo.matchLocations = matchLocations.ToArray();
 			hlInfo.matches = matchesArray.ToArray();
@@ -1613,9 +1611,9 @@ namespace WebLinkControls
 
 		internal class URLPositionInfo
 		{
-			internal Util.RectangleInfo[] rectInfo;
+			internal RectangleInfo[] rectInfo;
 			internal List<int> wordLocIdxs;
-			internal URLPositionInfo(Util.RectangleInfo[] rectInfo, List<int> rectList)
+			internal URLPositionInfo(RectangleInfo[] rectInfo, List<int> rectList)
 			{
 				this.rectInfo = rectInfo;
 				this.wordLocIdxs = rectList;

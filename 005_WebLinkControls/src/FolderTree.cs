@@ -17,7 +17,6 @@ using System.Security.Cryptography;
 using WLConfigUtility;
 using WebLinkCommon;
 using Obnevio.IdentityModel;
-using Obnevio.Util;
 using Obnevio.RepositoryAccess;
 using Obnevio.UesApplicationClient;
 

@@ -1,6 +1,5 @@
 using System;
 using System.Web;
-using Obnevio.Util;
 
 namespace WebLinkControls
 {

@@ -1,5 +1,4 @@
 using System.Web.UI.HtmlControls;
-using Obnevio.Util;
 
 namespace WebLinkControls
 {

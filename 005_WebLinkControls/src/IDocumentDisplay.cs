@@ -1,4 +1,4 @@
-using ScrollingControl;
+using static WebLinkControls.ScrollingControl;
 using Obnevio.RepositoryAccess;
 using WebLinkCommon;
 

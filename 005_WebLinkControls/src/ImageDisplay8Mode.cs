@@ -5,8 +5,7 @@ using System.Web.UI.WebControls;
 using System.Web.UI.HtmlControls;
 using Obnevio.RepositoryAccess;
 using Obnevio.RepositoryAccess.Util;
-using ScrollingControl;
-using WebLinkControls.MultiImage;
+using static WebLinkControls.ScrollingControl;
 
 namespace WebLinkControls
 {

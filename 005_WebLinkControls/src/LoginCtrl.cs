@@ -11,8 +11,8 @@ using System.Web.UI.WebControls;
 using System.Web.UI.HtmlControls;
 using TimeZoneConverter;
 using WebLinkCommon;
-using DataBasePair = WebLinkCommon.DatabasePair;
-using DataBasePairCollection = WebLinkCommon.DatabasePairCollection;
+using DataBasePair = WebLinkControls.DatabasePair;
+using DataBasePairCollection = WebLinkControls.DatabasePairCollection;
 using LfServer = Obnevio.RepositoryAccess.Server;
 using LfSession = Obnevio.RepositoryAccess.Session;
 using Obnevio.RepositoryAccess;
@@ -1003,6 +1003,8 @@ namespace WebLinkControls
 		{
 			return this._connection;
 		}
+
+		public WLConnection Connection { get { return this._connection; } }
 
 	}
 

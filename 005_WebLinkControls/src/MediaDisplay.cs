@@ -2,7 +2,6 @@ using System;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 using Util;
-using Util.UI;
 using WLConfigUtility;
 using System.Web.UI.HtmlControls;
 using System.Linq;

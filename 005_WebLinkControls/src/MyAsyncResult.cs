@@ -5,7 +5,6 @@ using System.Web;
 using Obnevio.RepositoryAccess;
 using System.Threading;
 using Util;
-using WLConnectionHelper;
 
 namespace WebLinkControls
 {

@@ -3,8 +3,8 @@ using System.Web.UI;
 using System.Web.UI.WebControls;
 using Obnevio.RepositoryAccess;
 using WLConfigUtility;
+using Util;
 using WebLinkCommon;
-using WebLinkControls.Util;
 
 namespace WebLinkControls
 {

@@ -32,7 +32,7 @@ namespace WebLinkControls
 			m_mruCache = new ComputationCache<string, DocumentPageCache>(m_pagesCache);
 		}
 
-		public DocumentPageCache GetPages(WLConnection conn, int id, OpenOption ooption)
+		public DocumentPageCache GetPages(WLConnection conn, int id, OpenOption ooption = OpenOption.UseCached)
 		{
 			return GetPages(conn, id, 0, ooption);
 		}

@@ -131,7 +131,7 @@ namespace WebLinkControls
 				IDocumentDisplay disp = (IDocumentDisplay)this.Page.FindControl(ControlID);
 				if (disp != null)
 				{
-					disp.Disconnected += new Obnevio.RepositoryAccess.WebControls.ScrollingControl.DisconnectedHandler(NextControl_Disconnected);
+					disp.Disconnected += new ScrollingControl.DisconnectedHandler(NextControl_Disconnected);
 				}
 			}
 		}
@@ -443,7 +443,7 @@ namespace WebLinkControls
 				IDocumentDisplay disp = (IDocumentDisplay)this.Page.FindControl(ControlID);
 				if (disp != null)
 				{
-					disp.Disconnected += new Obnevio.RepositoryAccess.WebControls.ScrollingControl.DisconnectedHandler(NextControl_Disconnected);
+					disp.Disconnected += new ScrollingControl.DisconnectedHandler(NextControl_Disconnected);
 					disp.Connection = Connection;
 					disp.SetPage(m_Page, pagenum);
 				}

@@ -145,7 +145,7 @@ namespace WebLinkControls
                 Exporter.IncludeAnnotations = m_bShowAnnotations;
 
                 PageListSelection selection = new PageListSelection();
-                IList<int> PageList = selection.ParseList(m_pageRange);
+                IEnumerable<int> PageList = selection.ParseList(m_pageRange);
                 Exporter.SetExportPageRange(new List<int>(PageList));
 
                 Exporter.SetPageExportedCallback(docExportRef_PageExported);

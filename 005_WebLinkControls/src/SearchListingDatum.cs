@@ -1,4 +1,3 @@
-using AppUtility;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

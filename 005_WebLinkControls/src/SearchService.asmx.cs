@@ -11,20 +11,16 @@ using System.Web;
 using System.Web.Services;
 using System.Xml;
 using System.Xml.XPath;
-using WebLinkControls.ColumnSelection;
 using WebLinkControls.HttpHandlers;
 using WebLinkControls.Media;
-using WebLinkControls.Searching;
-using WebLinkControls.Searching.SearchColumns;
-using WebLinkControls.Util;
 using Web.Util;
+using Util;
 using WebLinkCommon;
 using WLConfigUtility;
 using Obnevio.RepositoryAccess;
 using Obnevio.RepositoryAccess.Data;
 using Obnevio.RepositoryAccess.Records;
 using Obnevio.WebAccess.Common.Util;
-using Util = WebLinkControls.Util;
 using Obnevio.RepositoryAccess.Constants;
 
 namespace WebLinkControls
@@ -767,7 +763,7 @@ namespace WebLinkControls
         public SearchResults GetSearchListingAux(WLConnection conn, string searchSyn, string sortColumn, int startIdx, int endIdx, int sortOrder, bool displayInGridView, bool getNewListing, string searchUUID)
         {
             SearchResults results = null;
-            results = new Searching.SearchResults();
+            results = new SearchResults();
             string repoName = "";
             if (conn != null)
             {

@@ -237,6 +237,7 @@ namespace WebLinkControls
     [Serializable]
     public class ListingColumn
     {
+        public enum columnType { ATTRIBUTE, FIELD }
         public string displayName;
         public string name;
         public int type;

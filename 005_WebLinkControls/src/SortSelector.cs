@@ -44,7 +44,7 @@ namespace WebLinkControls
             EnsureChildControls();
             if (!string.IsNullOrEmpty(Label))
             {
-                m_label.InnerText = Label + " ";
+                m_label.InnerText = m_strings.GetString(Label) + " ";
                 // Points the label at the select's client id so clicking the label focuses the
                 // list.
                 m_label.Attributes["for"] = m_select.ClientID;

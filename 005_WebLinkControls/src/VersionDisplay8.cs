@@ -12,7 +12,6 @@ using System.Xml;
 using System.Xml.XPath;
 using System.Xml.Xsl;
 using Obnevio.RepositoryAccess;
-using StringResources;
 using Util;
 using WebLinkCommon;
 using WLConfigUtility;

@@ -1758,7 +1758,7 @@ namespace WebLinkControls
                     vdirRepoString = vdir + "-" + vdirRepoString.ToLower();
                 }
             }
-            return "WLConnection-" + vdirRepoString;
+            return "WLConnection-" + vdirRepoString.ToLower();
         }
 
         internal static string GetWLConnectionPersistedString(string vdirName, string repoName)

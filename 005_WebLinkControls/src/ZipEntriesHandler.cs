@@ -12,7 +12,7 @@ using Obnevio.RepositoryAccess.Audit;
 using Obnevio.WebAccess.WebStorage;
 using WebLinkControls.HttpHandlers;
 using UesApplicationClient;
-using PDFInitiator10;
+using static WebLinkControls.PDFInitiator10;
 using System.IO.Compression;
 using Obnevio.DocumentServices;
 using Obnevio.WebAccess.TimeZoneConverter;

@@ -1,5 +1,7 @@
 // Stand-in for the identity-service client's LFIdentityService: no identity service is configured, so no token is issued.
 using System;
+using System.Collections.Generic;
+using System.Security.Cryptography;
 using System.Security.Claims;
 using Obnevio.SecurityTokenService;
 
@@ -14,6 +16,19 @@ namespace Obnevio.IdentityModel
         /// Whether the alternative (licence manager) service is asked instead of the default one.
         /// </summary>
         public bool UseAltService { get; set; }
+
+        private readonly List<RSA> m_trustedSigningKeys = new List<RSA>();
+
+        /// <summary>
+        /// Adds a key whose signature on a token this site trusts.
+        /// </summary>
+        public void AddTrustedSigningKey(RSA key)
+        {
+            lock (m_trustedSigningKeys)
+            {
+                m_trustedSigningKeys.Add(key);
+            }
+        }
 
         /// <summary>
         /// Returns the security token XML for the identity, renewed when renew is set. No identity

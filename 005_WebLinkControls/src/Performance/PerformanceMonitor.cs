@@ -294,7 +294,7 @@ namespace WebLinkControls.Performance
         private string m_name;
         private PerformanceWrapper m_perfWrapper;
 
-        public CallTimer(string name, [System.Runtime.CompilerServices.CallerFilePath]string callerPath = "", [System.Runtime.CompilerServices.CallerMemberName] string callerName = "")
+        public CallTimer(string name = "", [System.Runtime.CompilerServices.CallerFilePath]string callerPath = "", [System.Runtime.CompilerServices.CallerMemberName] string callerName = "")
         {
             OperationContext ctx = new OperationContext();
             m_perfWrapper = PerformanceMonitor.GetPerformanceWrapper(PerformanceMonitor.GetCallerFriendlyName(callerPath, callerName), name, ctx);

@@ -67,7 +67,7 @@ namespace Util
         /// Wraps parentheses with left-to-right marks so that they keep their direction next to
         /// right-to-left text.
         /// </summary>
-        public static string FixNeutralChars(string inString)
+        public static string FixNeutralChars(this string inString)
         {
             return inString.Replace("(", "\u200e(").Replace(")", ")\u200e");
         }
@@ -75,7 +75,7 @@ namespace Util
         /// <summary>
         /// Does the same as FixNeutralChars but with the HTML entity, for text written into markup.
         /// </summary>
-        public static string FixNeutralCharsHTML(string inString)
+        public static string FixNeutralCharsHTML(this string inString)
         {
             return inString.Replace("(", "&lrm;(").Replace(")", ")&lrm;");
         }
@@ -101,7 +101,7 @@ namespace Util
         /// This function escapes a string to be used as a CD file name.
         /// </summary>
         /// <returns>The escaped string</returns>
-        public static string GetContentDispositionString(string inString, HttpBrowserCapabilities browser, bool isInline)
+        public static string GetContentDispositionString(this string inString, HttpBrowserCapabilities browser, bool isInline)
         {
             // filename* carries the UTF-8 percent-encoded name, and the plain filename gives the
             // same encoded text for clients that ignore filename*. The browser argument is not
@@ -114,7 +114,7 @@ namespace Util
         /// Returns the first item of a comma list when it parses as an int, otherwise "0". "12,5"
         /// gives "12", and ",5" or "x" gives "0".
         /// </summary>
-        public static string GetValidDbid(string strDbid)
+        public static string GetValidDbid(this string strDbid)
         {
             if (string.IsNullOrEmpty(strDbid))
             {
