@@ -20,9 +20,16 @@ namespace WebLinkCommon
                 cookie.Secure = true;
                 // SameSite=None is only set together with Secure, since browsers reject
                 // SameSite=None cookies that are not secure.
-                cookie.SameSite = SameSiteMode.None;
+                SetSameSiteNone(cookie);
             }
 
+        }
+
+        // A method of its own, so that a runtime whose HttpCookie has no SameSite (Mono) fails only when a secure
+        // cookie asks for it, not on every cookie.
+        private static void SetSameSiteNone(HttpCookie cookie)
+        {
+            cookie.SameSite = SameSiteMode.None;
         }
 
         public static void SetHttpOnly(HttpCookie cookie)

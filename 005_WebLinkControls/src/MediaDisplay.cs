@@ -20,8 +20,10 @@ namespace WebLinkControls
         private HtmlGenericControl m_backdrop;
         private HtmlGenericControl m_header;
         private HtmlGenericControl m_videoContainer;
-        private HtmlVideo m_video;
-        private HtmlSource m_source;
+        // Plain elements: the HTML5 control classes (HtmlVideo, HtmlSource, HtmlInputGenericControl) are missing
+        // from Mono's System.Web, where a field of those types stops every page that holds this control from loading.
+        private HtmlGenericControl m_video;
+        private HtmlGenericControl m_source;
         private HtmlGenericControl m_videoFallback;
         private HtmlGenericControl m_mediaIcon;
         private HtmlGenericControl m_mediaName;
@@ -29,7 +31,7 @@ namespace WebLinkControls
         private HtmlGenericControl m_downloadButton;
         private HtmlGenericControl m_closeButton;
         private HtmlGenericControl m_urlLinkContainer;
-        private HtmlInputGenericControl m_urlLinkInput;
+        private HtmlInputText m_urlLinkInput;
         private WLConnection m_conn;
         private Internationalizer m_strings;
 
@@ -121,7 +123,7 @@ namespace WebLinkControls
             m_urlLinkContainer.Controls.Add(urlLinkInputLabel);
 
             // Create the url link textbox control that will contain the video url.
-            m_urlLinkInput = new HtmlInputGenericControl("text");
+            m_urlLinkInput = new HtmlInputText();
             m_urlLinkInput.Attributes["class"] = "media-url-input";
             m_urlLinkInput.ID = "media-url-input";
             m_urlLinkContainer.Controls.Add(m_urlLinkInput);
@@ -166,7 +168,7 @@ namespace WebLinkControls
             m_videoContainer.Controls.Add(m_header);
 
 
-            m_video = new HtmlVideo();
+            m_video = new HtmlGenericControl("video");
             m_video.Attributes["controls"] = "";
             m_video.ID = "video";
 
@@ -181,7 +183,7 @@ namespace WebLinkControls
             m_videoContainer.Controls.Add(m_video);
 
             // Create an HTML source tag within the video tag.
-            m_source = new HtmlSource();
+            m_source = new HtmlGenericControl("source");
             m_source.ID = "source";
             m_video.Controls.Add(m_source);
 

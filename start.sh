@@ -1,0 +1,55 @@
+#!/usr/bin/env bash
+# Starts the built sites on this machine: fastcgi-mono-server4 behind nginx on 127.0.0.1:${PORT:-8080}.
+#   http://127.0.0.1:8080/WebLink/   the public site (003_WebLink/src)
+#   http://127.0.0.1:8080/Designer/  the designer site (002_WebLinkDesigner/src/WLWebDesigner)
+# Build first (bash .ci/run, or dotnet build WebLink.sln). The sites run from copies under $RUN_DIR (default
+# /tmp/weblink-run), with an install folder holding the sample configuration; `bash start.sh stop` stops them.
+set -euo pipefail
+cd "$(dirname "$0")"
+RUN_DIR=${RUN_DIR:-/tmp/weblink-run}
+PORT=${PORT:-8080}
+if [ "${1:-}" = stop ]; then
+  [ -f "$RUN_DIR/nginx.pid" ] && nginx -p "$RUN_DIR" -c "$RUN_DIR/nginx.conf" -s stop || true
+  [ -f "$RUN_DIR/fastcgi.pid" ] && kill "$(cat "$RUN_DIR/fastcgi.pid")" 2>/dev/null || true
+  exit 0
+fi
+export MONO_IOMAP=all MONO_REGISTRY_PATH="$RUN_DIR/registry"
+mkdir -p "$RUN_DIR/install" "$RUN_DIR/logs"
+# The install folder (registry value InstallPath) holds WebLinkConfig.xml, the logs and the custom files.
+[ -f "$RUN_DIR/install/WebLinkConfig.xml" ] || cp lib/WLConfigUtility/sample/WebLinkConfig.xml "$RUN_DIR/install/"
+key="$MONO_REGISTRY_PATH/LocalMachine/software/obnevio/obnevio weblink"
+mkdir -p "$key"
+printf '<values>\n<value name="InstallPath" type="string">%s/install/</value>\n</values>\n' "$RUN_DIR" > "$key/values.xml"
+for site in WebLink:003_WebLink/src Designer:002_WebLinkDesigner/src/WLWebDesigner; do
+  name=${site%%:*}; dir=${site#*:}
+  rm -rf "${RUN_DIR:?}/$name"; mkdir -p "$RUN_DIR/$name"
+  (cd "$dir" && tar --exclude=./obj -cf - .) | tar -C "$RUN_DIR/$name" -xf -
+done
+cat > "$RUN_DIR/nginx.conf" <<CONF
+worker_processes 1;
+pid $RUN_DIR/nginx.pid;
+error_log $RUN_DIR/logs/nginx-error.log;
+events { worker_connections 64; }
+http {
+  access_log $RUN_DIR/logs/nginx-access.log;
+  client_max_body_size 50m;
+  client_body_temp_path $RUN_DIR/nginx-body; fastcgi_temp_path $RUN_DIR/nginx-fastcgi;
+  proxy_temp_path $RUN_DIR/nginx-proxy; uwsgi_temp_path $RUN_DIR/nginx-uwsgi; scgi_temp_path $RUN_DIR/nginx-scgi;
+  server {
+    listen 127.0.0.1:$PORT;
+    location = / { return 302 /WebLink/; }
+    location / {
+      include /etc/nginx/fastcgi_params;
+      fastcgi_param PATH_INFO "";
+      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+      fastcgi_index Default.aspx;
+      fastcgi_pass 127.0.0.1:9000;
+    }
+  }
+}
+CONF
+fastcgi-mono-server4 /applications="/WebLink/:$RUN_DIR/WebLink,/Designer/:$RUN_DIR/Designer" \
+  /socket=tcp:127.0.0.1:9000 /logfile="$RUN_DIR/logs/fastcgi.log" /loglevels=Standard > "$RUN_DIR/logs/fastcgi.out" 2>&1 &
+echo $! > "$RUN_DIR/fastcgi.pid"
+nginx -p "$RUN_DIR" -c "$RUN_DIR/nginx.conf"
+echo "WebLink: http://127.0.0.1:$PORT/WebLink/   Designer: http://127.0.0.1:$PORT/Designer/"
