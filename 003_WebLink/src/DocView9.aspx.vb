@@ -302,7 +302,7 @@ Partial Public Class DocView9
                 ' A search built from a search-engine referrer takes precedence over a
                 ' searchhandle parameter.
                 If (referrerSearch IsNot Nothing) Then
-                    Dim searchUuid As Guid = referrerSearch.SearchUuid
+                    Dim searchUuid As Guid = Guid.Parse(referrerSearch.SearchUuid)
                     DirectCast(Me.TheImageDisplay, DocumentDisplayWithSearch).SourceSearch = referrerSearch
                 ElseIf Not IsNothing(Request.QueryString("searchhandle")) Then
                     Try

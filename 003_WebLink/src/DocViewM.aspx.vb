@@ -220,7 +220,7 @@ Public Class DocViewM
                 'set this only when the document loads the first time
                 'this information should be retained later through subsequent postbacks
                 If Not search Is Nothing Then
-                    Dim uuid As Guid = search.SearchUuid
+                    Dim uuid As Guid = Guid.Parse(search.SearchUuid)
                     ' A search built from a search-engine referrer takes precedence over a
                     ' searchhandle in the query string.
                     TheImageDisplay.SourceSearch = search

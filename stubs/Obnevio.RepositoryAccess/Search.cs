@@ -35,7 +35,7 @@ namespace Obnevio.RepositoryAccess
         private string UserName { get; set; }
         public string Command { get; set; }
         /// <summary>The search's handle for Get (a Guid, also read as its text).</summary>
-        public SearchGuid SearchUuid { get { return new SearchGuid(m_uuid); } }
+        public string SearchUuid { get { return m_uuid.ToString(); } }
         /// <summary>The order of day, month and year in dates of the command, such as "MDY"; empty: the session's culture.</summary>
         public string DateFormat { get; set; }
         public FuzzyType FuzzyType { get; set; }
@@ -108,9 +108,11 @@ namespace Obnevio.RepositoryAccess
             return GetResultListing(settings, int.MaxValue);
         }
 
-        public SearchResultListing GetResultListing(SearchListingSettings settings, int maxRows)
+        /// <summary>The whole result; the callers' row count is how many rows to fetch first, which an in-process
+        /// listing has no need of (they page through RowCount rows beyond it).</summary>
+        public SearchResultListing GetResultListing(SearchListingSettings settings, int rowsToPrefetch)
         {
-            return new SearchResultListing(this, Result.Entries.Take(maxRows < 0 ? int.MaxValue : maxRows), settings);
+            return new SearchResultListing(this, Result.Entries, settings);
         }
 
         public SearchResultListing GetResultListing(EntryListingBaseSettings settings)
@@ -159,26 +161,6 @@ namespace Obnevio.RepositoryAccess
                 .Where(h => h.Type == HitType.DocumentText && (pageNumber == 0 || h.PageNumber == pageNumber))
                 .Select(h => new SearchHitHighlight { PageNumber = h.PageNumber, TextOffset = h.Offset, HitLength = h.Length }));
         }
-    }
-
-    /// <summary>A search's id: converts to Guid and to its text.</summary>
-    public struct SearchGuid : IEquatable<SearchGuid>
-    {
-        private readonly Guid m_value;
-
-        public SearchGuid(Guid value)
-        {
-            m_value = value;
-        }
-
-        public static implicit operator Guid(SearchGuid id) { return id.m_value; }
-        public static implicit operator string(SearchGuid id) { return id.ToString(); }
-        public static bool operator ==(SearchGuid a, SearchGuid b) { return a.m_value == b.m_value; }
-        public static bool operator !=(SearchGuid a, SearchGuid b) { return a.m_value != b.m_value; }
-        public bool Equals(SearchGuid other) { return m_value == other.m_value; }
-        public override bool Equals(object obj) { return obj is SearchGuid && Equals((SearchGuid)obj); }
-        public override int GetHashCode() { return m_value.GetHashCode(); }
-        public override string ToString() { return m_value.ToString(); }
     }
 
     public class ContextHit

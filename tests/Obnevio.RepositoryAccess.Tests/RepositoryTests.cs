@@ -147,7 +147,7 @@ namespace Obnevio.RepositoryAccess.Tests
             // SearchFilterService quotes punctuation: 1250.00 becomes 1250"."00.
             var search = new Search(admin, "1250\".\"00");
             search.BeginRun(true);
-            Assert.Same(search, Search.Get(search.SearchUuid, admin));
+            Assert.Same(search, Search.Get(Guid.Parse(search.SearchUuid), admin));
 
             ContextHitListing hits = search.GetContextHitListing(10, 10);
             Assert.Equal(1, hits.RowCount);
