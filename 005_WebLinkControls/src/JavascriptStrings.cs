@@ -20,12 +20,12 @@ namespace WebLinkControls
         private string cultureName = string.Empty;
 
         #region ================================================ PUBLIC ====
-        public bool IsReusable
+        public override bool IsReusable
         {
             get { return true; }
         }
 
-        public void ProcessRequest(HttpContext context)
+        public override void ProcessRequest(HttpContext context)
         {
             HttpRequest request = context.Request;
             HttpResponse response = context.Response;

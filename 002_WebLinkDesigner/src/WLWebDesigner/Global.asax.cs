@@ -9,6 +9,7 @@ using System.Web;
 using System.Web.Configuration;
 using System.Web.Security;
 using WebLinkCommon;
+using WebLinkControls;
 using WLConfigUtility;
 
 namespace WLWebDesigner

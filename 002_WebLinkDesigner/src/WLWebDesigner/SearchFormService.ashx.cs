@@ -15,6 +15,7 @@ using WLWebDesigner.HttpHandlers;
 
 namespace WLWebDesigner
 {
+    using Util = global::Util.StringExtensions;
     /// <summary>
     /// Designer web service: loads and saves search form XML for a virtual directory and
     /// repository, and lists templates, fields, list values and sort columns. Each web method

@@ -224,7 +224,7 @@ namespace WLWebDesigner
                 if (!String.IsNullOrEmpty(cssFile))
                 {
                     WebLinkTheme theme = new WebLinkTheme(helper);
-                    ThemeReader reader = new ThemeReader(theme);
+                    ThemeReader reader = new ThemeReader(theme, helper.PathToCustomFiles);
                     reader.Read(cssFile);
 
                     foreach (BasicColor parentColor in colors.colors)

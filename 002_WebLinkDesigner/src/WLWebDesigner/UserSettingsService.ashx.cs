@@ -94,7 +94,7 @@ namespace WLWebDesigner
                     options.rootFolderName = conn.DisplayName;
                     if (options.rootId > 1)
                     {
-                        var rootEntry = conn.OpenEntries.GetEntry(options.rootId, WebLinkControls.OpenOption.BestVersion, WebLinkControls.ShortcutOption.OpenLinkTarget);
+                        var rootEntry = conn.OpenEntries.GetEntry(options.rootId, WebLinkControls.OpenOption.UseCached, WebLinkControls.ShortcutOption.FollowShortcut);
                         options.rootFolderName += rootEntry.Path;
                     }
                 }

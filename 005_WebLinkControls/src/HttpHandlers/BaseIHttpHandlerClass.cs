@@ -28,7 +28,7 @@ namespace WebLinkControls.HttpHandlers
         /// name, invokes the method, and returns any non-null result under "data". Exceptions
         /// thrown inside the invoked method arrive wrapped in TargetInvocationException.
         /// </summary>
-        public void ProcessRequest(HttpContext context)
+        public virtual void ProcessRequest(HttpContext context)
         {
             Stopwatch timer = new Stopwatch();
             string activityName = "";
@@ -132,7 +132,9 @@ namespace WebLinkControls.HttpHandlers
                 context.Response.Write(errString);
                 return;
             }
-            catch (System.IdentityModel.BadRequestException ex)
+            // Matched by name: Mono's System.IdentityModel lacks the type, and under Mono a catch
+            // clause naming it keeps this whole method from compiling.
+            catch (Exception ex) when (ex.GetType().FullName == "System.IdentityModel.BadRequestException")
             {
                 Logger.WriteLogEntry(ex, WLLogLevel.ERROR);
                 // BadRequestException maps to 400 with its own message as the body.
@@ -573,7 +575,7 @@ namespace WebLinkControls.HttpHandlers
             }
         }
 
-        public bool IsReusable
+        public virtual bool IsReusable
         {
             // One instance may serve many requests, so subclasses must not keep per-request state
             // in fields.

@@ -103,12 +103,12 @@ namespace WLWebDesigner.HttpHandlers
 					wlEntry.id = (int)folderListing.GetDatum(i, SystemColumn.ID);
 					wlEntry.name = folderListing.GetDatumAsString(i, SystemColumn.NAME);
 					wlEntry.path = folderListing.GetDatumAsString(i, SystemColumn.PATH);
-					EntryFlag entryFlags = (EntryFlag)folderListing.GetDatum(i, SystemColumn.ENTRYFLAGS);
+					EntryFlags entryFlags = (EntryFlags)folderListing.GetDatum(i, SystemColumn.ENTRYFLAGS);
 					// Linked folders and shortcuts count as folders here, so the client can
 					// navigate into them.
-					wlEntry.entryType = (entryFlags.HasFlag(EntryFlag.LINKED_FOLDER_FLAG) ||
-								   entryFlags.HasFlag(EntryFlag.SHORTCUT_FLAG) ||
-								   entryFlags.HasFlag(EntryFlag.FOLDER_FLAG)) ?
+					wlEntry.entryType = (entryFlags.HasFlag(EntryFlags.IsAlias) ||
+								   entryFlags.HasFlag(EntryFlags.IsShortcut) ||
+								   entryFlags.HasFlag(EntryFlags.IsFolder)) ?
 								   "FOLDER" :
 								   "DOCUMENT";
 					var shortcutId = folderListing.GetDatum(i, SystemColumn.SHORTCUT_ID);
