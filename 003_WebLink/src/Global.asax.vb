@@ -262,7 +262,38 @@ Public Class [Global]
         Catch ex As Exception
             Logger.WriteLogEntry(ex, WLLogLevel.Normal)
         End Try
+
+        ' The document, folder row and download URLs the pages emit name no file. A page's URL is sent on to the page
+        ' (served at another path, a page would post back and resolve its relative links there); a download is served
+        ' in place by its handler, so the browser keeps the file name. The values of the path go before the query.
+        For Each virtualUrl As KeyValuePair(Of String, String) In VIRTUAL_PAGES.Concat(VIRTUAL_DOWNLOADS)
+            Dim found As Match = Regex.Match(Request.AppRelativeCurrentExecutionFilePath, virtualUrl.Key, RegexOptions.IgnoreCase)
+            If found.Success Then
+                Dim target As String = found.Result(virtualUrl.Value) & If(Request.Url.Query.Length > 1, "&" & Request.Url.Query.Substring(1), "")
+                If VIRTUAL_PAGES.ContainsKey(virtualUrl.Key) Then
+                    Response.Redirect(target)
+                Else
+                    context.RewritePath(target, False)
+                End If
+                Exit For
+            End If
+        Next
     End Sub
+
+    ''' <summary>
+    ''' The URL forms of document pages and folder rows (app-relative patterns) and the page that shows each.
+    ''' </summary>
+    Private Shared ReadOnly VIRTUAL_PAGES As New Dictionary(Of String, String) From {
+        {"^~/doc/(\d+)/Page(\d+)\.aspx$", "~/DocView.aspx?id=$1&page=$2"},
+        {"^~/fol/(\d+)/Row(\d+)\.aspx$", "~/Browse.aspx?id=$1&row=$2"}}
+
+    ''' <summary>
+    ''' The URL forms of electronic files, annotation attachments and generated PDFs and the handler that serves each.
+    ''' </summary>
+    Private Shared ReadOnly VIRTUAL_DOWNLOADS As New Dictionary(Of String, String) From {
+        {"^~/doc/(\d+)/Electronic\.aspx$", "~/ElectronicFile.aspx?docid=$1"},
+        {"^~/doc/(\d+)/Attachment(\d+)-(\d+)\.aspx$", "~/AnnotationAttachmentFile.aspx?docid=$1&page=$2&annIndex=$3"},
+        {"^~/PDF/([^/]+)/[^/]+\.pdf$", "~/DownloadPDF.aspx?f=$1"}}
 
     Public Sub Application_AuthenticateRequest(sender As Object, e As EventArgs)
         Dim wfAuthModule As WSFederationAuthenticationModule = System.IdentityModel.Services.FederatedAuthentication.WSFederationAuthenticationModule

@@ -1393,7 +1393,7 @@ namespace WebLinkControls
                     {
                         try
                         {
-                            Logger.WriteLogEntry(string.Format("Calling destroy for sessionid {0} : session guid: {1}", PersistentBase.SafeSessionId(sessionId), persistedConn.Session.Guid), WLLogLevel.SpecialTracing);
+                            Logger.WriteLogEntry(string.Format("Calling destroy for sessionid {0} : session guid: {1}", PersistentBase.SafeSessionId(sessionId), persistedConn.Session?.Guid), WLLogLevel.SpecialTracing);
                             persistedConn.Destroy();
 
                             // The cell is cleared and persisted after Destroy so a later lookup
