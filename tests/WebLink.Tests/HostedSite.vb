@@ -48,6 +48,9 @@ Public NotInheritable Class HostedSite
         Dim checkout As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
         Dim site As String = Path.Combine(Root, "WebLink")
         CopyFolder(Path.Combine(checkout, "003_WebLink", "src"), site)
+        For Each testPage As String In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TestPages"))
+            File.Copy(testPage, Path.Combine(site, Path.GetFileName(testPage)))
+        Next
         Dim hostAssembly As String = GetType(SiteHost).Assembly.Location
         File.Copy(hostAssembly, Path.Combine(site, "bin", Path.GetFileName(hostAssembly)), True)
 
@@ -237,6 +240,18 @@ Public Class Visitor
     Public Sub New(userAgent As String)
         m_userAgent = userAgent
     End Sub
+
+    ''' <summary>
+    ''' A browser signed in to the sample repository behind the licence check (TestPages/SignInBehindLicence.aspx).
+    ''' </summary>
+    Public Shared Function SignedIn(user As String, password As String) As Visitor
+        Dim visitor As New Visitor(Browser)
+        Dim answer As SiteResponse = visitor.Visit("SignInBehindLicence.aspx?user=" & user & "&password=" & password)
+        If Not answer.Body.Contains("signed in") Then
+            Throw New InvalidOperationException("sign-in behind the licence check failed: " & answer.Body)
+        End If
+        Return visitor
+    End Function
 
     ''' <summary>
     ''' Requests an app-relative URL and follows the redirects within the site; the last response.
