@@ -20,6 +20,9 @@ mkdir -p "$RUN_DIR/install" "$RUN_DIR/logs"
 key="$MONO_REGISTRY_PATH/LocalMachine/software/obnevio/obnevio weblink"
 mkdir -p "$key"
 printf '<values>\n<value name="InstallPath" type="string">%s/install/</value>\n</values>\n' "$RUN_DIR" > "$key/values.xml"
+# One repository server for both sites: a copy of the sample repository (stubs/Obnevio.RepositoryAccess) they share.
+[ -d "$RUN_DIR/RepositoryData" ] || cp -r stubs/Obnevio.RepositoryAccess/RepositoryData "$RUN_DIR/"
+export ObnevioRepositoryData="$RUN_DIR/RepositoryData"
 # The IIS stand-in (stubs/Microsoft.Web.Administration) describes the sites served here from this file.
 export IIS_SITES_CONFIG="$RUN_DIR/applicationHost.config"
 printf '<configuration><system.applicationHost><sites>\n<site name="Default Web Site" id="1"><application path="/WebLink" /><application path="/Designer" />\n<bindings><binding protocol="http" bindingInformation="127.0.0.1:%s:" /></bindings></site>\n</sites></system.applicationHost></configuration>\n' "$PORT" > "$IIS_SITES_CONFIG"
@@ -42,6 +45,8 @@ http {
     listen 127.0.0.1:$PORT;
     location = / { return 302 /WebLink/; }
     location = /Designer/ { return 302 /Designer/Index.aspx; }
+    # The sites' custom files (designer themes, search forms, previews) are those of the install folder.
+    location ~ ^/(WebLink|Designer)/CustomFiles/(.*)\$ { alias $RUN_DIR/install/CustomFiles/\$2; }
     location / {
       include /etc/nginx/fastcgi_params;
       fastcgi_param PATH_INFO "";

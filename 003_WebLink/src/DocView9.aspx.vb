@@ -35,6 +35,9 @@ Partial Public Class DocView9
 
         Try
             CheckConnection()
+        Catch ex As Threading.ThreadAbortException
+            ' The transfer to the sign-in page ends the request; Mono does not raise the abort again itself.
+            Throw
         Catch ex As Exception
             '
             'Connection validation failed. Fall back on the attribute-based mechanism,
@@ -77,7 +80,7 @@ Partial Public Class DocView9
             End If
 
         Catch ex As Threading.ThreadAbortException
-            Return
+            Throw
         Catch ex As Exception
             'Server.Transfer <> Response.Redirect, so must catch exceptions locally
             WLConnection.LogError(WLLogLevel.WARNING, 0, ex)

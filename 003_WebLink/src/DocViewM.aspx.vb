@@ -31,6 +31,9 @@ Public Class DocViewM
         Try
             'call the base
             CheckConnection()
+        Catch ex As Threading.ThreadAbortException
+            ' The transfer to the sign-in page ends the request; Mono does not raise the abort again itself.
+            Throw
         Catch conex As Exception
             ' If the connection check fails, none of the setup below runs.
             Return

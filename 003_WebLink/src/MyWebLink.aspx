@@ -59,7 +59,7 @@
                 <div id="SearchOptions" runat="server" class="OptionsSection SectionS" style="display: none">
                     <h2 id="SearchOptionsLabel" runat="server"></h2>
                     <wl:ColumnSelect8 ID="SearchColumnSelect" runat="server" CookieName="SearchColumns" />
-                    <wl:QuickSearchOptions ID="QuickSearchSelect" runat="server" />
+                    <wl:QuickSearchOptions ID="QuickSearchSelect" runat="server" AllowQuickSearchChanges="true" AllowFuzzyChanges="true" />
                 </div>
                 <div id="DocViewOptions" runat="server" class="OptionsSection SectionD" style="display: none">
                     <h2 id="DocViewOptionsLabel" runat="server"></h2>

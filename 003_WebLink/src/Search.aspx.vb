@@ -235,6 +235,8 @@ Public Class Search
 
                 ' If there's a search in the cache, prepopulate the results browser
                 MySearchResultsBrowser.Search = LastSearch.Search
+                MySearchResultsBrowser.Visible = True
+                NoSearchRunDiv.Visible = False
                 Dim StartIndex As Integer = LastSearch.StartIndex
 
                 If Not IsNothing(Session(ColumnsKey)) Then
@@ -427,7 +429,7 @@ Public Class Search
 
         Dim ExistingSearch As OpenSearch = m_Conn.OpenSearchCache.GetMostRecentSearch
 
-        If Not IsNothing(ExistingSearch) Then
+        If Not IsNothing(ExistingSearch) AndAlso Not IsNothing(Search) Then
             ' In case the search in the cache is different from the current one, remove all subvolumes from the browser.
             If ExistingSearch.Search.SearchUuid <> Search.SearchUuid Then
                 Try

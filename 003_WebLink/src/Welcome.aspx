@@ -20,7 +20,7 @@
         </div>
         <div id="WelcomePageMainContent" runat="server" class="WelcomePageMainContent">
             <img id="WelcomeBanner" runat="server" class="WelcomeBanner" alt="" />
-            <h1 class="WelcomeTitle"><%= HttpUtility.HtmlEncode(WelcomeTitleStr) %></h1>
+            <h1 class="WelcomeTitle"><%= WelcomeTitleStr %></h1>
             <div class="WelcomeText"><%= WelcomeTextStr %></div>
             <div id="SearchFormDiv" runat="server" class="WelcomeSearch">
                 <wl:SearchForm8 ID="Search" runat="server" />

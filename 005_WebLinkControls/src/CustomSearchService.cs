@@ -869,3 +869,9 @@ namespace WebLinkControls
 
 
 }
+
+namespace System.IdentityModel
+{
+    // The bad request GetSearchQuery throws: Mono's System.IdentityModel lacks the type, which kept the method from loading.
+    internal class BadRequestException : Exception { public BadRequestException(string message) : base(message) { } }
+}

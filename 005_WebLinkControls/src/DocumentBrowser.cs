@@ -393,6 +393,8 @@ namespace WebLinkControls
 			set 
 			{
                 ViewState["DefaultSortColumn"] = value;
+				// A sorter made before this (CreateChildControls) takes the new default too.
+				if (m_EntrySorter != null) m_EntrySorter.DefaultSortColumn = value;
 			}
 		}
 
@@ -410,6 +412,7 @@ namespace WebLinkControls
 			set 
 			{
 				ViewState["DefaultSortField"] = value;
+				if (m_EntrySorter != null) m_EntrySorter.DefaultSortField = value;
 			}
 		}
 
@@ -427,6 +430,7 @@ namespace WebLinkControls
 			set 
 			{
 				ViewState["DefaultSortDirection"] = (Obnevio.RepositoryAccess.SortDirection)value;
+				if (m_EntrySorter != null) m_EntrySorter.DefaultSortDirection = value;
 			}
 		}
 		#endregion

@@ -656,7 +656,7 @@ namespace WebLinkControls
                     if (eml != null)
                     {
                         OutlookImport.TextMailPart bodyPart = FindTextBody(eml);
-                        body = bodyPart.Body;
+                        body = bodyPart?.Body;
                     }
 
                     // The message counts as corrupt only when the sender, body and received time

@@ -266,6 +266,9 @@ namespace WebLinkControls
                     request.Cookies.Remove(cookieName);
                     HttpCookie newCookie = new HttpCookie(cookieName);
                     newCookie.HttpOnly = true;
+                    // at the path the cookie was set at (SetCookie, ColumnSelect8), as a browser drops only that one
+                    if (request.Url.Host == "localhost" || cookieName.EndsWith("Columns"))
+                        newCookie.Path = request.ApplicationPath;
                     newCookie.Expires = DateTime.Now.AddDays(-1); // expire immediately
                     response.Cookies.Add(newCookie); // remove and add the cookie so that the browser knows to remove
                 }

@@ -30,11 +30,11 @@ namespace WebLinkControls
         protected override void CreateChildControls()
         { 
             base.CreateChildControls();
-            NonElectronicButton = new RadioButton();
+            NonElectronicButton = new RadioButton() { ID = "NonElectronicButton" };
             NonElectronicButton.GroupName = "EDocRadio";
             NonElectronicButton.ID = "NonElectronicButton";
 
-            ElectronicButton = new RadioButton();
+            ElectronicButton = new RadioButton() { ID = "ElectronicButton" };
             ElectronicButton.GroupName = "EDocRadio";
             ElectronicButton.ID = "ElectronicButton";
 

@@ -28,15 +28,15 @@ namespace WebLinkControls
             FindSelectText = new LiteralControl();
             HasTextPagesText = new LiteralControl();
             
-            NoPagesButton = new RadioButton();
+            NoPagesButton = new RadioButton() { ID = "NoPagesButton" };
             NoPagesButton.GroupName = "HasPages";
             NoPagesButton.ID = "NoPages";
 
-            HasPagesButton = new RadioButton();
+            HasPagesButton = new RadioButton() { ID = "HasPagesButton" };
             HasPagesButton.GroupName = "HasPages";
             HasPagesButton.ID = "Pages";
 
-            HasTextPagesButton = new RadioButton();
+            HasTextPagesButton = new RadioButton() { ID = "HasTextPagesButton" };
             HasTextPagesButton.GroupName = "HasPages";
             HasTextPagesButton.ID = "HasTextPages";
 

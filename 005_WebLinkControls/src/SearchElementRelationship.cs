@@ -52,9 +52,9 @@ namespace WebLinkControls
 			CheckboxesDiv.Attributes["onkeydown"] = Wcag.GetColumnListKeydownHandler();
 
 			MultipleText = new LiteralControl();
-			AndButton = new RadioButton();
+			AndButton = new RadioButton() { ID = "AndButton" };
 			AndButton.GroupName = "RelationshipBoolean";
-			OrButton = new RadioButton();
+			OrButton = new RadioButton() { ID = "OrButton" };
 			OrButton.GroupName = "RelationshipBoolean";
 
 			CriteriaDiv.Controls.Add(RelationshipSelectText);

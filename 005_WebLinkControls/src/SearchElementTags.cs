@@ -52,9 +52,9 @@ namespace WebLinkControls
 			CheckboxesDiv.Attributes["onkeydown"] = Wcag.GetColumnListKeydownHandler();
 
 			MultipleText = new LiteralControl();
-			AndButton = new RadioButton();
+			AndButton = new RadioButton() { ID = "AndButton" };
 			AndButton.GroupName = "TagBoolean";
-			OrButton = new RadioButton();
+			OrButton = new RadioButton() { ID = "OrButton" };
 			OrButton.GroupName = "TagBoolean";
 
 			CriteriaDiv.Controls.Add(TagSelectText);

@@ -61,21 +61,21 @@ namespace WebLinkControls
 			SearchPhraseDiv.Controls.Add(SearchPhrase1Box);
 
 			HtmlGenericControl BooleanRadioDiv = new HtmlGenericControl( "div" );
-			PhraseRadio = new RadioButton();
+			PhraseRadio = new RadioButton() { ID = "PhraseRadio" };
 			// All five radios share one group, so exactly one boolean mode is checked at a time;
 			// Reset starts on PhraseRadio.
 			PhraseRadio.GroupName = "BooleanType";
 			PhraseRadio.AutoPostBack = true;
-			AndRadio = new RadioButton();
+			AndRadio = new RadioButton() { ID = "AndRadio" };
 			AndRadio.GroupName = "BooleanType";
 			AndRadio.AutoPostBack = true;
-			OrRadio = new RadioButton();
+			OrRadio = new RadioButton() { ID = "OrRadio" };
 			OrRadio.GroupName = "BooleanType";
 			OrRadio.AutoPostBack = true;
-			NotRadio = new RadioButton();
+			NotRadio = new RadioButton() { ID = "NotRadio" };
 			NotRadio.GroupName = "BooleanType";
 			NotRadio.AutoPostBack = true;
-			WithinRadio = new RadioButton();
+			WithinRadio = new RadioButton() { ID = "WithinRadio" };
 			WithinRadio.GroupName = "BooleanType";
 			WithinRadio.AutoPostBack = true;
 			PhraseRadio.CheckedChanged += new EventHandler( this.BooleanRadio_CheckedChanged );

@@ -19,6 +19,9 @@ namespace WebLinkControls
 
         public string ProcessPhrase(string phrase, WLConnection conn, Page page, bool allowPartialMatches)
         {
+            // No words, no criteria: the search form then asks for some.
+            if (string.IsNullOrWhiteSpace(phrase))
+                return "";
             Dictionary<string, string> qsOptions = QuickSearchOptions.GetQuickSearchOptions(conn, page);
             string options = "";
             if (IsOn(qsOptions, QuickSearchOptions.TEXT_STRING_KEY))

@@ -19,7 +19,7 @@ namespace WebLinkControls
         private Obnevio.RepositoryAccess.PageInfo m_SourcePage;
 
         /// <summary>
-        /// Fills row ListingIndex with the text of the note at that position among the page's note
+        /// Fills row ListingIndex (1-based) with the text of the note at that position among the page's note
         /// annotations; other annotation kinds are skipped, matching GetChildCountFromListing.
         /// </summary>
         internal override void SetInitialRowValues(PageableRow ChildRow, object Listing, int ListingIndex)
@@ -32,7 +32,7 @@ namespace WebLinkControls
             {
                 if (annotation is NoteAnnotation)
                 {
-                    if (noteIndex == ListingIndex)
+                    if (noteIndex + 1 == ListingIndex)
                     {
                         item.Text = ((NoteAnnotation)annotation).Text;
                         return;

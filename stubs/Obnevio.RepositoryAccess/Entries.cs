@@ -124,11 +124,12 @@ namespace Obnevio.RepositoryAccess
             return GetEntryLinks(true);
         }
 
-        /// <summary>The links that have this entry as source or target.</summary>
-        public EntryLinkCollection GetEntryLinks(bool includeTargets)
+        /// <summary>The links that have this entry as source or target (the callers read both sides either way;
+        /// this store keeps no cache, so there is nothing to reload).</summary>
+        public EntryLinkCollection GetEntryLinks(bool reload)
         {
             return new EntryLinkCollection(Store.Links
-                .Where(l => l.SourceId == Id || (includeTargets && l.TargetId == Id))
+                .Where(l => l.SourceId == Id || l.TargetId == Id)
                 .Select(l => new EntryLinkInfo(l, Store)));
         }
 
@@ -301,7 +302,7 @@ namespace Obnevio.RepositoryAccess
             if (range != null)
             {
                 long start = Math.Min(Math.Max(0, range.Start), data.Length);
-                long length = Math.Min(range.Length, data.Length - start);
+                long length = Math.Min(range.End - start + 1, data.Length - start);
                 data = data.Skip((int)start).Take((int)length).ToArray();
             }
             return new ObnevioReadStream(data);

@@ -3,26 +3,30 @@ using System;
 
 namespace Obnevio.RepositoryAccess
 {
-    /// <summary>Columns of an entry listing. Names that mean the same datum are mapped onto one in ColumnMap.</summary>
+    /// <summary>
+    /// Columns of an entry listing. Names the callers take for one column share its number (the browser rows skip the
+    /// leading Id column as number 38; ColumnDefs.getKey knows one name of each); other names that mean the same datum
+    /// are mapped onto one in ColumnMap.
+    /// </summary>
     public enum SystemColumn
     {
-        Id = 1,
+        Id = 38,
         ID = 2,
         EntryId = 3,
         Entryid = 4,
-        Identifier = 5,
+        Identifier = Id,
         Uid = 6,
         EntryDocumentId = 7,
         Name = 8,
         NAME = 9,
         CdEntryName = 10,
-        EntryName = 11,
+        EntryName = Name,
         DisplayName = 12,
         SC_NAME = 13,
         ShortcutName = 14,
         EntryType = 15,
         Type = 16,
-        SC_TYPE = 17,
+        SC_TYPE = EntryType,
         ElementType = 18,
         ElementTypeAsString = 19,
         EntryFlags = 20,
@@ -35,15 +39,15 @@ namespace Obnevio.RepositoryAccess
         ParentId = 27,
         ParentEntryId = 28,
         CreationTime = 29,
-        CreateDate = 30,
+        CreateDate = CreationTime,
         CreatedOn = 31,
-        CreationDate = 32,
+        CreationDate = CreationTime,
         EntryCreationDate = 33,
         EntryCreationTime = 34,
         FilingDate = 35,
         LastModifiedTime = 36,
-        LastModified = 37,
-        ModificationTime = 38,
+        LastModified = ModificationTime,
+        ModificationTime = 1,
         Modified = 39,
         EntryModificationDate = 40,
         SC_MODIFIED = 41,
@@ -65,7 +69,7 @@ namespace Obnevio.RepositoryAccess
         EntryTemplateIconId = 57,
         PageCount = 58,
         HighestPage = 59,
-        Extension = 60,
+        Extension = FileExtension,
         CdFileExtension = 61,
         FileExtension = 62,
         EdocName = 63,
@@ -89,7 +93,7 @@ namespace Obnevio.RepositoryAccess
         VolumeId = 81,
         TagNames = 82,
         TagCaption = 83,
-        LinkTo = 84,
+        LinkTo = ShortcutTargetPath,
         Linkentryid = 85,
         SHORTCUT_ID = 86,
         SC_LINK_TARGET = 87,
@@ -194,19 +198,16 @@ namespace Obnevio.RepositoryAccess
                 case SystemColumn.ID:
                 case SystemColumn.EntryId:
                 case SystemColumn.Entryid:
-                case SystemColumn.Identifier:
                 case SystemColumn.Uid:
                 case SystemColumn.EntryDocumentId:
                     return SystemColumn.Id;
                 case SystemColumn.NAME:
                 case SystemColumn.CdEntryName:
-                case SystemColumn.EntryName:
                 case SystemColumn.DisplayName:
                 case SystemColumn.SC_NAME:
                 case SystemColumn.ShortcutName:
                     return SystemColumn.Name;
                 case SystemColumn.Type:
-                case SystemColumn.SC_TYPE:
                 case SystemColumn.ElementType:
                     return SystemColumn.EntryType;
                 case SystemColumn.ENTRYFLAGS:
@@ -217,14 +218,11 @@ namespace Obnevio.RepositoryAccess
                     return SystemColumn.Path;
                 case SystemColumn.ParentEntryId:
                     return SystemColumn.ParentId;
-                case SystemColumn.CreateDate:
                 case SystemColumn.CreatedOn:
-                case SystemColumn.CreationDate:
                 case SystemColumn.EntryCreationDate:
                 case SystemColumn.EntryCreationTime:
                 case SystemColumn.FilingDate:
                     return SystemColumn.CreationTime;
-                case SystemColumn.LastModified:
                 case SystemColumn.ModificationTime:
                 case SystemColumn.Modified:
                 case SystemColumn.EntryModificationDate:
@@ -248,7 +246,6 @@ namespace Obnevio.RepositoryAccess
                 case SystemColumn.HighestPage:
                     return SystemColumn.PageCount;
                 case SystemColumn.CdFileExtension:
-                case SystemColumn.FileExtension:
                 case SystemColumn.EdocName:
                 case SystemColumn.ElectronicDocumentType:
                     return SystemColumn.Extension;
@@ -386,7 +383,7 @@ namespace Obnevio.RepositoryAccess
 
     public enum TrusteeType { User = 0, eObnevioUser = User, Group = 1, eObnevioGroup = Group, eWindowsUser = 2, eLdapUser = 3, eLfdsUser = 4 }
 
-    public enum SearchLocationIndex { EntireRepository = 0, CurrentFolder = 1 }
+    public enum SearchLocationIndex { CurrentFolder = 0, EntireRepository = 1 }
 
     public enum WatermarkPosition { TopLeft = 0, TopCenter, TopRight, MiddleLeft, Center, MiddleRight, BottomLeft, BottomCenter, BottomRight }
 

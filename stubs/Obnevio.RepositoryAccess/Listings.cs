@@ -31,16 +31,31 @@ namespace Obnevio.RepositoryAccess
             Columns.Add(fieldName);
         }
 
+        /// <summary>
+        /// The sort columns set, in order: the first orders the listing, each further one breaks its ties. Setting a
+        /// column again changes its direction.
+        /// </summary>
+        internal readonly List<KeyValuePair<object, SortDirection>> Sorts = new List<KeyValuePair<object, SortDirection>>();
+
         public void SetSortColumn(SystemColumn column, SortDirection direction)
         {
-            SortColumn = column;
-            SortDirection = direction;
+            AddSort(column, direction);
         }
 
         public void SetSortColumn(string fieldName, SortDirection direction)
         {
-            SortColumn = fieldName;
-            SortDirection = direction;
+            AddSort(fieldName, direction);
+        }
+
+        private void AddSort(object column, SortDirection direction)
+        {
+            int index = Sorts.FindIndex(sort => Equals(sort.Key, column));
+            if (index >= 0)
+                Sorts[index] = new KeyValuePair<object, SortDirection>(column, direction);
+            else
+                Sorts.Add(new KeyValuePair<object, SortDirection>(column, direction));
+            SortColumn = Sorts[0].Key;
+            SortDirection = Sorts[0].Value;
         }
 
         public bool OmitOldVersions { get; set; }
@@ -127,6 +142,8 @@ namespace Obnevio.RepositoryAccess
             else
                 ordered = rows.OrderBy(e => 0);
             ordered = Settings.SortDirection == SortDirection.Descending ? ordered.ThenByDescending(key, comparer) : ordered.ThenBy(key, comparer);
+            foreach (KeyValuePair<object, SortDirection> tie in Settings.Sorts.Skip(1))
+                ordered = tie.Value == SortDirection.Descending ? ordered.ThenByDescending(e => Datum(e, tie.Key), comparer) : ordered.ThenBy(e => Datum(e, tie.Key), comparer);
             return ordered.ThenBy(e => e.Name, StringComparer.OrdinalIgnoreCase).ThenBy(e => e.Id);
         }
 
@@ -274,7 +291,7 @@ namespace Obnevio.RepositoryAccess
                 case SystemColumn.TemplateName: return content.TemplateName ?? "";
                 case SystemColumn.TemplateId:
                     TemplateRecord t = Store.TemplateByName(content.TemplateName);
-                    return t == null ? 0 : t.Id;
+                    return t == null ? null : (object)t.Id;
                 case SystemColumn.TemplateColor:
                     TemplateRecord tc = Store.TemplateByName(content.TemplateName);
                     return tc == null || string.IsNullOrEmpty(tc.Color) ? null : (object)LfColor.Parse(tc.Color);
@@ -293,7 +310,6 @@ namespace Obnevio.RepositoryAccess
                     return string.Join(", ", e.Tags.Select(t2 => Store.Tags.FirstOrDefault(x => x.Id == t2.Key)).Where(x => x != null).Select(x => x.Name));
                 case SystemColumn.LinkTo: return target != null ? (object)target.Id : null;
                 case SystemColumn.LinkType: return (int)content.Type;
-                case SystemColumn.ShortcutTargetPath: return target != null ? Store.PathOf(target) : "";
                 case SystemColumn.CheckOutStatus: return 0;
                 case SystemColumn.CheckedOutByUserName: return "";
                 case SystemColumn.EntryRights: return (int)(Store.CanRead(Session.User, e) ? EntryRights.All : EntryRights.None);

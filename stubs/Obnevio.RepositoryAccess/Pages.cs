@@ -16,17 +16,17 @@ namespace Obnevio.RepositoryAccess
         public ObnevioReadStream(byte[] data) : base(data, false) { }
     }
 
-    /// <summary>A byte range: Start and Length.</summary>
+    /// <summary>A byte range: Start to End (inclusive, as the callers give it).</summary>
     public class StreamRange
     {
-        public StreamRange(long start, long length)
+        public StreamRange(long start, long end)
         {
             Start = start;
-            Length = length;
+            End = end;
         }
 
         public long Start { get; private set; }
-        public long Length { get; private set; }
+        public long End { get; private set; }
     }
 
     /// <summary>Pages Start to End (1-based, inclusive).</summary>

@@ -126,6 +126,7 @@ namespace Obnevio.RepositoryAccess
                     s.Columns.AddRange(settings.Columns);
                     s.SortColumn = settings.SortColumn;
                     s.SortDirection = settings.SortDirection;
+                    s.Sorts.AddRange(settings.Sorts);
                     s.OmitOldVersions = settings.OmitOldVersions;
                 }
             }
@@ -219,7 +220,7 @@ namespace Obnevio.RepositoryAccess
 
     /// <summary>
     /// Parses and evaluates a search command. The syntax:
-    ///   query   := or ; or := and ("|" and)* ; and := unary (("&amp;" | "-" | "^N" | juxtaposition) unary)*
+    ///   query   := ["%YMD" date order] or ; or := and ("|" and)* ; and := unary (("&amp;" | "-" | "^N" | juxtaposition) unary)*
     ///   unary   := "(" query ")" | "{" constraint "}" | "*" | text
     ///   text    := a word or "a phrase" (wildcards * and ?, \ escapes; "" is a quote): the page text of documents
     ///   constraint := "LF:" cond ("," cond)* | "[Template]" [":" cond ("," cond)*] | "LFRM:" ...
@@ -227,7 +228,8 @@ namespace Obnevio.RepositoryAccess
     /// LF: names: Name, Type (D/B documents, F folders, S shortcuts), Lookin, Subfolders, Id, Ext, Tags,
     /// TemplateID, TemplateName, Created, Modified, Creator, Owner, Sticky, Callout, Textbox, AnnComment,
     /// TagComment, VerComment, VolName, VolID, AssociatedPages, OCR, Relation, RelationSrc, CheckoutUser,
-    /// AnnStampName, Basic (with option letters N name, F fields, D/T text, A annotations).
+    /// AnnStampName, Basic (with option letters N name, F fields, D text, A annotations; L and T: partial words,
+    /// matched with any leading (L) or trailing (T) letters).
     /// Field conditions: [Field] or [Field](r) / [] (any field). LFRM: records; none are records here.
     /// </summary>
     internal class SearchQuery
@@ -324,6 +326,7 @@ namespace Obnevio.RepositoryAccess
         private readonly Search m_search;
         private readonly RepositoryStore m_store;
         private int m_pos;
+        private string m_dateOrder;
         private bool m_recordHits = true;
         private Dictionary<int, List<Hit>> m_hits = new Dictionary<int, List<Hit>>();
 
@@ -340,7 +343,10 @@ namespace Obnevio.RepositoryAccess
             Node root;
             try
             {
-                m_pos = 0;
+                // A leading %YMD-style header gives the order of the dates in the command.
+                Match header = Regex.Match(m_text, @"^\s*%([YMD]{3})", RegexOptions.IgnoreCase);
+                m_dateOrder = header.Success ? header.Groups[1].Value : null;
+                m_pos = header.Length;
                 root = ParseOr();
                 SkipSpace();
                 if (m_pos < m_text.Length)
@@ -808,15 +814,15 @@ namespace Obnevio.RepositoryAccess
             }
         }
 
-        /// <summary>Basic search: the words in the name (N), field values (F), page text (D, T) or annotations (A).</summary>
+        /// <summary>Basic search: the words in the name (N), field values (F), page text (D) or annotations (A).</summary>
         private bool MatchBasic(EntryRecord e, EntryRecord content, Cond c, string options)
         {
-            bool name = options.Contains("N"), fields = options.Contains("F"), text = options.Contains("D") || options.Contains("T"), ann = options.Contains("A");
+            bool name = options.Contains("N"), fields = options.Contains("F"), text = options.Contains("D"), ann = options.Contains("A");
             if (!name && !fields && !text && !ann)
                 name = fields = text = ann = true;
-            List<string> words = SplitWords(c.Value);
+            List<string> words = SplitWords(c.Value).Select(w => (options.Contains("L") ? "*" : "") + w + (options.Contains("T") ? "*" : "")).ToList();
             bool negate = c.Op == "<>";
-            var wordCond = new Cond { Op = "~=", Value = c.Value };
+            var wordCond = new Cond { Op = "~=", Value = string.Join(" ", words) };
             bool found = false;
             if (name)
                 found |= CompareText(e.Name, wordCond);
@@ -972,12 +978,12 @@ namespace Obnevio.RepositoryAccess
             return d;
         }
 
-        /// <summary>A date in the search's DateFormat order (such as MDY), ISO, or the session's culture.</summary>
+        /// <summary>A date in the command's %-header or the search's DateFormat order (such as MDY), ISO, or the session's culture.</summary>
         private bool TryParseDate(string text, out DateTime result, out bool hasTime)
         {
             string s = text.Trim();
             hasTime = Regex.IsMatch(s, @"\d:\d");
-            string order = (m_search.DateFormat ?? "").ToUpperInvariant().Replace("%", "");
+            string order = (m_dateOrder ?? m_search.DateFormat ?? "").ToUpperInvariant().Replace("%", "");
             Match m = Regex.Match(s, @"^(\d{1,4})[-/.](\d{1,2})[-/.](\d{1,4})(.*)$");
             if (m.Success && order.Length == 3 && !Regex.IsMatch(m.Groups[1].Value, @"^\d{4}$"))
             {

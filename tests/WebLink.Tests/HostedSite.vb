@@ -34,6 +34,8 @@ Public NotInheritable Class HostedSite
     ''' Unloads the site after the tests that used it, as a host does when it stops: the session monitor thread that
     ''' Application_Start started would otherwise keep the test run from ending.
     ''' </summary>
+    Public Const Collection As String = "Hosted WebLink site"
+
     Public Class Shutdown
         Implements IDisposable
 
@@ -113,12 +115,19 @@ Public Class SiteHost
         HttpRuntime.UnloadAppDomain()
     End Sub
 
-    Public Function Process(page As String, query As String, body As String, cookies As String, userAgent As String) As SiteResponse
+    ''' <summary>
+    ''' Reads the configuration file of the install folder afresh, as the site's 5-minute refresh does.
+    ''' </summary>
+    Public Sub RefreshConfiguration()
+        Type.GetType("WLConfigUtility.WLConfigHelper, WLConfigUtility", True).GetMethod("GetConfiguration").Invoke(Nothing, New Object() {""}).Refresh()
+    End Sub
+
+    Public Function Process(page As String, query As String, body As String, cookies As String, userAgent As String, Optional extraHeaders As String() = Nothing, Optional remoteAddress As String = Nothing) As SiteResponse
         Using output As New StringWriter()
-            Dim request As New SiteRequest(page, query, output, body, cookies, userAgent)
+            Dim request As New SiteRequest(page, query, output, body, cookies, userAgent) With {.ExtraHeaders = extraHeaders, .RemoteAddress = remoteAddress}
             HttpRuntime.ProcessRequest(request)
             request.Done.WaitOne(TimeSpan.FromMinutes(1))
-            Return New SiteResponse With {.Status = request.Status, .Headers = request.Headers.ToArray(), .Body = output.ToString()}
+            Return New SiteResponse With {.Status = request.Status, .Headers = request.Headers.ToArray(), .Body = output.ToString(), .Bytes = request.Bytes.ToArray()}
         End Using
     End Function
 End Class
@@ -132,14 +141,26 @@ Friend Class SiteRequest
     Public ReadOnly Done As New ManualResetEvent(False)
     Public Status As Integer = 200
     Public ReadOnly Headers As New List(Of String)
+    ''' <summary>The body as sent (the text writer keeps only what decodes as text).</summary>
+    Public ReadOnly Bytes As New MemoryStream()
     Private ReadOnly m_page As String
+    Private ReadOnly m_pathInfo As String = ""
     Private ReadOnly m_body As Byte()
     Private ReadOnly m_cookies As String
     Private ReadOnly m_userAgent As String
+    ''' <summary>Further request headers ("Name: value") and the client's address (default: this machine).</summary>
+    Public ExtraHeaders As String()
+    Public RemoteAddress As String
 
     Public Sub New(page As String, query As String, output As TextWriter, body As String, cookies As String, userAgent As String)
         MyBase.New(page, query, output)
         m_page = page
+        ' A JSON service method follows the handler's file name as path info (X.ashx/Method).
+        Dim handlerEnd As Integer = page.IndexOf(".ashx/", StringComparison.OrdinalIgnoreCase)
+        If handlerEnd >= 0 Then
+            m_page = page.Substring(0, handlerEnd + 5)
+            m_pathInfo = page.Substring(handlerEnd + 5)
+        End If
         m_body = If(body Is Nothing, Nothing, Encoding.UTF8.GetBytes(body))
         m_cookies = cookies
         m_userAgent = userAgent
@@ -147,15 +168,15 @@ Friend Class SiteRequest
 
     ' The whole page path names the file (SimpleWorkerRequest takes what follows its first segment for path info).
     Public Overrides Function GetUriPath() As String
-        Return GetAppPath() & "/" & m_page
+        Return GetAppPath() & "/" & m_page & m_pathInfo
     End Function
 
     Public Overrides Function GetFilePath() As String
-        Return GetUriPath()
+        Return GetAppPath() & "/" & m_page
     End Function
 
     Public Overrides Function GetPathInfo() As String
-        Return ""
+        Return m_pathInfo
     End Function
 
     Public Overrides Function GetFilePathTranslated() As String
@@ -177,7 +198,13 @@ Friend Class SiteRequest
             Case HeaderContentLength
                 If m_body IsNot Nothing Then Return m_body.Length.ToString()
         End Select
-        Return MyBase.GetKnownRequestHeader(index)
+        Dim name As String = GetKnownRequestHeaderName(index) & ": "
+        Dim extra As String = If(ExtraHeaders, New String() {}).FirstOrDefault(Function(h) h.StartsWith(name, StringComparison.OrdinalIgnoreCase))
+        Return If(extra IsNot Nothing, extra.Substring(name.Length), MyBase.GetKnownRequestHeader(index))
+    End Function
+
+    Public Overrides Function GetRemoteAddress() As String
+        Return If(RemoteAddress, MyBase.GetRemoteAddress())
     End Function
 
     Public Overrides Function GetPreloadedEntityBody() As Byte()
@@ -200,6 +227,11 @@ Friend Class SiteRequest
         Headers.Add(name & ": " & value)
     End Sub
 
+    Public Overrides Sub SendResponseFromMemory(data As Byte(), length As Integer)
+        Bytes.Write(data, 0, length)
+        MyBase.SendResponseFromMemory(data, length)
+    End Sub
+
     Public Overrides Sub EndOfRequest()
         MyBase.EndOfRequest()
         Done.Set()
@@ -211,6 +243,7 @@ Public Class SiteResponse
     Public Status As Integer
     Public Headers As String()
     Public Body As String
+    Public Bytes As Byte()
 
     Public Function Header(name As String) As String
         Return Headers.Where(Function(h) h.StartsWith(name & ": ", StringComparison.OrdinalIgnoreCase)).Select(Function(h) h.Substring(name.Length + 2)).FirstOrDefault()
@@ -236,6 +269,9 @@ Public Class Visitor
     Private ReadOnly m_cookies As New Dictionary(Of String, String)
     ''' <summary>The app-relative URL of the last response.</summary>
     Public Url As String
+    ''' <summary>Further headers sent with each request ("Name: value"), and the visitor's address when not this machine.</summary>
+    Public RequestHeaders As New List(Of String)
+    Public RemoteAddress As String
 
     Public Sub New(userAgent As String)
         m_userAgent = userAgent
@@ -253,6 +289,28 @@ Public Class Visitor
         Return visitor
     End Function
 
+    Private Sub KeepCookies(response As SiteResponse)
+        For Each setCookie In response.Headers.Where(Function(h) h.StartsWith("Set-Cookie: "))
+            Dim pair As String = setCookie.Substring(12).Split(";"c)(0)
+            m_cookies(pair.Substring(0, pair.IndexOf("="c))) = pair.Substring(pair.IndexOf("="c) + 1)
+            ' A cookie that expired is dropped, as a browser drops it.
+            Dim expires = System.Text.RegularExpressions.Regex.Match(setCookie, "; expires=([^;]+)", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            If expires.Success AndAlso DateTime.Parse(expires.Groups(1).Value, System.Globalization.CultureInfo.InvariantCulture) < DateTime.Now Then
+                m_cookies.Remove(pair.Substring(0, pair.IndexOf("="c)))
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Posts a JSON body to a JSON service method (X.ashx/Method) with the visitor's cookies.
+    ''' </summary>
+    Public Function PostJson(appUrl As String, json As String) As SiteResponse
+        Dim cookieHeader As String = String.Join("; ", m_cookies.Select(Function(c) c.Key & "=" & c.Value))
+        Dim response As SiteResponse = HostedSite.Host.Process(appUrl, "", json, cookieHeader, m_userAgent)
+        KeepCookies(response)
+        Return response
+    End Function
+
     ''' <summary>
     ''' Requests an app-relative URL and follows the redirects within the site; the last response.
     ''' </summary>
@@ -262,11 +320,8 @@ Public Class Visitor
             Url = appUrl
             Dim parts As String() = appUrl.Split(New Char() {"?"c}, 2)
             Dim cookieHeader As String = String.Join("; ", m_cookies.Select(Function(c) c.Key & "=" & c.Value))
-            Dim response As SiteResponse = HostedSite.Host.Process(parts(0), If(parts.Length > 1, parts(1), ""), body, cookieHeader, m_userAgent)
-            For Each setCookie In response.Headers.Where(Function(h) h.StartsWith("Set-Cookie: "))
-                Dim pair As String = setCookie.Substring(12).Split(";"c)(0)
-                m_cookies(pair.Substring(0, pair.IndexOf("="c))) = pair.Substring(pair.IndexOf("="c) + 1)
-            Next
+            Dim response As SiteResponse = HostedSite.Host.Process(parts(0), If(parts.Length > 1, parts(1), ""), body, cookieHeader, m_userAgent, RequestHeaders.ToArray(), RemoteAddress)
+            KeepCookies(response)
             Dim location As String = response.Header("Location")
             If response.Status <> 302 OrElse location Is Nothing Then
                 Return response
@@ -276,4 +331,12 @@ Public Class Visitor
         Next
         Throw New InvalidOperationException("too many redirects from " & appUrl)
     End Function
+End Class
+
+''' <summary>
+''' The test classes of the hosted site share the one site, which is unloaded after the last of them.
+''' </summary>
+<Xunit.CollectionDefinition(HostedSite.Collection)>
+Public Class HostedSiteCollection
+    Implements Xunit.ICollectionFixture(Of HostedSite.Shutdown)
 End Class

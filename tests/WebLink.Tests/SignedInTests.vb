@@ -3,8 +3,8 @@ Imports Xunit
 ''' <summary>
 ''' The controls of the pages with a visitor signed in to the sample repository behind the licence check.
 ''' </summary>
+<Collection(HostedSite.Collection)>
 Public Class SignedInTests
-    Implements IClassFixture(Of HostedSite.Shutdown)
 
     <Fact>
     Public Sub BrowseShowsTheRootFoldersEntries()

@@ -6,8 +6,8 @@ Imports Xunit
 ''' cookie check, the licence check that stays in force, the pages that answer without a sign-in, the transfer to the
 ''' sign-in page, the URL forms joined to their pages and handlers, and Application_Start's background work.
 ''' </summary>
+<Collection(HostedSite.Collection)>
 Public Class SiteTests
-    Implements IClassFixture(Of HostedSite.Shutdown)
 
     Private Shared ReadOnly LicenceMessage As String = "The license in " & HostedSite.InstallPath & " is missing or not valid (error 1001)."
 

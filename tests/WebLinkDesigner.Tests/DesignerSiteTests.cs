@@ -13,7 +13,8 @@ namespace WebLinkDesigner.Tests
     /// The designer site as an administrator on this machine meets it: the shell page, the string table script and
     /// the JSON handlers (POST Handler.ashx/Method) that read and change the configuration the WebLink site serves.
     /// </summary>
-    public class DesignerSiteTests : IClassFixture<HostedSitesFixture>
+    [Collection("Hosted sites")]
+    public class DesignerSiteTests
     {
         private static readonly JavaScriptSerializer Json = new JavaScriptSerializer();
 
@@ -76,6 +77,10 @@ namespace WebLinkDesigner.Tests
             Assert.Equal(false, shown["ShowBrowseLink"]);
             Assert.Equal(false, shown["ShowMyWeblink"]);
             Assert.Equal(true, shown["ShowSearchLink"]);
+            // The pages a signed-in visitor opens show the links that are left.
+            SiteResponse welcome = Visitor.SignedIn(HostedSites.WebLink, "admin", "admin").Visit("Welcome.aspx?repo=Sample&dbid=0");
+            Assert.DoesNotContain("class=\"NavLink\">Browse</a>", welcome.Body);
+            Assert.Contains("class=\"NavLink\">Search</a>", welcome.Body);
         }
 
         [Fact]

@@ -28,6 +28,9 @@ namespace WebLinkDesigner.Tests
         {
             Directory.CreateDirectory(InstallPath);
             File.Copy(Path.Combine(Checkout, "lib", "WLConfigUtility", "sample", "WebLinkConfig.xml"), Path.Combine(InstallPath, "WebLinkConfig.xml"));
+            // One repository server for both sites: a copy of the sample repository that both read and write.
+            CopyFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RepositoryData"), Path.Combine(Root, "RepositoryData"));
+            Environment.SetEnvironmentVariable("ObnevioRepositoryData", Path.Combine(Root, "RepositoryData"));
             Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"));
             using (RegistryKey key = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Obnevio\Obnevio WebLink"))
             {
@@ -56,6 +59,10 @@ namespace WebLinkDesigner.Tests
         {
             string site = Path.Combine(Root, name);
             CopyFolder(Path.Combine(Checkout, webRoot), site);
+            foreach (string testPage in Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TestPages")))
+            {
+                File.Copy(testPage, Path.Combine(site, Path.GetFileName(testPage)));
+            }
             string hostAssembly = typeof(SiteHost).Assembly.Location;
             File.Copy(hostAssembly, Path.Combine(site, "bin", Path.GetFileName(hostAssembly)), true);
             return (SiteHost)ApplicationHost.CreateApplicationHost(typeof(SiteHost), "/" + name, site);
@@ -95,9 +102,17 @@ namespace WebLinkDesigner.Tests
         /// </summary>
         public SiteResponse Process(string page, string query, string jsonBody, string cookies)
         {
+            return Process(page, query, jsonBody, cookies, "application/json");
+        }
+
+        /// <summary>
+        /// A GET of the app-relative page, or a POST of the body of the given content type when there is one.
+        /// </summary>
+        public SiteResponse Process(string page, string query, string body, string cookies, string contentType)
+        {
             using (var output = new StringWriter())
             {
-                var request = new SiteRequest(page, query, output, jsonBody, cookies);
+                var request = new SiteRequest(page, query, output, body, cookies, contentType);
                 HttpRuntime.ProcessRequest(request);
                 request.Done.WaitOne(TimeSpan.FromMinutes(1));
                 return new SiteResponse { Status = request.Status, Headers = request.Headers.ToArray(), Body = output.ToString() };
@@ -112,12 +127,53 @@ namespace WebLinkDesigner.Tests
         public readonly List<string> Headers = new List<string>();
         private readonly byte[] m_body;
         private readonly string m_cookies;
+        private readonly string m_contentType;
+        private readonly string m_page;
+        private readonly TextWriter m_output;
 
-        public SiteRequest(string page, string query, TextWriter output, string jsonBody, string cookies)
+        public SiteRequest(string page, string query, TextWriter output, string body, string cookies, string contentType)
             : base(page, query, output)
         {
-            m_body = jsonBody == null ? null : Encoding.UTF8.GetBytes(jsonBody);
+            m_page = page;
+            m_output = output;
+            m_body = body == null ? null : Encoding.UTF8.GetBytes(body);
             m_cookies = cookies;
+            m_contentType = contentType;
+        }
+
+        // The whole page path names the file, but for the path info that follows a handler (Handler.ashx/Method).
+        private string FilePart
+        {
+            get { return m_page.Contains(".ashx/") ? m_page.Substring(0, m_page.IndexOf(".ashx/") + 5) : m_page; }
+        }
+
+        public override string GetUriPath()
+        {
+            return GetAppPath() + "/" + m_page;
+        }
+
+        public override string GetFilePath()
+        {
+            return GetAppPath() + "/" + FilePart;
+        }
+
+        public override string GetPathInfo()
+        {
+            return m_page.Substring(FilePart.Length);
+        }
+
+        public override string GetFilePathTranslated()
+        {
+            return MapPath(GetFilePath());
+        }
+
+        // A static file the site sends, as text (the tests read stylesheets).
+        public override void SendResponseFromFile(string filename, long offset, long length)
+        {
+            using (var file = new StreamReader(filename))
+            {
+                m_output.Write(file.ReadToEnd());
+            }
         }
 
         public override string GetHttpVerbName()
@@ -134,7 +190,7 @@ namespace WebLinkDesigner.Tests
                 case HeaderCookie:
                     return m_cookies;
                 case HeaderContentType:
-                    return m_body == null ? null : "application/json";
+                    return m_body == null ? null : m_contentType;
                 case HeaderContentLength:
                     return m_body == null ? null : m_body.Length.ToString();
             }
@@ -144,6 +200,20 @@ namespace WebLinkDesigner.Tests
         public override byte[] GetPreloadedEntityBody()
         {
             return m_body;
+        }
+
+        /// <summary>
+        /// The sites' CustomFiles folders are the install folder's, as the web server maps them (start.sh).
+        /// </summary>
+        public override string MapPath(string virtualPath)
+        {
+            string prefix = HttpRuntime.AppDomainAppVirtualPath + "/CustomFiles/";
+            if (virtualPath != null && virtualPath.StartsWith(prefix, StringComparison.OrdinalIgnoreCase))
+            {
+                string install = Path.Combine(Path.GetDirectoryName(HttpRuntime.AppDomainAppPath.TrimEnd(Path.DirectorySeparatorChar)), "install", "CustomFiles");
+                return Path.Combine(install, virtualPath.Substring(prefix.Length).Replace('/', Path.DirectorySeparatorChar));
+            }
+            return base.MapPath(virtualPath);
         }
 
         public override bool IsEntireEntityBodyIsPreloaded()
@@ -174,7 +244,15 @@ namespace WebLinkDesigner.Tests
     }
 
     /// <summary>
-    /// Stops the hosted sites once the tests of a class that uses them have run.
+    /// The test classes that use the hosted sites: they share one start of the sites.
+    /// </summary>
+    [Xunit.CollectionDefinition("Hosted sites")]
+    public class HostedSitesCollection : Xunit.ICollectionFixture<HostedSitesFixture>
+    {
+    }
+
+    /// <summary>
+    /// Stops the hosted sites once the tests of the classes that use them have run.
     /// </summary>
     public sealed class HostedSitesFixture : IDisposable
     {
@@ -194,6 +272,50 @@ namespace WebLinkDesigner.Tests
         public string Header(string name)
         {
             return Headers.Where(h => h.StartsWith(name + ": ", StringComparison.OrdinalIgnoreCase)).Select(h => h.Substring(name.Length + 2)).FirstOrDefault();
+        }
+    }
+
+    /// <summary>
+    /// A browser on one hosted site: keeps the cookies the site sets, so that its session lasts from request to request.
+    /// </summary>
+    public class Visitor
+    {
+        private readonly SiteHost m_site;
+        private readonly Dictionary<string, string> m_cookies = new Dictionary<string, string>();
+
+        public Visitor(SiteHost site)
+        {
+            m_site = site;
+        }
+
+        /// <summary>
+        /// A visitor signed in to the sample repository behind the licence check (SignInBehindLicence.aspx).
+        /// </summary>
+        public static Visitor SignedIn(SiteHost site, string user, string password)
+        {
+            var visitor = new Visitor(site);
+            SiteResponse answer = visitor.Visit("SignInBehindLicence.aspx?user=" + user + "&password=" + password);
+            if (!answer.Body.Contains("signed in"))
+            {
+                throw new InvalidOperationException("sign-in behind the licence check failed: " + answer.Body);
+            }
+            return visitor;
+        }
+
+        /// <summary>
+        /// A GET of the app-relative URL, or a POST of the body (JSON, or a form when the content type says so).
+        /// </summary>
+        public SiteResponse Visit(string appUrl, string body = null, string contentType = "application/json")
+        {
+            string[] parts = appUrl.Split(new[] { '?' }, 2);
+            string cookies = string.Join("; ", m_cookies.Select(c => c.Key + "=" + c.Value));
+            SiteResponse response = m_site.Process(parts[0], parts.Length > 1 ? parts[1] : "", body, cookies, contentType);
+            foreach (string setCookie in response.Headers.Where(h => h.StartsWith("Set-Cookie: ")))
+            {
+                string pair = setCookie.Substring(12).Split(';')[0];
+                m_cookies[pair.Substring(0, pair.IndexOf('='))] = pair.Substring(pair.IndexOf('=') + 1);
+            }
+            return response;
         }
     }
 }

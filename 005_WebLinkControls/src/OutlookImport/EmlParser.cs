@@ -378,6 +378,7 @@ namespace WebLinkControls.OutlookImport
             public static readonly EmlKeyword XPriority = new("X-Priority");
             public static readonly EmlKeyword DeliveredTo = new("Delivered-To");
             public static readonly EmlKeyword MultipartMixed = new("multipart/mixed");
+            public static readonly EmlKeyword TextPlain = new("text/plain");
             public static readonly EmlKeyword MultipartRelated = new("multipart/related");
             public static readonly EmlKeyword MultipartAlternative = new("multipart/alternative");
         }
@@ -553,10 +554,15 @@ namespace WebLinkControls.OutlookImport
                     // taken by the reader.
                     eml.Parts.AddRange(parser.ExtractParts(data));
                 }
+                else if (contentTypeHeader.ParsedValue == Keywords.TextPlain)
+                {
+                    // A single-part text body is the message's text part.
+                    eml.Parts.Add(new TextMailPart(headers, new LineReader(data)));
+                }
                 else
                 {
-                    // A single-part body becomes one part holding all remaining lines, with no
-                    // attachment in it.
+                    // Any other single-part body becomes one part holding all remaining lines,
+                    // with no attachment in it.
                     var part = new MailPart();
                     part.SourceLines.AddRange(data);
                     eml.Parts.Add(part);

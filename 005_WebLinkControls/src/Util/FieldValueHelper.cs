@@ -69,7 +69,7 @@ namespace Util
         /// <param name="format">The admin-configured field format.</param>
         public static string LocaleDateTimeConverter(CultureInfo culture, SessionLocale locale, DateTime date, Obnevio.RepositoryAccess.FieldFormat format)
         {
-            LocaleFormat localeFormat = MetadataUtility.ConvertField_FormatToLocale_Format(format);
+            LocaleFormat localeFormat = GetLocaleFormat(format);
             // This locale result is kept only for formats not handled below. For the six known
             // formats the UI culture's patterns take its place.
             string s = locale.Format(date, localeFormat);

@@ -259,8 +259,9 @@ namespace WLConfigUtility
 
         public string GetSearchResultsConfigFileLocalPath() { return LocalPath(SEARCH_RESULTS_CONFIG_FILE); }
         public void SetSearchResultsConfigFile(string contents) { File.WriteAllText(GetSearchResultsConfigFileLocalPath(), contents ?? string.Empty); }
-        public string GetSearchResultsFileLocalPath() { return LocalPath(SEARCH_RESULTS_FILE); }
-        public void SetSearchResultsFile(string contents) { File.WriteAllText(GetSearchResultsFileLocalPath(), contents ?? string.Empty); }
+        /// <summary>The saved search-results XSLT, or empty when none was saved (the site's own one serves).</summary>
+        public string GetSearchResultsFileLocalPath() { return File.Exists(LocalPath(SEARCH_RESULTS_FILE)) ? LocalPath(SEARCH_RESULTS_FILE) : string.Empty; }
+        public void SetSearchResultsFile(string contents) { File.WriteAllText(LocalPath(SEARCH_RESULTS_FILE), contents ?? string.Empty); }
         public void SetSearchPreview(string contents) { File.WriteAllText(LocalPath(SEARCH_PREVIEW_FILE), contents ?? string.Empty); }
         public string GetSearchResultsPreviewSrc() { return CustomFilesUrl + SEARCH_PREVIEW_FILE; }
 

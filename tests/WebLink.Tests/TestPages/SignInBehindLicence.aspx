@@ -17,6 +17,7 @@
         const BindingFlags flags = BindingFlags.NonPublic | BindingFlags.Static | BindingFlags.Instance;
         typeof(WLConnectionManager).GetProperty("LoggedInRepo", flags).SetValue(null, "Sample");
         typeof(WLConnectionManager).GetProperty("LoggedInVdir", flags).SetValue(null, "WebLink");
+        manager.GetConnectionByVdirAndRepoName("WebLink", "Sample");
         typeof(WLConnectionManager).GetMethod("AddConnectionReference", flags).Invoke(manager, new object[] { "WebLink", "Sample", sess, repoReg, "0" });
         WLSession.MarkSessionActivity(Session.SessionID);
         WebStorageUtil.GetWebStorage(WebStorageUtil.GLOBAL_STORAGE_ID).GetSet("SessionIdsByRepository").Add(Session.SessionID);
