@@ -2,8 +2,9 @@
 # Starts the built sites on this machine: fastcgi-mono-server4 behind nginx on 127.0.0.1:${PORT:-8080}.
 #   http://127.0.0.1:8080/WebLink/   the public site (003_WebLink/src)
 #   http://127.0.0.1:8080/Designer/  the designer site (002_WebLinkDesigner/src/WLWebDesigner)
-# Build first (bash .ci/run, or dotnet build WebLink.sln). The sites run from copies under $RUN_DIR (default
-# /tmp/weblink-run), with an install folder holding the sample configuration; `bash start.sh stop` stops them.
+# Installs the host (Mono, fastcgi-mono-server4, nginx) if missing and builds if needed. The sites run from copies
+# under $RUN_DIR (default /tmp/weblink-run), with an install folder holding the sample configuration;
+# `bash start.sh stop` stops them.
 set -euo pipefail
 cd "$(dirname "$0")"
 RUN_DIR=${RUN_DIR:-/tmp/weblink-run}
@@ -13,6 +14,14 @@ if [ "${1:-}" = stop ]; then
   [ -f "$RUN_DIR/fastcgi.pid" ] && kill "$(cat "$RUN_DIR/fastcgi.pid")" 2>/dev/null || true
   exit 0
 fi
+need=()
+command -v mono >/dev/null || need+=(mono-complete)
+command -v fastcgi-mono-server4 >/dev/null || need+=(mono-fastcgi-server4)
+command -v nginx >/dev/null || need+=(nginx-light)
+if [ ${#need[@]} -gt 0 ]; then
+  apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q "${need[@]}"
+fi
+[ -f 003_WebLink/src/bin/WebLink.dll ] && [ -f 002_WebLinkDesigner/src/WLWebDesigner/bin/WLWebDesigner.dll ] || dotnet build WebLink.sln -nologo -v:q
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$RUN_DIR/registry"
 mkdir -p "$RUN_DIR/install" "$RUN_DIR/logs"
 # The install folder (registry value InstallPath) holds WebLinkConfig.xml, the logs and the custom files.
