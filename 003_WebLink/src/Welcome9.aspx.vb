@@ -125,8 +125,8 @@ Partial Public Class Welcome9
         MySearchResultsBrowser.Visible = True
         SearchResultsDiv.Visible = True
         MySearchResultsBrowser.Search = theSearch
-        ' This is appended so inline styles set earlier stay.
-        WelcomePageMainContent.Attributes("style") = WelcomePageMainContent.Attributes("style") + "; bottom: 55px;"
+        ' Set through the style collection so inline styles set earlier stay; a later search sets it again.
+        WelcomePageMainContent.Style("bottom") = "55px"
     End Sub
 
 End Class

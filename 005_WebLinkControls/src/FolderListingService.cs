@@ -987,14 +987,24 @@ namespace WebLinkControls
 				// Load system columns
 				foreach (SystemColumn sysCol in neededSystemColumns)
 				{
+					string key;
+					try
+					{
+						key = ColumnDefs.getKey(sysCol);
+					}
+					catch (ArgumentException)
+					{
+						// getKey names no such column: it is left out of the list.
+						continue;
+					}
 					Col c = new Col();
 					if (string.IsNullOrEmpty(currentCulture))
 					{
-						c.displayName = strings.GetString(ColumnDefs.getKey(sysCol));
+						c.displayName = strings.GetString(key);
 					}
 					else
 					{
-						c.displayName = strings.GetString(ColumnDefs.getKey(sysCol), currentCulture);
+						c.displayName = strings.GetString(key, currentCulture);
 					}
 					c.name = sysCol.ToString();
 					newColList.Add(c);
@@ -1026,14 +1036,24 @@ namespace WebLinkControls
 
 				foreach (SystemColumn sysCol in recordsMgmtSysCols)
 				{
+					string key;
+					try
+					{
+						key = ColumnDefs.getKey(sysCol);
+					}
+					catch (ArgumentException)
+					{
+						// getKey names no such column: it is left out of the list.
+						continue;
+					}
 					Col c = new Col();
 					if (string.IsNullOrEmpty(currentCulture))
 					{
-						c.displayName = strings.GetString(ColumnDefs.getKey(sysCol));
+						c.displayName = strings.GetString(key);
 					}
 					else
 					{
-						c.displayName = strings.GetString(ColumnDefs.getKey(sysCol), currentCulture);
+						c.displayName = strings.GetString(key, currentCulture);
 					}
 					c.name = sysCol.ToString();
 					RsMgmtColList.Add(c);

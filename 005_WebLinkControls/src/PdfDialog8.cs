@@ -48,6 +48,13 @@ namespace WebLinkControls
     private FeatureRights m_featureRight = FeatureRights.MayExport;
     private AuditEventType m_auditEvent = AuditEventType.DocumentPagesExport;
 
+    // The clean-up of generated PDFs (PDFDeleterThread) is started by PDFToolbar's static constructor; this dialog
+    // took that toolbar's place on the pages, so it starts it the same way.
+    static PdfDialog8()
+    {
+      System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(PDFToolbar).TypeHandle);
+    }
+
     public PdfDialog8()
     {
       m_TransitionalURL = "PDFTransition.aspx";

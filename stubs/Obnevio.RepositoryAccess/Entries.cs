@@ -100,7 +100,7 @@ namespace Obnevio.RepositoryAccess
 
         public EntryRights GetEffectiveRights()
         {
-            return Store.CanRead(Session.User, Record) ? EntryRights.All : EntryRights.None;
+            return Store.RightsOf(Session.User, Record);
         }
 
         public FieldValueCollection GetFieldValues()
@@ -294,6 +294,7 @@ namespace Obnevio.RepositoryAccess
         /// <summary>The electronic file, or the given byte range of it.</summary>
         public ObnevioReadStream ReadEdoc(StreamRange range, out string contentType)
         {
+            Store.DemandRead(Session.User, Record);
             contentType = MimeType;
             string path = Store.FullPath(Record.EdocFile);
             if (path == null || !File.Exists(path))

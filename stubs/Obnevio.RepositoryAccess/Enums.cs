@@ -6,12 +6,13 @@ namespace Obnevio.RepositoryAccess
     /// <summary>
     /// Columns of an entry listing. Names the callers take for one column share its number (the browser rows skip the
     /// leading Id column as number 38; ColumnDefs.getKey knows one name of each); other names that mean the same datum
-    /// are mapped onto one in ColumnMap.
+    /// are mapped onto one in ColumnMap. Where names share a number, the order of their lines decides the one ToString
+    /// gives under Mono (the callers compare such names as text: CreationDate, EntryType, Id ...).
     /// </summary>
     public enum SystemColumn
     {
         Id = 38,
-        ID = 2,
+        ID = Id,
         EntryId = 3,
         Entryid = 4,
         Identifier = Id,
@@ -25,23 +26,23 @@ namespace Obnevio.RepositoryAccess
         SC_NAME = 13,
         ShortcutName = 14,
         EntryType = 15,
-        Type = 16,
+        Type = EntryType,
         SC_TYPE = EntryType,
         ElementType = 18,
         ElementTypeAsString = 19,
         EntryFlags = 20,
         ENTRYFLAGS = 21,
         Flags = 22,
-        Path = 23,
+        FullPath = 23,
         PATH = 24,
-        FullPath = 25,
+        Path = FullPath,
         DirectoryPath = 26,
         ParentId = 27,
-        ParentEntryId = 28,
-        CreationTime = 29,
+        ParentEntryId = ParentId,
+        CreationDate = 29,
         CreateDate = CreationTime,
         CreatedOn = 31,
-        CreationDate = CreationTime,
+        CreationTime = CreationDate,
         EntryCreationDate = 33,
         EntryCreationTime = 34,
         FilingDate = 35,
@@ -52,14 +53,14 @@ namespace Obnevio.RepositoryAccess
         EntryModificationDate = 40,
         SC_MODIFIED = 41,
         RenditionLastModified = 42,
-        Creator = 43,
+        CreatorAcctNm = 43,
         CreatedBy = 44,
-        CreatorAcctNm = 45,
-        CreatorName = 46,
+        Creator = CreatorAcctNm,
+        CreatorName = Creator,
         EntryCreator = 47,
         OwnerName = 48,
         ModifierName = 49,
-        LastModifiedAcctNm = 50,
+        LastModifiedAcctNm = ModifierName,
         TemplateName = 51,
         TemplateId = 52,
         TemplateIdValue = 53,
@@ -79,17 +80,17 @@ namespace Obnevio.RepositoryAccess
         EdocSize = 67,
         ElectronicSize = 68,
         DocumentFileSize = 69,
-        DocumentSize = 70,
-        Size = 71,
+        Size = 70,
+        DocumentSize = Size,
         DocPhysSize = 72,
         DocCurrVersSize = 73,
-        TotalDocSize = 74,
+        TotalDocSize = DocumentSize,
         SC_DISK_SPACE_USED = 75,
         HasEdoc = 76,
         ElectronicDocument = 77,
-        VolumeName = 78,
+        DocInVolume = 78,
         EntryVolume = 79,
-        DocInVolume = 80,
+        VolumeName = DocInVolume,
         VolumeId = 81,
         TagNames = 82,
         TagCaption = 83,
@@ -127,7 +128,7 @@ namespace Obnevio.RepositoryAccess
         CutoffInstruction = 115,
         Deleted = 116,
         Disposition = 117,
-        DispositionItemFrozen = 118,
+        IsInHold = 118,
         DispositionType = 119,
         DispositionVolumeId = 120,
         DocLink = 121,
@@ -138,7 +139,7 @@ namespace Obnevio.RepositoryAccess
         EventDate = 126,
         HasAuditTrail = 127,
         HasSignatures = 128,
-        IsInHold = 129,
+        DispositionItemFrozen = IsInHold,
         IsLatestLinkGroup = 130,
         LastDispositionAction = 131,
         LastReviewDate = 132,
@@ -151,7 +152,7 @@ namespace Obnevio.RepositoryAccess
         OrderOfFetch = 139,
         PLockOwnerSid = 140,
         RetentionEndDate = 141,
-        RetentionSchedule = 142,
+        ScheduleName = 142,
         ReviewCycle = 143,
         SecurityTemplateId = 144,
         SecurityTemplateName = 145,
@@ -172,7 +173,7 @@ namespace Obnevio.RepositoryAccess
         HoldCount = 160,
         IsDeclaredRecord = 161,
         RetentionStatus = 162,
-        ScheduleName = 163,
+        RetentionSchedule = ScheduleName,
         SignatureStatus = 164,
         Stage = 165,
         StartDate = 166,
@@ -195,7 +196,6 @@ namespace Obnevio.RepositoryAccess
         {
             switch (column)
             {
-                case SystemColumn.ID:
                 case SystemColumn.EntryId:
                 case SystemColumn.Entryid:
                 case SystemColumn.Uid:
@@ -207,17 +207,13 @@ namespace Obnevio.RepositoryAccess
                 case SystemColumn.SC_NAME:
                 case SystemColumn.ShortcutName:
                     return SystemColumn.Name;
-                case SystemColumn.Type:
                 case SystemColumn.ElementType:
                     return SystemColumn.EntryType;
                 case SystemColumn.ENTRYFLAGS:
                 case SystemColumn.Flags:
                     return SystemColumn.EntryFlags;
                 case SystemColumn.PATH:
-                case SystemColumn.FullPath:
                     return SystemColumn.Path;
-                case SystemColumn.ParentEntryId:
-                    return SystemColumn.ParentId;
                 case SystemColumn.CreatedOn:
                 case SystemColumn.EntryCreationDate:
                 case SystemColumn.EntryCreationTime:
@@ -230,13 +226,9 @@ namespace Obnevio.RepositoryAccess
                 case SystemColumn.RenditionLastModified:
                     return SystemColumn.LastModifiedTime;
                 case SystemColumn.CreatedBy:
-                case SystemColumn.CreatorAcctNm:
-                case SystemColumn.CreatorName:
                 case SystemColumn.EntryCreator:
                 case SystemColumn.OwnerName:
                     return SystemColumn.Creator;
-                case SystemColumn.LastModifiedAcctNm:
-                    return SystemColumn.ModifierName;
                 case SystemColumn.TemplateIdValue:
                 case SystemColumn.SC_TEMPLATE_DEF_ID:
                     return SystemColumn.TemplateId;
@@ -253,16 +245,13 @@ namespace Obnevio.RepositoryAccess
                 case SystemColumn.ElectronicSize:
                 case SystemColumn.DocumentFileSize:
                     return SystemColumn.ElectronicDocumentSize;
-                case SystemColumn.Size:
                 case SystemColumn.DocPhysSize:
                 case SystemColumn.DocCurrVersSize:
-                case SystemColumn.TotalDocSize:
                 case SystemColumn.SC_DISK_SPACE_USED:
                     return SystemColumn.DocumentSize;
                 case SystemColumn.ElectronicDocument:
                     return SystemColumn.HasEdoc;
                 case SystemColumn.EntryVolume:
-                case SystemColumn.DocInVolume:
                     return SystemColumn.VolumeName;
                 case SystemColumn.TagCaption:
                     return SystemColumn.TagNames;

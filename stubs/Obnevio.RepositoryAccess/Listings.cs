@@ -312,7 +312,7 @@ namespace Obnevio.RepositoryAccess
                 case SystemColumn.LinkType: return (int)content.Type;
                 case SystemColumn.CheckOutStatus: return 0;
                 case SystemColumn.CheckedOutByUserName: return "";
-                case SystemColumn.EntryRights: return (int)(Store.CanRead(Session.User, e) ? EntryRights.All : EntryRights.None);
+                case SystemColumn.EntryRights: return (int)Store.RightsOf(Session.User, e);
                 case SystemColumn.IsIndexed: return false;
                 case SystemColumn.CURRENTVERSIONNUM: return content.VersionGroup == 0 ? 0 : content.Version;
                 case SystemColumn.LinkGroupNumber: return content.VersionGroup;

@@ -172,6 +172,7 @@ namespace Obnevio.RepositoryAccess
         /// <summary>The stored image (PNG bytes).</summary>
         public ObnevioReadStream ReadImage()
         {
+            Store.DemandRead(Session.User, m_document.Record);
             if (!HasImage)
                 throw new ObjectNotFoundException("Page " + PageNumber + " of document " + EntryId + " has no image.");
             return new ObnevioReadStream(File.ReadAllBytes(ImagePath));
@@ -193,6 +194,7 @@ namespace Obnevio.RepositoryAccess
         /// <summary>The page text ("" when the page has none).</summary>
         public string GetText()
         {
+            Store.DemandRead(Session.User, m_document.Record);
             return HasText ? Store.ReadText(m_page) : "";
         }
 
@@ -396,6 +398,7 @@ namespace Obnevio.RepositoryAccess
         /// <summary>The attached file, or null when it is missing.</summary>
         public ObnevioReadStream GetAttachmentReader()
         {
+            DocumentInfo.Store.DemandRead(DocumentInfo.Session.User, DocumentInfo.Record);
             return FilePath != null && File.Exists(FilePath) ? new ObnevioReadStream(File.ReadAllBytes(FilePath)) : null;
         }
     }

@@ -16,7 +16,8 @@ namespace Obnevio.RepositoryAccess
     /// attributes, written by Save) and audit.log (one tab-separated line per audit event: UTC time, user,
     /// event, entry id, reason id, comment, format).
     /// repository.xml: &lt;repository name&gt; with options/option(name, value); users/user(name, password, sid,
-    /// features, privileges, denyFolders, type="group"); volumes/volume(id, name); fields/field(id, name, type,
+    /// features, privileges, denyFolders, browseOnly (entries they may list and open but not read), type="group");
+    /// volumes/volume(id, name); fields/field(id, name, type,
     /// length, format, pattern, currency, constraint, default, required, multiValue; item children);
     /// templates/template(id, name, color; field(name, group) and group(id, name) children); tags/tag(id, name,
     /// description, secure, watermark); linktypes/linktype(id, source, target, description); entries/folder,
@@ -187,6 +188,8 @@ namespace Obnevio.RepositoryAccess
                 };
                 foreach (string id in (A(u, "denyFolders", "")).Split(new[] { ' ', ',' }, StringSplitOptions.RemoveEmptyEntries))
                     user.DeniedEntries.Add(int.Parse(id, CultureInfo.InvariantCulture));
+                foreach (string id in (A(u, "browseOnly", "")).Split(new[] { ' ', ',' }, StringSplitOptions.RemoveEmptyEntries))
+                    user.BrowseOnlyEntries.Add(int.Parse(id, CultureInfo.InvariantCulture));
                 Users.Add(user);
             }
             foreach (XElement v in root.Elements("volumes").Elements("volume"))
@@ -414,6 +417,22 @@ namespace Obnevio.RepositoryAccess
             return true;
         }
 
+        /// <summary>The user's rights on the entry: none where it is closed to them, browse only where it lies in
+        /// (or is) one of their browse-only entries, all otherwise.</summary>
+        internal EntryRights RightsOf(UserRecord user, EntryRecord e)
+        {
+            if (!CanRead(user, e))
+                return EntryRights.None;
+            return user.BrowseOnlyEntries.Any(id => IsWithin(e, id)) ? EntryRights.Browse : EntryRights.All;
+        }
+
+        /// <summary>Refuses the contents (page images and texts, files) of an entry the user may not read.</summary>
+        internal void DemandRead(UserRecord user, EntryRecord e)
+        {
+            if (!RightsOf(user, e).HasFlag(EntryRights.Read))
+                throw new ObnevioRepositoryException(ErrorCodes.AccessDenied, "Access denied to the contents of entry " + e.Id + ".");
+        }
+
         internal string ReadText(PageRecord page)
         {
             string path = FullPath(page.TextFile);
@@ -490,6 +509,7 @@ namespace Obnevio.RepositoryAccess
         internal Privileges Privileges;
         internal bool MustChangePassword, IsGroup;
         internal List<int> DeniedEntries = new List<int>();
+        internal List<int> BrowseOnlyEntries = new List<int>();
     }
 
     internal class VolumeRecord { internal int Id; internal string Name; }

@@ -69,11 +69,31 @@ Public Class BrowseTests
         Dim welcome As SiteResponse = visitor.Visit("Welcome.aspx")
         Assert.DoesNotContain("Invoice 1002", welcome.Body)
         Dim searchBox As String = Regex.Match(welcome.Body, "name=""(Search\$SearchForm\$[^""]+)"" type=""text""").Groups(1).Value
-        Dim results As SiteResponse = visitor.Visit("Welcome.aspx", PostBack(welcome, "Search$RunButton", New Dictionary(Of String, String) From {{searchBox, "globex"}}))
+        Dim results As SiteResponse = visitor.Visit("Welcome.aspx", PostBack(welcome, "Search$RunButton", New Dictionary(Of String, String) From {{searchBox, "acme"}}))
         Assert.Equal(200, results.Status)
-        Assert.Contains("Invoice 1002", results.Body)
-        Assert.DoesNotContain("Delivery note 1001", results.Body)
-        Assert.Contains("DocView.aspx?id=11", results.Body)
+        Assert.StartsWith("Welcome.aspx", visitor.Url)
+        Assert.Contains("DocView.aspx?id=10", results.Body)
+        Assert.Contains("DocView.aspx?id=12", results.Body)
+        Assert.DoesNotContain("DocView.aspx?id=11", results.Body)
+    End Sub
+
+    <Fact>
+    Public Sub WelcomeQuickSearchShowsItsResultsInTheGridWhenTheVirtualDirectoryEnablesIt()
+        WithConfiguration(
+            Function(config) config.Replace("<Settings ", "<Settings EnableWelcomeGridView=""True"" "),
+            Sub()
+                Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
+                Dim page As SiteResponse = visitor.Visit("Welcome.aspx")
+                Dim search = Function(term As String) visitor.Visit("Welcome.aspx", PostBack(page, "Search$RunButton", New Dictionary(Of String, String) From {{Regex.Match(page.Body, "name=""(Search\$SearchForm\$[^""]+)"" type=""text""").Groups(1).Value, term}}))
+                page = search("invoice")
+                Assert.Contains("id=""TheSearchResultsBrowserGrid""", page.Body)
+                Assert.DoesNotContain("id=""TheSearchResults""", page.Body)
+                Assert.Equal({"Invoice 1001", "Invoice 1001", "Invoice 1002", "Invoices"}, EntryNames(page))
+                ' A second search from the results page lists its own results.
+                page = search("1001")
+                Assert.Equal(200, page.Status)
+                Assert.Equal({"Delivery note 1001", "Invoice 1001", "Invoice 1001"}, EntryNames(page))
+            End Sub)
     End Sub
 
     <Fact>
@@ -221,5 +241,22 @@ Public Class BrowseTests
         Assert.Equal(200, strings.Status)
         Assert.StartsWith("window.stringCollection = {", strings.Body.TrimStart())
         Assert.Contains("""STR_BROWSE"":""Browse""", strings.Body)
+    End Sub
+
+    <Fact>
+    Public Sub FolderListingServiceGivesTheColumnsToChooseFrom()
+        Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
+        Dim info As SiteResponse = visitor.PostJson("FolderListingService.ashx/GetColumnInfo", "{""repoName"":""Sample""}")
+        Assert.Equal(200, info.Status)
+        Assert.Contains("""colHeaders"":[""Common columns"",""Records management"",""Invoice"",""Unassigned fields""]", info.Body)
+        ' The service's names for a column the column list knows by another name (CreatorAcctNm, Path, DocumentSize)
+        ' show with its display name; a column it has no name for (Normalized) is left out.
+        Assert.Contains("{""name"":""Creator"",""displayName"":""Creator""", info.Body)
+        Assert.Contains("{""name"":""Path"",""displayName"":""Path""", info.Body)
+        Assert.Contains("{""name"":""DocumentSize"",""displayName"":""Total document size""", info.Body)
+        Assert.DoesNotContain("Normalized", info.Body)
+        Assert.Contains("{""name"":""LastReviewDate"",""displayName"":""Last review date""", info.Body)
+        Assert.Contains("{""name"":""f_Invoice Date"",""displayName"":""Invoice Date""", info.Body)
+        Assert.Contains("{""name"":""f_Department"",""displayName"":""Department""", info.Body)
     End Sub
 End Class

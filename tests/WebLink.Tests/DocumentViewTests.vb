@@ -260,23 +260,36 @@ Public Class DocumentViewTests
     End Sub
 
     <Fact>
-    Public Sub DocumentTheUserMayNotReadGivesTheErrorPage()
+    Public Sub DocumentTheUserMayNotReadGivesThePagesAccessMessageAndNoContents()
+        ' The reader may browse Invoice 1002 but not read it: the document page (and its mobile form, which checks
+        ' another right) says so, and the repository refuses the handlers its page image and text.
         Dim visitor As Visitor = Visitor.SignedIn("reader", "reader")
         visitor.RemoteAddress = ElsewhereAddress
-        Dim page As SiteResponse = visitor.Visit("DocView.aspx?id=14")
-        Assert.Equal(200, page.Status)
-        Assert.Contains("An error occurred while processing your request.", page.Body)
-        Assert.DoesNotContain("Welcome letter", page.Body)
-        ' The same document is open to the administrator.
-        Assert.Contains("Welcome letter", Visitor.SignedIn("admin", "admin").Visit("DocView.aspx?id=14").Body)
+        Dim message As String = "<h1 id=""ErrorMsg"" class=""ErrorMsg"">You do not have permission to view entry Invoice 1002.</h1>"
+        Assert.Contains(message, visitor.Visit("DocView.aspx?id=11").Body)
+        Dim phone As New Visitor(Mobile) With {.RemoteAddress = ElsewhereAddress}
+        phone.Visit("SignInBehindLicence.aspx?user=reader&password=reader")
+        Assert.Contains(message, phone.Visit("DocView.aspx?id=11").Body)
+
+        ' The image handler answers a failure with no image data.
+        Assert.Empty(visitor.Visit("PageImageData.aspx?dId=11&pageNum=1&scale=10000&ann=1&dbid=0&repo=Sample").Bytes)
+        Assert.DoesNotContain("Globex", visitor.Visit("PageTextData.aspx?i=11&p=1&dbid=0&r=Sample&showAnn=1").Body)
+        ' The administrator reads it.
+        Dim admin As Visitor = Visitor.SignedIn("admin", "admin")
+        Assert.Contains("Invoice 1002", admin.Visit("DocView.aspx?id=11").Body)
+        Assert.Contains("Globex", admin.Visit("PageTextData.aspx?i=11&p=1&dbid=0&r=Sample&showAnn=1").Body)
     End Sub
 
     <Fact>
-    Public Sub DocumentThatDoesNotExistGivesTheErrorPage()
+    Public Sub DocumentThatDoesNotExistGivesThePagesErrorForTheRepositorysNotFound()
+        ' The repository answers a missing id with its not-found error (9001), which the page logs before it shows
+        ' its error page.
         Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
         visitor.RemoteAddress = ElsewhereAddress
+        Dim logStart As Integer = HostedSite.LogText.Length
         Dim page As SiteResponse = visitor.Visit("DocView.aspx?id=999")
         Assert.Equal(200, page.Status)
-        Assert.Contains("An error occurred while processing your request.", page.Body)
+        Assert.Contains("<h1 id=""ErrorMsg"" class=""ErrorMsg"">An error occurred while processing your request.</h1>", page.Body)
+        Assert.Contains("Entry 999 was not found.", HostedSite.LogText.Substring(logStart))
     End Sub
 End Class

@@ -156,6 +156,20 @@ namespace WebLinkDesigner.Tests
         }
 
         [Fact]
+        public void TheSortOptionsOfferTheRepositorysColumnsAndTheTemplatesFields()
+        {
+            Visitor designer = SignedInDesigner();
+            var groups = ((IEnumerable)Call(designer, "SearchFormService.ashx/GetSortOptions", new { vdirName = "WebLink", repoName = "Sample", templateNames = new[] { "Invoice" } }))
+                .Cast<IEnumerable>().Select(g => g.Cast<Dictionary<string, object>>().Select(o => (string)o["displayName"]).ToArray()).ToArray();
+            // The designer's names of columns the column list knows by another name (Creator, Size, Type, Path, ID) are
+            // offered with its display name; those it has no name for (Locked, SignatureStatus, most records management
+            // columns) are not offered.
+            Assert.Equal(new[] { "Name", "Date created", "Creator", "Total document size", "Page count", "Date modified", "Entry type", "Volume", "Template", "Path", "ID" }, groups[0]);
+            Assert.Equal(new[] { "Retention schedule" }, groups[1]);
+            Assert.Equal(new[] { "Customer", "Amount", "Invoice Date", "Status" }, groups[2]);
+        }
+
+        [Fact]
         public void ASavedThemeColourAndLogoAreInWhatTheSitesPagesLoad()
         {
             var designer = new Visitor(HostedSites.Designer);

@@ -1190,13 +1190,22 @@ namespace WLWebDesigner
             {
                 SortOption option = new SortOption();
                 option.type = SortOptionType.Basic;
-                option.displayName = i.GetString(ColumnDefs.getKey(systemCol));
+                try
+                {
+                    option.displayName = i.GetString(ColumnDefs.getKey(systemCol));
+                }
+                catch (ArgumentException)
+                {
+                    // getKey names no such column: it is not offered.
+                    continue;
+                }
                 // The column number is what gets saved, as written by saveSortOptions, so these
                 // enum values must stay stable for stored forms to load.
                 option.columnNumber = (int)systemCol;
                 basicSortOptions[index] = option;
                 index++;
             }
+            Array.Resize(ref basicSortOptions, index);
 
             SystemColumn[] recordManagementCols = new SystemColumn[]{
                         SystemColumn.FolderLinkCount, 
@@ -1219,11 +1228,20 @@ namespace WLWebDesigner
             {
                 SortOption option = new SortOption();
                 option.type = SortOptionType.RecordManagement;
-                option.displayName = i.GetString(ColumnDefs.getKey(systemCol));
+                try
+                {
+                    option.displayName = i.GetString(ColumnDefs.getKey(systemCol));
+                }
+                catch (ArgumentException)
+                {
+                    // getKey names no such column: it is not offered.
+                    continue;
+                }
                 option.columnNumber = (int)systemCol;
                 rmSortOptions[index] = option;
                 index++;
             }
+            Array.Resize(ref rmSortOptions, index);
             if (templateNames.Length > 0)
             {
                 SortOption[][] retArray = new SortOption[templateNames.Length + 2][];
