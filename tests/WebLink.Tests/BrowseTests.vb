@@ -14,39 +14,6 @@ Public Class BrowseTests
         Return Regex.Matches(page.Body, "<span>([^<]+)</span><span class=""EntryRowIconText"">").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
     End Function
 
-    ''' <summary>The hidden fields of a page's form, with the postback event, as the browser posts them back.</summary>
-    Private Shared Function PostBack(page As SiteResponse, eventTarget As String, Optional fields As Dictionary(Of String, String) = Nothing) As Dictionary(Of String, String)
-        Dim form As New Dictionary(Of String, String)
-        For Each hidden As Match In Regex.Matches(page.Body, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
-            form(hidden.Groups(1).Value) = Net.WebUtility.HtmlDecode(hidden.Groups(2).Value)
-        Next
-        form("__EVENTTARGET") = eventTarget
-        If fields IsNot Nothing Then
-            For Each field In fields
-                form(field.Key) = field.Value
-            Next
-        End If
-        Return form
-    End Function
-
-    ''' <summary>
-    ''' Runs an action with the virtual directory's settings changed in the install folder's configuration, then puts
-    ''' the configuration back.
-    ''' </summary>
-    Private Shared Sub WithConfiguration(change As Func(Of String, String), action As Action)
-        HostedSite.Host.ToString()
-        Dim file As String = Path.Combine(HostedSite.InstallPath, "WebLinkConfig.xml")
-        Dim original As String = IO.File.ReadAllText(file)
-        IO.File.WriteAllText(file, change(original))
-        HostedSite.Host.RefreshConfiguration()
-        Try
-            action()
-        Finally
-            IO.File.WriteAllText(file, original)
-            HostedSite.Host.RefreshConfiguration()
-        End Try
-    End Sub
-
     <Fact>
     Public Sub WelcomeShowsTheConfiguredTitleTextLogoBannerAndBookmarks()
         WithConfiguration(

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.Web
 Imports System.Web.Hosting
@@ -340,3 +341,53 @@ End Class
 Public Class HostedSiteCollection
     Implements Xunit.ICollectionFixture(Of HostedSite.Shutdown)
 End Class
+
+''' <summary>
+''' What the test classes do with the hosted site's pages and configuration.
+''' </summary>
+Public Module SiteForms
+    ''' <summary>
+    ''' What the browser posts back from a page's form: its fields (ticked boxes only; a list's chosen or first option), the
+    ''' event and the changes (Nothing drops a field).
+    ''' </summary>
+    Public Function PostBack(page As SiteResponse, eventTarget As String, Optional changes As Dictionary(Of String, String) = Nothing) As Dictionary(Of String, String)
+        Dim form As New Dictionary(Of String, String)
+        For Each input As Match In Regex.Matches(page.Body, "<input([^>]*)>")
+            Dim attributes As String = input.Groups(1).Value
+            Dim name As Match = Regex.Match(attributes, " name=""([^""]+)""")
+            Dim type As String = Regex.Match(attributes, " type=""([^""]+)""").Groups(1).Value
+            If Not name.Success OrElse {"button", "submit", "image"}.Contains(type) OrElse ({"checkbox", "radio"}.Contains(type) AndAlso Not attributes.Contains("checked=")) Then Continue For
+            Dim value As Match = Regex.Match(attributes, " value=""([^""]*)""")
+            form(WebUtility.HtmlDecode(name.Groups(1).Value)) = If(value.Success, WebUtility.HtmlDecode(value.Groups(1).Value), If(type = "checkbox", "on", ""))
+        Next
+        For Each list As Match In Regex.Matches(page.Body, "<select name=""([^""]+)""[^>]*>([\s\S]*?)</select>")
+            Dim chosen As Match = Regex.Match(list.Groups(2).Value, "<option selected=""selected"" value=""([^""]*)""")
+            If Not chosen.Success Then chosen = Regex.Match(list.Groups(2).Value, "<option value=""([^""]*)""")
+            If chosen.Success Then form(WebUtility.HtmlDecode(list.Groups(1).Value)) = WebUtility.HtmlDecode(chosen.Groups(1).Value)
+        Next
+        form("__EVENTTARGET") = eventTarget
+        form("__EVENTARGUMENT") = ""
+        For Each change In If(changes, New Dictionary(Of String, String))
+            If change.Value Is Nothing Then form.Remove(change.Key) Else form(change.Key) = change.Value
+        Next
+        Return form
+    End Function
+
+    ''' <summary>
+    ''' Runs an action with the virtual directory's settings changed in the install folder's configuration, then puts
+    ''' the configuration back.
+    ''' </summary>
+    Public Sub WithConfiguration(change As Func(Of String, String), action As Action)
+        HostedSite.Host.ToString()
+        Dim file As String = Path.Combine(HostedSite.InstallPath, "WebLinkConfig.xml")
+        Dim original As String = IO.File.ReadAllText(file)
+        IO.File.WriteAllText(file, change(original))
+        HostedSite.Host.RefreshConfiguration()
+        Try
+            action()
+        Finally
+            IO.File.WriteAllText(file, original)
+            HostedSite.Host.RefreshConfiguration()
+        End Try
+    End Sub
+End Module
