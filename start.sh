@@ -9,6 +9,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 RUN_DIR=${RUN_DIR:-/tmp/weblink-run}
 PORT=${PORT:-8080}
+FCGI_PORT=${FCGI_PORT:-9000}
 if [ "${1:-}" = stop ]; then
   [ -f "$RUN_DIR/nginx.pid" ] && nginx -p "$RUN_DIR" -c "$RUN_DIR/nginx.conf" -s stop || true
   [ -f "$RUN_DIR/fastcgi.pid" ] && kill "$(cat "$RUN_DIR/fastcgi.pid")" 2>/dev/null || true
@@ -61,13 +62,13 @@ http {
       fastcgi_param PATH_INFO "";
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
       fastcgi_index Default.aspx;
-      fastcgi_pass 127.0.0.1:9000;
+      fastcgi_pass 127.0.0.1:$FCGI_PORT;
     }
   }
 }
 CONF
 fastcgi-mono-server4 /applications="/WebLink/:$RUN_DIR/WebLink,/Designer/:$RUN_DIR/Designer" \
-  /socket=tcp:127.0.0.1:9000 /logfile="$RUN_DIR/logs/fastcgi.log" /loglevels=Standard > "$RUN_DIR/logs/fastcgi.out" 2>&1 &
+  /socket=tcp:127.0.0.1:$FCGI_PORT /logfile="$RUN_DIR/logs/fastcgi.log" /loglevels=Standard > "$RUN_DIR/logs/fastcgi.out" 2>&1 &
 echo $! > "$RUN_DIR/fastcgi.pid"
 nginx -p "$RUN_DIR" -c "$RUN_DIR/nginx.conf"
 echo "WebLink: http://127.0.0.1:$PORT/WebLink/   Designer: http://127.0.0.1:$PORT/Designer/"
