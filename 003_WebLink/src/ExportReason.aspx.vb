@@ -80,6 +80,7 @@ Partial Class ExportReason
                     getAuditReasons.AuditReasonId = reason.Id
                 End If
             Next
+            getAuditReasons.Comment = auditComment
             getAuditReasons.ReportAuditEvent(doc)
             key.InnerHtml = exportKeyInt.ToString()
             ' The key shown to the user is stored on the connection together with the document id.
@@ -88,6 +89,7 @@ Partial Class ExportReason
         ElseIf (Not IsNothing(Request.QueryString("FOLDERID"))) Then
             folderId = Convert.ToInt32(Request.QueryString("FOLDERID"))
             folder = CType(m_Conn.OpenEntries.GetEntry(folderId, WebLinkControls.OpenOption.None, WebLinkControls.ShortcutOption.Resolve), Obnevio.RepositoryAccess.FolderInfo)
+            getAuditReasons.Comment = auditComment
             getAuditReasons.ReportAuditEvent(folder)
             key.InnerHtml = exportKeyInt.ToString()
             m_Conn.AddExportKey(exportKeyInt, folderId)

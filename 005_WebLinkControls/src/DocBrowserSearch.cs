@@ -97,7 +97,7 @@ namespace WebLinkControls
       SearchButton.Attributes["class"] = SearchButton.Attributes["class"] + "btn btn-primary TopBarSearchSubmitButton";
       SearchButton.AlternateText = m_strings.GetString("STR_SEARCH");
       SearchButton.ImageUrl = Page.ResolveUrl(@"~\images\search.png");
-      SearchButton.Attributes["onclick"] = "ShowSearchRunning();";
+      SearchButton.OnClientClick = "ShowSearchRunning();";
 
       // ShowSearchRunning is registered once per page by type and key, and the search button's
       // onclick calls it.

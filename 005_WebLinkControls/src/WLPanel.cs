@@ -910,16 +910,16 @@ namespace WebLinkControls
                             EntryType typeOfEntry = (EntryType)value;
                             switch (typeOfEntry)
                             {
-                                case EntryType.eEntryDocument:
+                                case EntryType.Document:
                                     columnValueStr = m_strings.GetString("STR_DOCUMENT");
                                     break;
-                                case EntryType.eEntryShortcut:
+                                case EntryType.Shortcut:
                                     columnValueStr = m_strings.GetString("STR_SHORTCUT");
                                     break;
-                                case EntryType.eEntryFolder:
+                                case EntryType.Folder:
                                     columnValueStr = m_strings.GetString("STR_FOLDER");
                                     break;
-                                case EntryType.eEntryRecordSeries:
+                                case EntryType.RecordSeries:
                                     columnValueStr = m_strings.GetString("STR_RECORD_SERIES");
                                     break;
                             }

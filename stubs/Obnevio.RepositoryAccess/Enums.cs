@@ -288,11 +288,11 @@ namespace Obnevio.RepositoryAccess
 
     public enum NativeSystemColumn { SC_EDOC_EXT = 1001, SC_EDOC_OCR_STATE = 1000 }
 
-    /// <summary>Kinds of entries; the callers test Document as -2 and Shortcut as -1. The root folder is a Folder.</summary>
+    /// <summary>Kinds of entries; the callers test Document as -2 and Shortcut as -1. The root folder is a Folder here (no
+    /// entry is a RootFolder). One name each: the callers show the name (Enum.GetName).</summary>
     public enum EntryType
     {
-        Folder = 0, Document = -2, Shortcut = -1, RecordSeries = -3, RootFolder = Folder,
-        eEntryFolder = Folder, eEntryDocument = Document, eEntryShortcut = Shortcut, eEntryRecordSeries = RecordSeries
+        Folder = 0, Document = -2, Shortcut = -1, RecordSeries = -3, RootFolder = 1
     }
 
     [Flags]

@@ -47,7 +47,7 @@ Public Class BrowseTests
     <Fact>
     Public Sub WelcomeQuickSearchShowsItsResultsInTheGridWhenTheVirtualDirectoryEnablesIt()
         WithConfiguration(
-            Function(config) config.Replace("<Settings ", "<Settings EnableWelcomeGridView=""True"" "),
+            Function(config) config.Replace("<Settings ", "<Settings EnableWelcomeGridView=""True"" ").Replace("RelevanceRanking", "Name"),
             Sub()
                 Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
                 Dim page As SiteResponse = visitor.Visit("Welcome.aspx")
@@ -128,7 +128,10 @@ Public Class BrowseTests
         Assert.Contains("href=""Browse.aspx?id=2&amp;dbid=0&amp;repo=Sample""", root.Body)
         Dim invoices As SiteResponse = visitor.Visit("Browse.aspx?id=2")
         Assert.Contains("DocView.aspx?id=10&amp;dbid=0&amp;repo=Sample", invoices.Body)
-        Assert.Matches("WebForm_DoPostback\(&quot;searchButton&quot;,&quot;&quot;,&quot;Search\.aspx\?repo=Sample&amp;dbid=0&quot;", invoices.Body)
+        ' One onclick: the search's running indicator, then the post-back to Search.aspx (a browser keeps only the first).
+        Dim button As String = Regex.Match(invoices.Body, "<input type=""image"" name=""searchButton""[^>]*>").Value
+        Assert.Single(Regex.Matches(button, " onclick="))
+        Assert.Matches("onclick=""ShowSearchRunning\(\);[^""]*WebForm_DoPostback\(&quot;searchButton&quot;,&quot;&quot;,&quot;Search\.aspx\?repo=Sample&amp;dbid=0&quot;", button)
         Assert.Contains("<input name=""searchFolderID"" id=""searchFolderID"" type=""hidden"" value=""2"" />", invoices.Body)
     End Sub
 

@@ -214,6 +214,7 @@ Public Class DocumentViewTests
         Dim preview As SiteResponse = Visitor.SignedIn("admin", "admin").PostJson("DocumentService.ashx/GetEmailPreview", "{""repoName"":""Sample"",""docId"":16,""maxLength"":1000}")
         Assert.Contains("""from"":""Sales Desk"",""received"":"""",""to"":""Purchasing""", preview.Body)
         Assert.Contains("""subject"":""Order confirmation 5521""", preview.Body)
+        Assert.Contains("""body"":""Hello,", preview.Body)
         Assert.Contains("we confirm your order 5521: 40 steel brackets", preview.Body)
         Assert.Contains("""error"":""""", preview.Body)
     End Sub

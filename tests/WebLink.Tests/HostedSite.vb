@@ -59,7 +59,7 @@ Public NotInheritable Class HostedSite
 
         Directory.CreateDirectory(InstallPath)
         Dim config As String = File.ReadAllText(Path.Combine(checkout, "lib", "WLConfigUtility", "sample", "WebLinkConfig.xml"))
-        File.WriteAllText(Path.Combine(InstallPath, "WebLinkConfig.xml"), config.Replace("<Settings DefaultDBID=""0"" />", "<Settings DefaultDBID=""0"" LogLevel=""5"" />"))
+        File.WriteAllText(Path.Combine(InstallPath, "WebLinkConfig.xml"), config.Replace("<Settings DefaultDBID=""0"" ", "<Settings DefaultDBID=""0"" LogLevel=""5"" "))
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"))
         Using key As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Obnevio\Obnevio WebLink")
             key.SetValue("InstallPath", InstallPath)

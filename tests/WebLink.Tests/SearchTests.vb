@@ -117,9 +117,20 @@ Public Class SearchTests
         ' Partial matches are on: a part of a word finds the names it is in (the whole repository).
         Dim everywhere As SiteResponse = visitor.Visit("Search.aspx", New Dictionary(Of String, String) From {{"searchBox", "voic"}, {"searchLoc", "1"}, {"searchFolderID", "1"}})
         Assert.Equal({10, 17, 11, 2}, ResultIds(everywhere))
+        ' A folder among the hits opens the folder.
+        Assert.Contains("class=""SearchResultLink"" href=""Browse.aspx?id=2&amp;", everywhere.Body)
         ' The current folder: Invoices (2).
         Dim inFolder As SiteResponse = visitor.Visit("Search.aspx", New Dictionary(Of String, String) From {{"searchBox", "acme"}, {"searchLoc", "0"}, {"searchFolderID", "2"}})
         Assert.Equal({12, 10}, ResultIds(inFolder))
+    End Sub
+
+    <Fact>
+    Public Sub TheSampleConfigurationListsTheDocumentWithMostHitsFirst()
+        Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
+        Dim results As SiteResponse = visitor.Visit("Search.aspx", New Dictionary(Of String, String) From {{"searchBox", "2024"}, {"searchLoc", "1"}, {"searchFolderID", "1"}})
+        ' Meeting minutes (13) holds 2024 on two pages, the others on one.
+        Assert.Equal(13, ResultIds(results).First())
+        Assert.DoesNotContain("<option value=""C:", Regex.Match(results.Body, "<option[^>]*>\s*</option>").Value)
     End Sub
 
     <Fact>
@@ -146,7 +157,7 @@ Public Class SearchTests
     <Fact>
     Public Sub TheGridListsTheResultsAndKeepsTheSortInSearchPreferences()
         WithConfiguration(
-            Function(config) config.Replace("<Settings ", "<Settings EnableSearchGridView=""True"" "),
+            Function(config) config.Replace("<Settings ", "<Settings EnableSearchGridView=""True"" ").Replace("RelevanceRanking", "Name"),
             Sub()
                 Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
                 Dim form As SiteResponse = visitor.Visit("Search.aspx")
@@ -154,9 +165,8 @@ Public Class SearchTests
                 Dim names = Function(page As SiteResponse) Regex.Matches(page.Body, "<span>([^<]+)</span><span class=""EntryRowIconText"">").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
                 Assert.Contains("id=""TheSearchResultsBrowserGrid""", results.Body)
                 Assert.Equal({"Invoice 1001", "Invoice 1001", "Invoice 1002", "Invoices"}, names(results))
-                ' Sorting by name twice: descending, kept in the SearchPreferences cookie for the next search.
+                ' Sorting by the name they are sorted by: descending, kept in the SearchPreferences cookie for the next search.
                 Dim nameSort As String = Regex.Match(results.Body, "id=""(TheSearchResultsBrowserGrid_ctl\d+_SortLink\d+)"" href=""[^""]*"">Name</a>").Groups(1).Value.Replace("_", "$")
-                results = visitor.Visit("Search.aspx", PostBack(results, nameSort))
                 results = visitor.Visit("Search.aspx", PostBack(results, nameSort))
                 Assert.Equal({"Invoices", "Invoice 1002", "Invoice 1001", "Invoice 1001"}, names(results))
                 Dim later As SiteResponse = visitor.Visit("Search.aspx?searchcommand=" & Uri.EscapeDataString("{LF:Name=""*"", type=""D""}"))

@@ -421,7 +421,8 @@ namespace WebLinkControls.OutlookImport
             List<IRecipient> addresses = new();
             // Headers are read from the same sequence as the body, so after ToList the reader
             // stands at the first body line and data yields only the body below.
-            List<EmailHeader> headers = EmlHeaderParser.ParseHeaders(new LineReader(data)).ToList();
+            LineReader reader = new(data);
+            List<EmailHeader> headers = EmlHeaderParser.ParseHeaders(reader).ToList();
             eml.Headers.AddRange(headers);
 
             foreach (EmailHeader header in headers.Where(h => h.Name != ""))
@@ -556,8 +557,9 @@ namespace WebLinkControls.OutlookImport
                 }
                 else if (contentTypeHeader.ParsedValue == Keywords.TextPlain)
                 {
-                    // A single-part text body is the message's text part.
-                    eml.Parts.Add(new TextMailPart(headers, new LineReader(data)));
+                    // A single-part text body is the message's text part: the rest of the header's
+                    // reader, which already stands at the first body line.
+                    eml.Parts.Add(new TextMailPart(headers, reader));
                 }
                 else
                 {
