@@ -2,23 +2,26 @@
 # Starts the built sites on this machine: fastcgi-mono-server4 behind nginx on 127.0.0.1:${PORT:-8080}.
 #   http://127.0.0.1:8080/WebLink/   the public site (003_WebLink/src)
 #   http://127.0.0.1:8080/Designer/  the designer site (002_WebLinkDesigner/src/WLWebDesigner)
-# Installs the host (Mono, fastcgi-mono-server4, nginx) if missing and builds if needed. The sites run from copies
-# under $RUN_DIR (default /tmp/weblink-run), with an install folder holding the sample configuration;
-# `bash start.sh stop` stops them.
+# Installs the host (Mono, fastcgi-mono-server4, nginx) and the mail server (aiosmtpd) if missing and builds if needed.
+# The sites run from copies under $RUN_DIR (default /tmp/weblink-run), with an install folder holding the sample
+# configuration; the mail they send lands in $RUN_DIR/mail (a maildir). `bash start.sh stop` stops them.
 set -euo pipefail
 cd "$(dirname "$0")"
 RUN_DIR=${RUN_DIR:-/tmp/weblink-run}
 PORT=${PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-9000}
+SMTP_PORT=${SMTP_PORT:-2525}
 if [ "${1:-}" = stop ]; then
   [ -f "$RUN_DIR/nginx.pid" ] && nginx -p "$RUN_DIR" -c "$RUN_DIR/nginx.conf" -s stop || true
   [ -f "$RUN_DIR/fastcgi.pid" ] && kill "$(cat "$RUN_DIR/fastcgi.pid")" 2>/dev/null || true
+  [ -f "$RUN_DIR/smtp.pid" ] && kill "$(cat "$RUN_DIR/smtp.pid")" 2>/dev/null || true
   exit 0
 fi
 need=()
 command -v mono >/dev/null || need+=(mono-complete)
 command -v fastcgi-mono-server4 >/dev/null || need+=(mono-fastcgi-server4)
 command -v nginx >/dev/null || need+=(nginx-light)
+/usr/bin/python3 -c 'import aiosmtpd' 2>/dev/null || need+=(python3-aiosmtpd)
 if [ ${#need[@]} -gt 0 ]; then
   apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q "${need[@]}"
 fi
@@ -26,7 +29,9 @@ fi
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$RUN_DIR/registry"
 mkdir -p "$RUN_DIR/install" "$RUN_DIR/logs"
 # The install folder (registry value InstallPath) holds WebLinkConfig.xml, the logs and the custom files.
-[ -f "$RUN_DIR/install/WebLinkConfig.xml" ] || cp lib/WLConfigUtility/sample/WebLinkConfig.xml "$RUN_DIR/install/"
+# Its virtual directory sends e-mail through this machine's mail server, at SMTP_PORT.
+[ -f "$RUN_DIR/install/WebLinkConfig.xml" ] ||
+  sed "s/127.0.0.1:2525/127.0.0.1:$SMTP_PORT/" lib/WLConfigUtility/sample/WebLinkConfig.xml > "$RUN_DIR/install/WebLinkConfig.xml"
 key="$MONO_REGISTRY_PATH/LocalMachine/software/obnevio/obnevio weblink"
 mkdir -p "$key"
 printf '<values>\n<value name="InstallPath" type="string">%s/install/</value>\n</values>\n' "$RUN_DIR" > "$key/values.xml"
@@ -54,6 +59,9 @@ http {
   server {
     listen 127.0.0.1:$PORT;
     location = / { return 302 /WebLink/; }
+    # The site's root serves its home page, the default document of its web.config.
+    location = /WebLink { return 302 /WebLink/; }
+    location = /WebLink/ { rewrite ^ /WebLink/Welcome.aspx last; }
     location = /Designer/ { return 302 /Designer/Index.aspx; }
     # The sites' custom files (designer themes, search forms, previews) are those of the install folder.
     location ~ ^/(WebLink|Designer)/CustomFiles/(.*)\$ { alias $RUN_DIR/install/CustomFiles/\$2; }
@@ -70,5 +78,8 @@ CONF
 fastcgi-mono-server4 /applications="/WebLink/:$RUN_DIR/WebLink,/Designer/:$RUN_DIR/Designer" \
   /socket=tcp:127.0.0.1:$FCGI_PORT /logfile="$RUN_DIR/logs/fastcgi.log" /loglevels=Standard > "$RUN_DIR/logs/fastcgi.out" 2>&1 &
 echo $! > "$RUN_DIR/fastcgi.pid"
+# The mail server: Debian's aiosmtpd keeps each message it receives as a file of the maildir $RUN_DIR/mail.
+/usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$SMTP_PORT" -c aiosmtpd.handlers.Mailbox "$RUN_DIR/mail" > "$RUN_DIR/logs/smtp.out" 2>&1 &
+echo $! > "$RUN_DIR/smtp.pid"
 nginx -p "$RUN_DIR" -c "$RUN_DIR/nginx.conf"
-echo "WebLink: http://127.0.0.1:$PORT/WebLink/   Designer: http://127.0.0.1:$PORT/Designer/"
+echo "WebLink: http://127.0.0.1:$PORT/WebLink/   Designer: http://127.0.0.1:$PORT/Designer/   Mail: $RUN_DIR/mail/new/"

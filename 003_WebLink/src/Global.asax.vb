@@ -234,7 +234,7 @@ Public Class [Global]
         If WebLinkCommon.UnsupportedBrowser.RedirectToBrowserUnsupportedPage(Request) Then
             Response.ContentType = "text/html"
             ' preserveForm True keeps the query string and form values for the target page.
-            Server.TransferRequest("~/BrowserUnsupported.aspx", True)
+            Server.Transfer("~/BrowserUnsupported.aspx", True)
         End If
 
         If String.Equals(context.Request.ApplicationPath.ToLower().ToLower(), "/weblink8") Then

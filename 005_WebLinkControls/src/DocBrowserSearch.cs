@@ -26,7 +26,7 @@ namespace WebLinkControls
     private HtmlGenericControl SearchLocationDropDownContainer = new HtmlGenericControl("div");
     private BulletedList SearchLocationDropDown = new BulletedList();
     private WLConnection m_conn = null;
-    private ImageButton SearchButton = new ImageButton();
+    private ImageButton SearchButton = new SubmitImageButton();
     private HtmlInputHidden SearchFolderID = new HtmlInputHidden();
     private HiddenField SearchLocationHidden = new HiddenField();
     private bool m_searchButtonClicked = false;
@@ -402,6 +402,21 @@ namespace WebLinkControls
       // The search is started, and the object is returned to the caller for reading results.
       searchObj.BeginRun(true);
       return searchObj;
+    }
+
+    /// <summary>
+    /// The search button submits the form itself, as .NET's ImageButton does: Mono's posts back through
+    /// __doPostBack, which names the button as the event target, and Search.aspx runs the masthead search only
+    /// for a submit that names none.
+    /// </summary>
+    private class SubmitImageButton : ImageButton
+    {
+      protected override PostBackOptions GetPostBackOptions()
+      {
+        PostBackOptions options = base.GetPostBackOptions();
+        options.ClientSubmit = false;
+        return options;
+      }
     }
   }
 }

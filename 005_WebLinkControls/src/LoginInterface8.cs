@@ -1406,7 +1406,7 @@ namespace WebLinkControls
         {
             // Re-runs the page at its own path without the query string, returning to a clean
             // login form.
-            HttpContext.Current.Server.TransferRequest(HttpContext.Current.Request.Url.AbsolutePath, false);
+            HttpContext.Current.Server.Transfer(HttpContext.Current.Request.Url.AbsolutePath, false);
         }
 
         /// <summary>

@@ -397,6 +397,8 @@ namespace WebLinkControls {
                 customizationHelper.PreviewKey = previewKey;
             }
 
+            // The site's own stylesheet comes first, so the theme's rules below win over it.
+            sb.Append(string.Format("<link href=\"{0}\" type=\"text/css\" rel=\"stylesheet\">", VirtualPathUtility.ToAbsolute("~/styles.css")));
             sb.Append("<style>");
 
             sb.Append(string.Format(".LoginSquare {{ background-image: url({0}); }}", customizationHelper.GetLoginBgSrc()));

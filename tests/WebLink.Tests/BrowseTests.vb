@@ -31,6 +31,17 @@ Public Class BrowseTests
     End Sub
 
     <Fact>
+    Public Sub APreferencesLinkTurnedOffIsHiddenByTheSitesStylesheet()
+        Using settings As New VirtualDirectorySettings("ShowPreferencesLink", "False")
+            Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
+            Dim page As SiteResponse = visitor.Visit("Welcome.aspx")
+            Assert.Contains("<link href=""/WebLink/styles.css"" type=""text/css"" rel=""stylesheet"">", page.Body)
+            Assert.Matches("<div id=""TopRightLinks"" class=""TopRightLinks HidePreferences"">\s*<a id=""PrefsLink""", page.Body)
+            Assert.Matches("\.HidePreferences #PrefsLink \{ display: none; \}", File.ReadAllText(Path.Combine(HostedSite.Root, "WebLink", "styles.css")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WelcomeQuickSearchShowsItsResultsInTheList()
         Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
         Dim welcome As SiteResponse = visitor.Visit("Welcome.aspx")
@@ -82,7 +93,9 @@ Public Class BrowseTests
         Dim page As SiteResponse = Visitor.SignedIn("admin", "admin").Visit("Browse.aspx?id=2")
         Assert.Equal(200, page.Status)
         Assert.Matches("<title>\s*Invoices - ", page.Body)
-        Assert.Matches("<EntryProperty Name=""FULL_PATH"">\s*<FieldValue>[^<]*Invoices</FieldValue>", page.Body)
+        ' The folder's properties as the panel shows them (folderdisplay.xsl), not the control's XML.
+        Assert.Contains("<div class=""FieldDisplayName"">Full path</div><div class=""FieldDisplayValue"">Sample\Invoices </div>", page.Body)
+        Assert.DoesNotContain("<EntryProperty", page.Body)
         Assert.Matches("__doPostBack\(&#39;FolderBreadcrumbNavigation&#39;,&#39;1&#39;\)"">Sample</a><span class=""BreadcrumbSeparator"">&gt;</span><a class=""NonClickableBreadcrumb""[^>]*>Invoices</a>", page.Body)
     End Sub
 
@@ -128,10 +141,11 @@ Public Class BrowseTests
         Assert.Contains("href=""Browse.aspx?id=2&amp;dbid=0&amp;repo=Sample""", root.Body)
         Dim invoices As SiteResponse = visitor.Visit("Browse.aspx?id=2")
         Assert.Contains("DocView.aspx?id=10&amp;dbid=0&amp;repo=Sample", invoices.Body)
-        ' One onclick: the search's running indicator, then the post-back to Search.aspx (a browser keeps only the first).
+        ' One onclick (a browser keeps only the first): the search's running indicator, then the post to Search.aspx, which
+        ' the image itself submits (no client submit that names it as the event target), as Search.aspx's quick search expects.
         Dim button As String = Regex.Match(invoices.Body, "<input type=""image"" name=""searchButton""[^>]*>").Value
         Assert.Single(Regex.Matches(button, " onclick="))
-        Assert.Matches("onclick=""ShowSearchRunning\(\);[^""]*WebForm_DoPostback\(&quot;searchButton&quot;,&quot;&quot;,&quot;Search\.aspx\?repo=Sample&amp;dbid=0&quot;", button)
+        Assert.Matches("onclick=""ShowSearchRunning\(\);[^""]*WebForm_DoPostback\(&quot;searchButton&quot;,&quot;&quot;,&quot;Search\.aspx\?repo=Sample&amp;dbid=0&quot;,false,false,false,false,null\)""", button)
         Assert.Contains("<input name=""searchFolderID"" id=""searchFolderID"" type=""hidden"" value=""2"" />", invoices.Body)
     End Sub
 

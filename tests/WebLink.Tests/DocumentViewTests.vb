@@ -124,6 +124,11 @@ Public Class DocumentViewTests
             Assert.Equal(120, image.Width)
             Assert.Equal(CInt(Math.Round(120.0 * stored.Height / stored.Width)), image.Height)
         End Using
+        ' The tiling viewer's thumbnail handler, which reads the visitor's session as well: the page's thumbnail as a PNG.
+        Using image As New Bitmap(New MemoryStream(visitor.Visit("ThumbnailData.aspx?i=13&p=2").Bytes))
+            Assert.Equal(Imaging.ImageFormat.Png, image.RawFormat)
+            Assert.Equal(120, image.Width)
+        End Using
     End Sub
 
     <Fact>

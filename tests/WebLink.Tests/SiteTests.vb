@@ -86,6 +86,13 @@ Public Class SiteTests
     End Sub
 
     <Fact>
+    Public Sub AnOldInternetExplorerIsShownTheUnsupportedBrowserPage()
+        Dim page As SiteResponse = New Visitor("Mozilla/4.0 (compatible; MSIE 8.0; Windows NT 6.1)").Visit("Login.aspx")
+        Assert.Equal(200, page.Status)
+        Assert.Contains("<h1>Browser not supported</h1>", page.Body)
+    End Sub
+
+    <Fact>
     Public Sub BrowseWithoutASignInSendsTheVisitorToLoginWithBrowseAsTheDestination()
         Dim visitor As New Visitor(Visitor.Browser)
 

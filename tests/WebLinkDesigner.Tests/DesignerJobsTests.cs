@@ -267,6 +267,8 @@ namespace WebLinkDesigner.Tests
             Assert.Contains("class=\"SearchResultsHeader\">Results 1-3 of 3", sample.Body);
             Assert.Contains("PropertiesModule", sample.Body);
             Assert.DoesNotContain("MetadataModule", sample.Body);
+            // The preview is styled with the WebLink site's stylesheet.
+            Assert.Contains(".InvisibleText {", sample.Body);
 
             Assert.Equal(true, Call(designer, "ConfigurationService.ashx/SaveSearchResultsOptions", new { vdirName = "WebLink", options }));
             options = Map(Call(designer, "ConfigurationService.ashx/GetSearchResultsOptions", new { vdirName = "WebLink" }));

@@ -45,7 +45,7 @@ namespace WLWebDesigner
 			{
 				Response.ContentType = "text/html";
 				// The second argument keeps the original form data for the transferred request.
-				Server.TransferRequest("~/BrowserUnsupported.aspx", true);
+				Server.Transfer("~/BrowserUnsupported.aspx", true);
 			}
 		}
 

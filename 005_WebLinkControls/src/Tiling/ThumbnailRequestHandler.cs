@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Web;
+using System.Web.SessionState;
 using Obnevio.RepositoryAccess;
 using Obnevio.DocumentServices;
 using System.Drawing.Imaging;
@@ -11,7 +12,7 @@ namespace WebLinkControls.Tiling
     /// <summary>
     /// Async handler for WebLink thumbnail requests.
     /// </summary>
-    class ThumbnailRequestHandler : HttpTaskAsyncHandler
+    class ThumbnailRequestHandler : HttpTaskAsyncHandler, IReadOnlySessionState, IRequiresSessionState
     {
         /// <summary>
         /// Shared by every thumbnail request in the process, so all previews compete for the same
@@ -45,10 +46,10 @@ namespace WebLinkControls.Tiling
             // found that the neighboring thumbnails would take a longer time which causes the page to take longer to load.
             byte[] imageBits = await thumbnailThreadPool.QueueWork<byte[]>(() => {
                 SmartDocumentExporter exporter = new SmartDocumentExporter(conn);
-                exporter.SetExportPage(pageNum);
                 // The entry is cast to DocumentInfo, so a docid that resolves to a folder or other
                 // non-document entry fails with an invalid cast inside the worker.
                 exporter.SetSourceDocument((DocumentInfo)conn.OpenEntries.GetEntry(docid, OpenOption.UseCached, ShortcutOption.FollowShortcut));
+                exporter.SetExportPage(pageNum);
                 exporter.PageFormat = DocumentPageFormat.Png;
                 exporter.Thumbnail = true;
 
