@@ -27,6 +27,8 @@
                 <input id="RunButton" runat="server" type="button" class="btn" />
                 <input id="ResetButton" runat="server" type="button" class="btn" />
             </div>
+            <%-- Enter in a criterion of the form (SearchForm's key handler) runs the search as the Search button does. --%>
+            <script type="text/javascript">function OnExecuteSearch() { document.getElementById("RunButton").click(); }</script>
         </div>
         <div class="SearchResultsPanel">
             <div id="NoSearchRunDiv" runat="server" class="NoSearchRun">

@@ -16,6 +16,9 @@ using Util;
 [assembly: System.Web.UI.WebResource("WebLinkControls.javascript.resources.jQuery.res.js", "application/x-javascript")]
 [assembly: System.Web.UI.WebResource("WebLinkControls.javascript.resources.tether.res.js", "application/x-javascript")]
 [assembly: System.Web.UI.WebResource("WebLinkControls.javascript.resources.bootstrap.res.js", "application/x-javascript")]
+[assembly: System.Web.UI.WebResource("WebLinkControls.javascript.resources.PageDisplay8.res.js", "application/x-javascript")]
+[assembly: System.Web.UI.WebResource("WebLinkControls.javascript.resources.PdfDialog8.res.js", "application/x-javascript")]
+[assembly: System.Web.UI.WebResource("WebLinkControls.javascript.resources.MediaDisplay.res.js", "application/x-javascript")]
 namespace WebLinkControls
 {
 	/// <summary>

@@ -13,7 +13,9 @@ namespace WebLinkControls
     /// The page image of the document viewer (DocView9): the current page as one image from the
     /// page image handler (PageImageData.aspx), drawn at the display's scale, with the annotations
     /// when they are shown and the hits of the source search marked. The page applies the zoom and
-    /// mouse mode of the virtual directory only while the display has none of its own.
+    /// mouse mode of the virtual directory only while the display has none of its own. The pages
+    /// that the pager and the thumbnails publish in the browser ("PageChange") are shown by the
+    /// client script PageDisplay8.res.js.
     /// </summary>
     [ToolboxData("<{0}:ImageDisplay8 runat=server></{0}:ImageDisplay8>"),
     Designer(typeof(ImageDisplay8Designer), typeof(System.ComponentModel.Design.IDesigner))]
@@ -46,6 +48,12 @@ namespace WebLinkControls
 
             m_strings = new Internationalizer();
             m_strings.LoadStrings();
+
+            // The page changes of the viewer's pager reach the page through the publish/subscribe
+            // plug-in of PageDisplay8.res.js, which needs jQuery before it; both are included before
+            // the controls' setup scripts, which they register later, at PreRender.
+            Page.ClientScript.RegisterClientScriptInclude("jQuery", Page.ClientScript.GetWebResourceUrl(typeof(ImageDisplay8), "WebLinkControls.javascript.resources.jQuery.res.js"));
+            Page.ClientScript.RegisterClientScriptInclude("PageDisplay8", Page.ClientScript.GetWebResourceUrl(typeof(ImageDisplay8), "WebLinkControls.javascript.resources.PageDisplay8.res.js"));
         }
 
         protected override void CreateChildControls()
@@ -121,8 +129,10 @@ namespace WebLinkControls
                     scale = pageWidth > 0 ? Math.Min(10000, DEFAULT_WIDTH * 10000 / pageWidth) : 10000;
                 }
 
+                // The page number stays a {0} placeholder here, for the client script that shows the
+                // other pages.
                 string src = string.Format("~/PageImageData.aspx?dId={0}&pageNum={1}&scale={2}&ann={3}&{4}",
-                    m_DocMgr.DocumentInfo.Id, PageNumber, scale, ShowAnnotations ? 1 : 0, Connection.DbOrRepoParam);
+                    m_DocMgr.DocumentInfo.Id, "{0}", scale, ShowAnnotations ? 1 : 0, Connection.DbOrRepoParam);
                 if (SourceSearch != null)
                 {
                     src += "&search=" + HttpUtility.UrlEncode(Convert.ToString(SourceSearch.SearchUuid));
@@ -131,8 +141,12 @@ namespace WebLinkControls
                 {
                     src += "&m=1";
                 }
-                m_PageImage.Src = src;
+                m_PageImage.Src = src.Replace("{0}", PageNumber.ToString());
                 m_PageImage.Alt = m_strings.GetString("STR_DOCUMENT_IMAGE");
+
+                // A page the pager publishes as "PageChange" gets the same image of that page.
+                Page.ClientScript.RegisterStartupScript(typeof(ImageDisplay8), "PageDisplay8" + ClientID,
+                    "$(document).ready(function() { new PageDisplay8(\"" + m_PageImage.ClientID + "\", \"" + Util.StringExtensions.JSEscape(ResolveUrl(src)) + "\"); });", true);
             }
             catch (ObnevioRepositoryException Err)
             {

@@ -76,6 +76,7 @@ namespace WebLinkControls
                 // jQuery is registered here because the startup script relies on
                 // $(document).ready.
                 base.Page.ClientScript.RegisterClientScriptInclude("jQuery", base.Page.ClientScript.GetWebResourceUrl(typeof(MediaDisplay), "WebLinkControls.javascript.resources.jQuery.res.js"));
+                base.Page.ClientScript.RegisterClientScriptInclude("MediaDisplay", base.Page.ClientScript.GetWebResourceUrl(typeof(MediaDisplay), "WebLinkControls.javascript.resources.MediaDisplay.res.js"));
             }
         }
 

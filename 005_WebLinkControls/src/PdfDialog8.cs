@@ -591,6 +591,8 @@ $(document).ready( function() {
       // The script block is keyed by type and name, so it is registered once per page even with
       // several dialogs.
       Page.ClientScript.RegisterClientScriptBlock(typeof(PdfDialog8), "PdfDialog8Setup", Javascript, true);
+      // The client class that the block constructs.
+      Page.ClientScript.RegisterClientScriptInclude("PdfDialog8", Page.ClientScript.GetWebResourceUrl(typeof(PdfDialog8), "WebLinkControls.javascript.resources.PdfDialog8.res.js"));
       // The inherited DisplayDiv is removed before rendering so it does not appear in the dialog
       // output.
       Controls.Remove(DisplayDiv);

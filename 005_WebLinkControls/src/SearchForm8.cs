@@ -102,6 +102,10 @@ namespace WebLinkControls
             EnsureChildControls();
             m_RunButton.Value = m_strings.GetString("STR_SEARCH");
             m_ResetButton.Value = m_strings.GetString("STR_RESET");
+
+            // Enter in a criterion of the form (SearchForm's key handler) runs the search as the Search button does.
+            Page.ClientScript.RegisterClientScriptBlock(typeof(SearchForm8), "OnExecuteSearch",
+                "function OnExecuteSearch() { document.getElementById(\"" + m_RunButton.ClientID + "\").click(); }", true);
         }
 
         private void RunButton_ServerClick(object sender, EventArgs e)

@@ -63,6 +63,9 @@ namespace WebLinkControls {
             m_strings = new Internationalizer();
             m_strings.LoadStrings();
 
+            // The client script that shows the pages the pager publishes, after the jQuery it needs.
+            Page.ClientScript.RegisterClientScriptInclude("jQuery", Page.ClientScript.GetWebResourceUrl(typeof(TextDisplay), "WebLinkControls.javascript.resources.jQuery.res.js"));
+            Page.ClientScript.RegisterClientScriptInclude("PageDisplay8", Page.ClientScript.GetWebResourceUrl(typeof(TextDisplay), "WebLinkControls.javascript.resources.PageDisplay8.res.js"));
         }
 
         protected override void OnPreRender(System.EventArgs e) {
@@ -79,6 +82,11 @@ namespace WebLinkControls {
                 ErrorText.InnerText = m_strings.GetString("STR_TEXT_NOT_AVAILABLE"); ;
                 return;
             }
+
+            // A page the pager publishes as "PageChange" gets its text from the page text handler.
+            string pageTextUrl = ResolveUrl("~/PageTextData.aspx?i=" + m_DocMgr.DocumentInfo.Id + "&p={0}&showAnn=1&" + Connection.DbOrRepoParam);
+            Page.ClientScript.RegisterStartupScript(typeof(TextDisplay), "PageDisplay8" + ClientID,
+                "$(document).ready(function() { new PageDisplay8(\"" + DisplayDiv.ClientID + "\", \"" + pageTextUrl.JSEscape() + "\"); });", true);
 
 			string t;
 

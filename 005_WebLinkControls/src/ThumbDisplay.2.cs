@@ -205,6 +205,8 @@ namespace WebLinkControls
                 // The block is keyed by type and a fixed name, so the page emits it once however
                 // many times it is registered.
                 this.Page.ClientScript.RegisterClientScriptBlock(typeof(ThumbDisplay8), "ThumbDisplay8Setup", Javascript, true);
+                // The client class it constructs, from the site's path that DocView9 names as well.
+                this.Page.ClientScript.RegisterClientScriptInclude("ThumbDisplay8", this.Page.ResolveUrl(UsePaging ? "~/javascript/resources/ThumbDisplay8.res.js" : "~/javascript/resources/ThumbDisplay8s.res.js"));
                 if (UsePaging)
                 {
                     int OldPageNumber = PageNumber;
