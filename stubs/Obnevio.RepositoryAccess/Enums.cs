@@ -101,7 +101,7 @@ namespace Obnevio.RepositoryAccess
         LinkId = 88,
         ShortcutTargetPath = 89,
         RelevanceRanking = 90,
-        QKRelevancy = 91,
+        QKRelevancy = RelevanceRanking,
         SC_PAGE_HIT_COUNT = 92,
         CheckOutStatus = 93,
         CheckedOut = 94,
@@ -260,8 +260,6 @@ namespace Obnevio.RepositoryAccess
                 case SystemColumn.SC_LINK_TARGET:
                 case SystemColumn.LinkId:
                     return SystemColumn.LinkTo;
-                case SystemColumn.QKRelevancy:
-                    return SystemColumn.RelevanceRanking;
                 case SystemColumn.CheckedOut:
                 case SystemColumn.Locked:
                     return SystemColumn.CheckOutStatus;

@@ -103,6 +103,7 @@ Public Class BrowseTests
     Public Sub SortingByNameDescendingReversesTheListAndIsKeptInThePreferencesCookie()
         Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
         Dim page As SiteResponse = visitor.Visit("Browse.aspx?id=3")
+        Assert.Contains("aria-label=""Entry type Shortcut""", page.Body)
         Dim nameSortLink As String = Regex.Match(page.Body, "id=""(TheDocumentBrowser_ctl\d+_SortLink\d+)"" href=""[^""]*"">Name</a>").Groups(1).Value.Replace("_", "$")
         page = visitor.Visit("Browse.aspx?id=3", PostBack(page, nameSortLink))
         Dim ascending As List(Of String) = EntryNames(page)

@@ -45,7 +45,7 @@ Public Class SearchTests
         Dim form As SiteResponse = SearchFormWith(visitor, "Name")
         Dim nameBox As String = InputAfter(form, "Find entries whose name contains:")
         Dim folders As String = Regex.Match(form.Body, "name=""([^""]+)"" checked=""checked"" /><label for=""[^""]+"">Folder</label>").Groups(1).Value
-        Dim shortcuts As String = Regex.Match(form.Body, "name=""([^""]+)"" checked=""checked"" /><label for=""[^""]+"">Include shortcuts</label>").Groups(1).Value
+        Dim shortcuts As String = Regex.Match(form.Body, "name=""([^""]+)"" checked=""checked"" /><label for=""[^""]+"">Shortcut</label>").Groups(1).Value
         Dim results As SiteResponse = RunSearch(visitor, form, New Dictionary(Of String, String) From {{nameBox, "Invoice*"}, {folders, Nothing}, {shortcuts, Nothing}})
         Assert.Equal({10, 11}, ResultIds(results))
         Assert.Contains("Results 1-2 of 2", results.Body)
@@ -130,6 +130,7 @@ Public Class SearchTests
         Dim results As SiteResponse = visitor.Visit("Search.aspx", New Dictionary(Of String, String) From {{"searchBox", "2024"}, {"searchLoc", "1"}, {"searchFolderID", "1"}})
         ' Meeting minutes (13) holds 2024 on two pages, the others on one.
         Assert.Equal(13, ResultIds(results).First())
+        Assert.Contains("class=""CurrentSortDiv"">Relevance</div>", results.Body)
         Assert.DoesNotContain("<option value=""C:", Regex.Match(results.Body, "<option[^>]*>\s*</option>").Value)
     End Sub
 
