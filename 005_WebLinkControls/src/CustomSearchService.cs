@@ -822,6 +822,12 @@ namespace WebLinkControls
         private string m_repoName;
         private List<string> requiredControls;
 
+        // The fields above hold one request's form, so an instance serves one request only.
+        public override bool IsReusable
+        {
+            get { return false; }
+        }
+
     }
 
     [Serializable]

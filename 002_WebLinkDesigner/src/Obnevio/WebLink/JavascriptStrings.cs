@@ -23,7 +23,7 @@ namespace Obnevio.WebLink
 
         public override bool IsReusable
         {
-            get { return true; }
+            get { return false; }
         }
 
         public override void ProcessRequest(HttpContext context)
