@@ -45,9 +45,9 @@ namespace Obnevio.WebLink.Resources
 
             string retVal;
 
-            // Passing true for tryParents means a key missing from the requested culture falls
+            // ResourceManager.GetString means a key missing from the requested culture falls
             // back to the parent and then the neutral strings.
-            retVal = WLStringsResourceManager.GetResourceSet(cultureInfo, true, true).GetString(resourceId);
+            retVal = WLStringsResourceManager.GetString(resourceId, cultureInfo);
             if (retVal != null)
             {
                 retVal = retVal.Replace("$productName", WLConfigHelper.ProductName);
@@ -82,6 +82,27 @@ namespace Obnevio.WebLink.Resources
                 value = value.Replace("$productName", productName);
                 // Add throws on a duplicate key; a resource set enumerates each key once.
                 retVal.Add(entry.Key.ToString(), value.ToString());
+            }
+
+            // Add keys that are only present in the parent or neutral strings.
+            for (CultureInfo parent = cultureInfo.Parent; ; parent = parent.Parent)
+            {
+                ResourceSet parentSet = WLStringsResourceManager.GetResourceSet(parent, true, true);
+                if (parentSet != null)
+                {
+                    foreach (System.Collections.DictionaryEntry parentEntry in parentSet)
+                    {
+                        string key = parentEntry.Key.ToString();
+                        if (!retVal.ContainsKey(key))
+                        {
+                            retVal.Add(key, parentEntry.Value.ToString().Replace("$productName", productName));
+                        }
+                    }
+                }
+                if (parent.Equals(CultureInfo.InvariantCulture))
+                {
+                    break;
+                }
             }
 
             return retVal;
