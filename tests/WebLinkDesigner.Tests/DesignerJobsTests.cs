@@ -209,7 +209,7 @@ namespace WebLinkDesigner.Tests
                 Call(designer, "ConfigurationService.ashx/SaveEmailOptions", new
                 {
                     vdirName = "WebLink",
-                    options = new { smtpServer = "127.0.0.1:" + smtp.Port, replyAddress = "archive@example.com", providerString = "", smtpSsl = false, requireCredentials = false, username = "", password = "", passwordChanged = false, enableCaptcha = false, enforceMaxRecipients = true }
+                    options = new { enableEmail = true, smtpServer = "127.0.0.1:" + smtp.Port, replyAddress = "archive@example.com", providerString = "", smtpSsl = false, requireCredentials = false, username = "", password = "", passwordChanged = false, enableCaptcha = false, enforceMaxRecipients = true }
                 });
                 var options = Map(Call(designer, "ConfigurationService.ashx/GetEmailOptions", new { vdirName = "WebLink" }));
                 Assert.Equal("archive@example.com", options["replyAddress"]);

@@ -718,6 +718,7 @@ namespace WLWebDesigner
             {
                 password = "";
             }
+            wlVDir.AssignedEnableEmail = options.enableEmail;
             wlVDir.AssignedSMTPServer = options.smtpServer;
             wlVDir.AssignedReplyAddress = options.replyAddress;
             wlVDir.AssignedProviderString = options.providerString;
@@ -952,10 +953,11 @@ namespace WLWebDesigner
                                 }
 
                                 // This returns before config.Save, so nothing is persisted.
-                                // However, the repositories already cleared and re-added in memory
-                                // stay changed on the shared configuration object.
+                                // The repositories already cleared and re-added in memory are
+                                // discarded by reloading the shared configuration object.
                                 if (!found)
                                 {
+                                    config.Refresh();
                                     saveResult.success = false;
                                     saveResult.errorMessage = string.Format(Obnevio.WebLink.Resources.StringTable.GetString("ERROR_SAVING_REPO_REENTER_PASSWORD"), rc.database);
                                     return saveResult;

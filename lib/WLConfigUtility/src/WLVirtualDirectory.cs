@@ -191,6 +191,7 @@ namespace WLConfigUtility
         #region E-mail
 
         public bool EnableEmail { get { return GetBool("EnableEmail", true); } }
+        public bool? AssignedEnableEmail { get { return GetAssignedBool("EnableEmail"); } set { Set("EnableEmail", value); } }
         public string SMTPServer { get { return GetString("SMTPServer", string.Empty); } }
         public string AssignedSMTPServer { get { return GetAssigned("SMTPServer"); } set { Set("SMTPServer", value); } }
         public string ReplyAddress { get { return GetString("ReplyAddress", string.Empty); } }
