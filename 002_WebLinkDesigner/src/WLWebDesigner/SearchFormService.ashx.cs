@@ -93,7 +93,7 @@ namespace WLWebDesigner
             foreach (String id in ids)
             {
                 WLSearchForm s = searchForms[id];
-                if (String.Equals(searchFormID, id) || !String.Equals(s.SearchName, searchForm.name))
+                if (String.Equals(searchFormID, id) || String.Equals(searchForm.id, id) || !String.Equals(s.SearchName, searchForm.name))
                 {
                     continue;
                 }
