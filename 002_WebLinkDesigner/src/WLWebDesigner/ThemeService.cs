@@ -235,6 +235,7 @@ namespace WLWebDesigner
                         if (setColor != null)
                         {
                             parentColor.color = setColor.color;
+                            parentColor.allMatch = setColor.allMatch;
                         }
 
                         if (parentColor.subColors != null && parentColor.subColors.Length > 0)
@@ -246,6 +247,7 @@ namespace WLWebDesigner
                                 if (setColor != null)
                                 {
                                     subColor.color = setColor.color;
+                                    subColor.allMatch = setColor.allMatch;
                                 }
 
                                 // allMatch goes false whenever a sub-color differs from a
