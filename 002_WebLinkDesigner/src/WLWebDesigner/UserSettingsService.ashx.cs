@@ -56,35 +56,35 @@ namespace WLWebDesigner
                     }
                 }
 
-                if (attributes.ContainsKey("[Settings]EnableStemming"))
+                if (attributes != null && attributes.ContainsKey("[Settings]EnableStemming"))
                 {
                     options.enableStemming = global::WebLinkControls.UserSettings.GetBooleanValue(attributes["[Settings]EnableStemming"], options.enableStemming);
                 }
-                if (attributes.ContainsKey("[Settings]OpenEdocAsDoc"))
+                if (attributes != null && attributes.ContainsKey("[Settings]OpenEdocAsDoc"))
                 {
                     options.openEdocAsDoc = global::WebLinkControls.UserSettings.GetBooleanValue(attributes["[Settings]OpenEdocAsDoc"], options.openEdocAsDoc);
                 }
-                if (attributes.ContainsKey("[Settings]OpenPDFAsDoc"))
+                if (attributes != null && attributes.ContainsKey("[Settings]OpenPDFAsDoc"))
                 {
                     options.openPdfAsDoc = global::WebLinkControls.UserSettings.GetBooleanValue(attributes["[Settings]OpenPDFAsDoc"], options.openPdfAsDoc);
                 }
-                if (attributes.ContainsKey("[Settings]ColumnGroupedByFoldersAndDocuments"))
+                if (attributes != null && attributes.ContainsKey("[Settings]ColumnGroupedByFoldersAndDocuments"))
                 {
                     options.groupColumnsByEntryType = global::WebLinkControls.UserSettings.GetBooleanValue(attributes["[Settings]ColumnGroupedByFoldersAndDocuments"], options.groupColumnsByEntryType);
                 }
-                if (attributes.ContainsKey("[Search]OpenIfOneResult"))
+                if (attributes != null && attributes.ContainsKey("[Search]OpenIfOneResult"))
                 {
                     options.openIfOneResult = global::WebLinkControls.UserSettings.GetBooleanValue(attributes["[Search]OpenIfOneResult"], options.openIfOneResult);
                 }
-                if (attributes.ContainsKey("[Settings]ImageSearchHitColor"))
+                if (attributes != null && attributes.ContainsKey("[Settings]ImageSearchHitColor"))
                 {
                     options.imageSearchHitColor = attributes["[Settings]ImageSearchHitColor"];
                 }
-                if (attributes.ContainsKey("[Settings]RootId"))
+                if (attributes != null && attributes.ContainsKey("[Settings]RootId"))
                 {
                     int.TryParse(attributes["[Settings]RootId"], out options.rootId);
                 }
-                if (attributes.ContainsKey("[Settings]DownloadOption"))
+                if (attributes != null && attributes.ContainsKey("[Settings]DownloadOption"))
                 {
                     options.downloadOption = attributes["[Settings]DownloadOption"];
                 }
