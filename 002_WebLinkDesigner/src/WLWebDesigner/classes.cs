@@ -345,9 +345,9 @@ namespace WLWebDesigner
             for (int i = 0; i < parseElements.Length; i++)
             {
                 XmlNode tableRowRoot = XmlConfigHelper.AddNode(xmldoc, elementTableRoot, "TableRow");
-                // Every entry is read as a FormElementText here, including the one at i when the
-                // previous pair has just been consumed.
-                if (!String.IsNullOrEmpty(((FormElementText)parseElements[i]).For))
+                // Only a FormElementText with For set and a following element starts a paired row.
+                if (parseElements[i] is FormElementText && !String.IsNullOrEmpty(((FormElementText)parseElements[i]).For)
+                    && i + 1 < parseElements.Length)
                 {
                     for (int j = i; j < i + 2; j++)
                     {
