@@ -136,10 +136,9 @@ namespace WebLinkDesigner.ColorScheme
                 do
                 {
                     sb.Append(m_chars.Current);
-                    // After the last character Current is undefined; the exception it raises is
-                    // caught by GetTokens as Eof.
-                    m_chars.MoveNext();
-                } while (IsText(m_chars.Current));
+                    // Stop after the last character; reading Current past it on the next token
+                    // raises an exception that GetTokens catches as Eof.
+                } while (m_chars.MoveNext() && IsText(m_chars.Current));
                 tokenVal = sb.ToString();
                 return true;
             }
