@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Security;
 using System.Xml.XPath;
 
 namespace WebLinkDesigner
@@ -23,13 +24,12 @@ namespace WebLinkDesigner
         }
 
         /// <summary>
-        /// Name is written without XML escaping, so a quote or angle bracket in it produces
-        /// malformed XML.
+        /// Name is XML-escaped, so a quote or angle bracket in it keeps the XML well formed.
         /// </summary>
         public string ToXml()
         {
             return string.Format("<DisplayEntry Name=\"{0}\" DisplayMode=\"{1}\" ModuleType=\"{2}\">{3}</DisplayEntry>",
-                name, this.displayMode, moduleType, this.SerializeOptions());
+                SecurityElement.Escape(name), this.displayMode, moduleType, this.SerializeOptions());
         }
 
         /// <summary>
@@ -78,24 +78,23 @@ namespace WebLinkDesigner
         }
 
         /// <summary>
-        /// SerializeOptions expects options to be a Dictionary&lt;string, object&gt;, as sent by a
-        /// client. After PopulateOptionsFromXml or the factory, options holds a typed object and
-        /// this cast throws.
+        /// SerializeOptions accepts options as a Dictionary&lt;string, object&gt;, as sent by a
+        /// client, or as the typed object set by PopulateOptionsFromXml or the factory.
         /// </summary>
         private string SerializeOptions()
         {
             switch (moduleType)
             {
                 case ModuleTypeEnum.CONTEXT_HITS:
-                    return new ContextHitsDisplayEntryOptions((Dictionary<string, object>)options).ToXml();
+                    return (options as ContextHitsDisplayEntryOptions ?? new ContextHitsDisplayEntryOptions((Dictionary<string, object>)options)).ToXml();
                 case ModuleTypeEnum.METADATA:
-                    return new MetadataDisplayEntryOptions((Dictionary<string, object>)options).ToXml();
+                    return (options as MetadataDisplayEntryOptions ?? new MetadataDisplayEntryOptions((Dictionary<string, object>)options)).ToXml();
                 case ModuleTypeEnum.THUMBNAILS:
-                    return new ThumbnailDisplayEntryOptions((Dictionary<string, object>)options).ToXml();
+                    return (options as ThumbnailDisplayEntryOptions ?? new ThumbnailDisplayEntryOptions((Dictionary<string, object>)options)).ToXml();
                 case ModuleTypeEnum.ENTRY_PROPERTIES:
-                    return new EntryPropertiesDisplayEntryOptions((Dictionary<string, object>)options).ToXml();
+                    return (options as EntryPropertiesDisplayEntryOptions ?? new EntryPropertiesDisplayEntryOptions((Dictionary<string, object>)options)).ToXml();
                 case ModuleTypeEnum.USER_DEFINED:
-                    return new UserPropertiesDisplayEntryOptions((Dictionary<string, object>)options).ToXml();
+                    return (options as UserPropertiesDisplayEntryOptions ?? new UserPropertiesDisplayEntryOptions((Dictionary<string, object>)options)).ToXml();
                 default:
                     return "";
             }
