@@ -12,10 +12,9 @@ namespace WebLinkDesigner
     class SearchResultXSLTGenerator
     {
         /// <summary>
-        /// This field is static, so the most recently constructed generator decides standalone mode
-        /// for all instances.
+        /// Each generator keeps the standalone mode it was constructed with.
         /// </summary>
-        private static bool m_standalone;
+        private bool m_standalone;
 
         public SearchResultXSLTGenerator(bool standalone)
         {
