@@ -122,13 +122,16 @@ namespace WebLinkCommon
 
             // One reservoir is kept per metric name so repeated option creation reuses the same
             // sample set instead of starting a new one.
-            if (!(defaultUniformReservoirDict.ContainsKey(name)))
+            lock (defaultUniformReservoirDict)
             {
-                defaultUniformReservoirDict.Add(name, new DefaultAlgorithmRReservoir());
+                if (!(defaultUniformReservoirDict.ContainsKey(name)))
+                {
+                    defaultUniformReservoirDict.Add(name, new DefaultAlgorithmRReservoir());
+                }
             }
 
             // The reservoir factory returns the shared instance rather than creating one per call.
-            options.Reservoir = () => { return defaultUniformReservoirDict[name]; };
+            options.Reservoir = () => { lock (defaultUniformReservoirDict) { return defaultUniformReservoirDict[name]; } };
 
             return options;
         }
@@ -183,12 +186,15 @@ namespace WebLinkCommon
                 MeasurementUnit = Unit.Custom(unit)
             };
 
-            if (!(defaultUniformReservoirDict.ContainsKey(name)))
+            lock (defaultUniformReservoirDict)
             {
-                defaultUniformReservoirDict.Add(name, new DefaultAlgorithmRReservoir());
+                if (!(defaultUniformReservoirDict.ContainsKey(name)))
+                {
+                    defaultUniformReservoirDict.Add(name, new DefaultAlgorithmRReservoir());
+                }
             }
 
-            options.Reservoir = () => { return defaultUniformReservoirDict[name]; };
+            options.Reservoir = () => { lock (defaultUniformReservoirDict) { return defaultUniformReservoirDict[name]; } };
 
             return options;
         }
