@@ -182,7 +182,8 @@ namespace WebLinkCommon
         public bool Contains(KeyValuePair<Key, Value> item)
         {
             RemoveExpiredItems();
-            return ((ICollection<KeyValuePair<Key, Value>>)(object)cache).Contains(item);
+            CachedObject<Value> temp;
+            return cache.TryGetValue(item.Key, out temp) && EqualityComparer<Value>.Default.Equals(temp.LFObj, item.Value);
         }
 
         public void CopyTo(KeyValuePair<Key, Value>[] array, int arrayIndex)
@@ -203,7 +204,7 @@ namespace WebLinkCommon
         {
             get
             {
-                return ((ICollection<KeyValuePair<Key, Value>>)(object)cache).IsReadOnly;
+                return false;
             }
         }
 
