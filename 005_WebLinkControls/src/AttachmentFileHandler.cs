@@ -175,6 +175,10 @@ namespace WebLinkControls
                 }
 
             }
+            catch (System.Threading.ThreadAbortException)
+            {
+                throw;
+            }
             catch (Exception Err)
             {
                 // Write to error.log
