@@ -77,10 +77,10 @@ namespace WebLinkControls
                     Response.OutputStream.Flush();
                     return true;
                 });
-                // Each part is followed by a blank line before the next boundary or the closing
-                // boundary.
+                // Each part is followed by a line break, which belongs to the next boundary or the
+                // closing boundary.
                 if (cleanRanges.Count != 1)
-                    Response.Write("\r\n\r\n");
+                    Response.Write("\r\n");
             }
             if (cleanRanges.Count != 1)
             {
