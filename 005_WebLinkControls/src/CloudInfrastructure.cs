@@ -74,8 +74,8 @@ namespace WebLinkControls
         }
 
         /// <summary>
-        /// Returns whatever the JSON deserializes to, which may be null when the body holds "null";
-        /// GetRepositoryInfo then queries again without counting a failure.
+        /// Returns whatever the JSON deserializes to; a body that deserializes to null is thrown as
+        /// a failure, which GetRepositoryInfo counts and retries.
         /// </summary>
         private static CloudInfo QueryMetadataService(string repository)
         {
@@ -130,6 +130,11 @@ namespace WebLinkControls
                     }
                     var js = new JavaScriptSerializer();
                     var cloudInfo = js.Deserialize<CloudInfo>(data);
+                    if (cloudInfo == null)
+                    {
+                        string message = "Querying metadata service at URL " + url + " returned a null result";
+                        throw new MetadataServiceExeption(message);
+                    }
                     return cloudInfo;
                 }
             }
