@@ -1247,7 +1247,7 @@ namespace WebLinkControls
                 // The past expiry makes the browser delete the whole cookie, and with it the
                 // entries for other repositories.
                 XCookie.Expires = DateTime.Now.AddDays(-1d);
-                XCookie.Path = Web.Util.ScopedCookie.GetPath(System.Web.HttpContext.Current.Request);
+                XCookie.Path = Page.Request.ApplicationPath;
 
                 // Hackish, but works for development purposes.
                 if (Page.Request.Url.Host == "localhost")
