@@ -427,7 +427,7 @@ namespace WebLinkControls
         if (elementName == "A") { elementName = "Anchor"; }
         else if ((elementName == "Div") || (elementName == "Span") || (elementName == "Label"))
         {
-          // autoTagName is set here but is not passed to the generic control.
+          // autoTagName is passed to the generic control as its tag name.
           autoTagName = elementName;
           elementName = "GenericControl";
         }
@@ -437,6 +437,7 @@ namespace WebLinkControls
 
           if (string.IsNullOrEmpty(type)) { type = "Text"; }
           else if (type == "Radio") { type = "RadioButton"; }
+          else if (type == "Checkbox") { type = "CheckBox"; }
 
           elementName += type;
         }
@@ -446,6 +447,7 @@ namespace WebLinkControls
         var c = Type.GetType(t);
         if (c != null)
         {
+          if (autoTagName != null) { return new HtmlGenericControl(autoTagName.ToLower(CultureInfo.InvariantCulture)); }
           return (Control)Activator.CreateInstance(c);
         }
       }
@@ -788,7 +790,7 @@ namespace WebLinkControls
       }
 
       // field tokens
-      re = new Regex(@"%\(Field:\[(.+)\]\)");
+      re = new Regex(@"%\(Field:\[(.+?)\]\)");
       for (Match m = re.Match(baseString); m.Success; m = m.NextMatch())
       {
         string t = m.Groups[1].Value;
