@@ -70,10 +70,10 @@ namespace WebLinkControls
             info.requiredControls = requiredControls.ToArray();
 
             WLVirtualDirectory vDir;
-            // The TryGet result is not checked; if no virtual directory is found, vDir stays at
-            // its default and the next line reads from that.
+            // If no virtual directory is found, vDir stays at its default and the grid is not
+            // shown.
             var hasGetDirectory = WLConfigHelper.GetConfiguration(WLConnectionManager.GetAccountId(repoName)).TryGetWLVirtualDirectory(WLConfigHelper.GetVirtualDirectoryName(), out vDir);
-            info.displaySearchResultsGrid = vDir.EnableCustomSearchGridView;
+            info.displaySearchResultsGrid = hasGetDirectory && vDir.EnableCustomSearchGridView;
             return info;
         }
         /// <summary>
@@ -339,9 +339,13 @@ namespace WebLinkControls
 
                 case "DynamicListInput":
                     // Replaces the blank item entirely. BuildDynamicListUI returns null on any
-                    // error, and setting the flag on null then throws a NullReferenceException.
-                    item = BuildDynamicListUI(repoName, node);
-                    item.isUserInputField = true;
+                    // error, in which case the blank item is kept.
+                    var dynamicItem = BuildDynamicListUI(repoName, node);
+                    if (dynamicItem != null)
+                    {
+                        item = dynamicItem;
+                        item.isUserInputField = true;
+                    }
                     break;
 
                 case "br":

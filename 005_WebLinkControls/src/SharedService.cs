@@ -192,7 +192,7 @@ namespace WebLinkControls
             WLVirtualDirectory vdir;
             IConfigurationData config = WLConfigHelper.GetConfiguration(WLConnectionManager.GetAccountId(repoName));
             config.TryGetWLVirtualDirectory(WLConfigHelper.GetVirtualDirectoryName(), out vdir);
-            settings.displaySearchResultsGrid = vdir.EnableSearchGridView;
+            settings.displaySearchResultsGrid = vdir != null && vdir.EnableSearchGridView;
             return settings;
         }
 
