@@ -196,7 +196,7 @@ namespace WebLinkControls
             "                function ShowDropDown(event)\r\n" +
             "                {\r\n" +
             "                    $(\'#" + SearchLocationDropDownContainer.ClientID + "\').toggleClass(\'active\');\r\n" +
-            "                    $(\'#" + SearchLocationDropDown.ID + "\').attr(\'aria-hidden\', \'false\');\r\n" +
+            "                    $(\'#" + SearchLocationDropDown.ClientID + "\').attr(\'aria-hidden\', \'false\');\r\n" +
             "                    return false;\r\n" +
             "                }\r\n" +
             "\r\n" +
@@ -226,18 +226,18 @@ namespace WebLinkControls
             "                function SetSearchLocation(element)\r\n" +
             "                {\r\n" +
             "                    // get rid of selected class on old selection\r\n" +
-            "                    var selIndex = $(\'#" + SearchLocationHidden.ID + "\')[0].value;\r\n" +
+            "                    var selIndex = $(\'#" + SearchLocationHidden.ClientID + "\')[0].value;\r\n" +
             "                    if (selIndex)\r\n" +
             "                    {\r\n" +
             "                        var sel = window.opts.item(parseInt(selIndex));\r\n" +
             "                        $(sel).attr(\'aria-checked\', \'false\');\r\n" +
             "                    }\r\n" +
             "                    // store this as the selected item and add selected class to it\r\n" +
-            "                    $(\'#" + SearchLocationHidden.ID + "\')[0].value = element.index();\r\n" +
-            "                    selIndex = $(\'#" + SearchLocationHidden.ID + "\')[0].value;\r\n" +
+            "                    $(\'#" + SearchLocationHidden.ClientID + "\')[0].value = element.index();\r\n" +
+            "                    selIndex = $(\'#" + SearchLocationHidden.ClientID + "\')[0].value;\r\n" +
             "                    var sel = window.opts.item(parseInt(selIndex));\r\n" +
             "                    $(sel).attr(\'aria-checked\', \'true\');\r\n" +
-            "                    $(\'#" + SearchLocationDropDown.ID + "\').attr(\'aria-activedescendant\', $(sel).attr(\'id\'));\r\n" +
+            "                    $(\'#" + SearchLocationDropDown.ClientID + "\').attr(\'aria-activedescendant\', $(sel).attr(\'id\'));\r\n" +
             "                }\r\n" +
             "\r\n" +
             "                // attach handlers to all of the dropdown items\r\n" +
@@ -251,12 +251,12 @@ namespace WebLinkControls
             "                // by default, select \'current folder\'\r\n";
       // On every page load the client side resets the selection to the current folder, whatever
       // value was posted back.
-      selectDeselectJS += "                $(\'#" + SearchLocationHidden.ID + "\')[0].value = " + ((int)SearchLocationIndex.CurrentFolder).ToString() + ";\r\n";
+      selectDeselectJS += "                $(\'#" + SearchLocationHidden.ClientID + "\')[0].value = " + ((int)SearchLocationIndex.CurrentFolder).ToString() + ";\r\n";
       selectDeselectJS +=
-            "                var selIndex = $(\'#" + SearchLocationHidden.ID + "\')[0].value;\r\n" +
+            "                var selIndex = $(\'#" + SearchLocationHidden.ClientID + "\')[0].value;\r\n" +
             "                var sel = window.opts.item(parseInt(selIndex));\r\n" +
             "                $(sel).attr(\'aria-checked\', \'true\');\r\n" +
-            "                $(\'#" + SearchLocationDropDown.ID + "\').attr(\'aria-activedescendant\', $(sel).attr(\'id\'));\r\n" +
+            "                $(\'#" + SearchLocationDropDown.ClientID + "\').attr(\'aria-activedescendant\', $(sel).attr(\'id\'));\r\n" +
             "            });\r\n" +
             "\r\n" +
             "            </script>";
