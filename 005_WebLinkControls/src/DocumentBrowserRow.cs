@@ -323,9 +323,9 @@ namespace WebLinkControls
                         cell.Attributes["data-placement"] = "bottom";
                         cell.Attributes["data-trigger"] = "hover";
                         string strContent = "";
-                        // This can return null when the lookup fails, and the foreach would then
-                        // throw.
-                        string[] contentForPopover = GetFieldDataArrayFromEntryId(EntryID, (string)ColumnNames[i], TemplateID, Connection);
+                        // This can return null when the lookup fails, and an empty list is then
+                        // used instead.
+                        string[] contentForPopover = GetFieldDataArrayFromEntryId(EntryID, (string)ColumnNames[i], TemplateID, Connection) ?? new string[0];
                         bool isGroupMember = false;
                         foreach (string strValue in contentForPopover)
                         {
