@@ -387,7 +387,7 @@ namespace WebLinkControls
                     {
                         // The extension is upper-cased into the class name, e.g. "pdf" becomes
                         // "EdocPDF".
-                        return iconClass + "DocumentBrowserNameImage ElectronicFileIcon Edoc" + extension.ToUpper();
+                        return iconClass + " DocumentBrowserNameImage ElectronicFileIcon Edoc" + extension.ToUpper();
                     }
 
                     string iconFlags;
