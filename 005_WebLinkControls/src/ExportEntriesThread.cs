@@ -268,6 +268,11 @@ namespace WebLinkControls
 			catch (Exception exception)
 			{
 				Logger.WriteLogEntry(exception, WLLogLevel.Error);
+				if (string.IsNullOrEmpty(ErrorMessage))
+				{
+					ErrorMessage = exception.Message;
+				}
+				SaveState();
 				return;
 			}
 			finally
@@ -629,6 +634,7 @@ namespace WebLinkControls
 			catch (Exception ex)
 			{
 				Logger.WriteLogEntry(ex, WLLogLevel.Error);
+				throw;
 			}
 
 			return docsFoundInFolder;
@@ -707,9 +713,11 @@ namespace WebLinkControls
 					SaveState();
 					if (ioex.HResult == diskFullHresult)
 					{
-						// The partial file is deleted, but when rootDirectory is true its path is
-						// still added to m_filesToZip below.
+						// The partial file is closed and deleted, and its path is not added to
+						// m_filesToZip.
+						locStream.Close();
 						File.Delete(filePath); //delete the corrupted pdf;
+						return;
 					}
 				}
 				catch (Exception ex)
