@@ -42,7 +42,7 @@ namespace WebLinkControls
 			// SetFileContents before this request arrives.
 			string filePath = exportJob.DataStore.GetLocalFile(exportJob);
 
-			using (var fileStream = System.IO.File.Open(filePath, System.IO.FileMode.Open))
+			using (var fileStream = System.IO.File.Open(filePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read))
 			{
 				var length = fileStream.Length;
 				System.Web.HttpContext.Current.Response.AppendHeader("Content-Length", length.ToString());
