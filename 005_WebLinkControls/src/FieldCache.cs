@@ -420,6 +420,7 @@ namespace WebLinkControls
         }
         public List<WLTemplateInfo> GetAllTemplates(Session session)
         {
+            List<WLTemplateInfo> templates;
             using (new LockWrapper(m_AllTemplatesCacheLock))
             {
                 // Loaded once and kept until ResetTemplates is called. A null id is stored as -1
@@ -451,14 +452,14 @@ namespace WebLinkControls
                             }
                         }
                     }
+                    // Sorted once here, under the lock, on the shared list that all callers
+                    // receive. It is case-insensitive.
+                    m_allTemplates.Sort((x, y) => String.Compare(x.name, y.name, true));
                 }
+                templates = m_allTemplates;
             }
 
-            // This sort runs outside the lock on every call, on the shared list that all callers
-            // receive. It is case-insensitive.
-            m_allTemplates.Sort((x, y) => String.Compare(x.name, y.name, true));
-
-            return m_allTemplates;
+            return templates;
         }
         public FieldRights GetFieldRights(FieldInfo field)
         {
