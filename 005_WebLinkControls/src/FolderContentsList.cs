@@ -114,15 +114,15 @@ namespace WebLinkControls
 				if (Listing != null)
 				{
 					FolderInfo entry = Listing.Folder;
-					// If the folder changed, the stale listing is dropped but not reopened here,
-					// so this call returns null. The next call opens the new folder.
+					// If the folder changed, the stale listing is dropped and the new folder
+					// is opened below.
 					if (entry.Id != FolderID)
 					{
 						Listing = null;
 						GC.Collect();
 					}
 				}
-				else
+				if (Listing == null)
 				{
 					FolderInfo foldr = (FolderInfo) Connection.OpenEntries.GetEntry(FolderID, OpenOption.UseCached, ShortcutOption.FollowShortcut);
 
@@ -177,7 +177,7 @@ namespace WebLinkControls
 				return;
 
 			// Look up the row holding the name, as long as it lies within the listing
-			for (int i = listing.GetRowNumberForName(name, 1); i > 0 && i <= rows; i = listing.GetRowNumberForName(name, 1))
+			for (int i = listing.GetRowNumberForName(name, 1); i > 0 && i <= rows; i = listing.GetRowNumberForName(name, i + 1))
 			{
 				// The name is compared case-insensitively against the EntryName column of the row
 				// that was found.
