@@ -567,6 +567,7 @@ namespace WebLinkControls
 					// The opened listing is cached before rows are built so paging calls with
 					// getNewListing false can reuse it.
 					conn.ActiveFolderListing.Listing = folderListing;
+					conn.ActiveFolderListing.ColTypes = fli.colTypes;
 				}
 
 				foreach (EntryListingRow elr in listingRows)
