@@ -33,10 +33,10 @@ namespace WebLinkControls
                     string url = match.Groups[1].Value + "rss/dbid/" + dbid + "/folder/" + FolderId + "/feed.rss" +
                         (WLConnectionManager.CloudMode ? "?repo=" + Connection.DBID : "");
                     string title = Localize("FOLDER_FEED");
-                    // Only the title is HTML-encoded; the URL goes into the attribute as built.
+                    // Both the title and the URL are HTML-encoded before going into the attributes.
                     string link = string.Format("<link rel=\"alternate\" title=\"{0}\" href=\"{1}\" type=\"application/rss+xml\">",
                                 Page.Server.HtmlEncode(title),
-                                url
+                                Page.Server.HtmlEncode(url)
                         );
                     Page.Header.Controls.Add(new LiteralControl(link));
                 }
