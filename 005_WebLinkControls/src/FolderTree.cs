@@ -167,9 +167,9 @@ namespace WebLinkControls
             // have already existed
             FolderTreeBranch Branch = ParentNode.ChildBranch;
             FolderTreeNode Node = null;
-            // The scan stops one short of the last child control, so the final row is never
-            // matched and a folder sitting there gets a duplicate row added.
-            for(int i=0;i<Branch.ChildContainer.Controls.Count-1;i++)
+            // The scan covers every child control, including the final row, so an existing row
+            // for the folder is reused.
+            for(int i=0;i<Branch.ChildContainer.Controls.Count;i++)
             {
                 FolderTreeNode aNode = ((FolderTreeNode)(Branch.ChildContainer.Controls[i]));
                 if(aNode.EntryID == FolderID)
