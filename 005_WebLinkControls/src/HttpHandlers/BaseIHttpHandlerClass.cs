@@ -11,6 +11,7 @@ using System.Security.Claims;
 using System.Web.SessionState;
 using System.Text;
 using System.Diagnostics;
+using System.Runtime.ExceptionServices;
 using Web.Util.Cloud;
 
 namespace WebLinkControls.HttpHandlers
@@ -26,7 +27,8 @@ namespace WebLinkControls.HttpHandlers
         /// <summary>
         /// Finds the method, reads the body as a JSON object, matches its keys to parameters by
         /// name, invokes the method, and returns any non-null result under "data". Exceptions
-        /// thrown inside the invoked method arrive wrapped in TargetInvocationException.
+        /// thrown inside the invoked method arrive wrapped in TargetInvocationException, except
+        /// BadRequestException, which is rethrown unwrapped.
         /// </summary>
         public virtual void ProcessRequest(HttpContext context)
         {
@@ -52,7 +54,20 @@ namespace WebLinkControls.HttpHandlers
                 //build the list of non-primitive function arguments
                 List<object> funcArgList = BuildFuncArgList(deserializeMethodInfo, objDict);
                 //invoke the js method with the deserialized function arguments
-                object funcReturnObject = deserializeMethodInfo.Invoke(this, funcArgList == null ? null : funcArgList.ToArray());
+                object funcReturnObject;
+                try
+                {
+                    funcReturnObject = deserializeMethodInfo.Invoke(this, funcArgList == null ? null : funcArgList.ToArray());
+                }
+                catch (TargetInvocationException tie)
+                {
+                    // A BadRequestException from the method is rethrown unwrapped so it maps to 400.
+                    if (tie.InnerException is System.IdentityModel.BadRequestException)
+                    {
+                        ExceptionDispatchInfo.Capture(tie.InnerException).Throw();
+                    }
+                    throw;
+                }
                 // A null result, including a void method's, still gets a response: the empty
                 // dictionary serializes as "{}".
                 if (funcReturnObject != null)
