@@ -329,11 +329,11 @@ StartImageViewer = function(successCallback)
             if (m_DocMgr != null && m_DocMgr.DocumentInfo != null)
             {
                 DocumentPageCache Cache = m_Connection.PageCache.GetPages(m_Connection, m_DocMgr.DocumentInfo.Id, OpenOption.UseCached);
-                // Loop starts at 1 and stops before GetPageCount, so the last page is not visited.
-                // Each call overwrites the same keys, so only the last visited page's values
-                // remain.
-                for (int PageOn = 1; PageOn < Cache.GetPageCount(); PageOn++)
+                // Loop visits pages 1 through GetPageCount, and only the current page's values
+                // are recorded.
+                for (int PageOn = 1; PageOn <= Cache.GetPageCount(); PageOn++)
                 {
+                    if (PageOn != PageNumber) continue;
                     WLPageInfo wlPage = Cache.GetPage(PageOn);
                     BuildPageInfo(wlPage);
                 }
@@ -765,10 +765,6 @@ StartImageViewer = function(successCallback)
         {
             base.SetPage(SourcePage, PageNumber);
 
-            // SourcePage is dereferenced here, before the null check inside the try, so a null
-            // page throws outside the error handling.
-            WLPageInfo wlPage = new WLPageInfo{LFPageInfo = SourcePage, ImageHeight = SourcePage.ImageHeight, ImageWidth = SourcePage.ImageWidth};
-
             try
             {
                 // PageInfo is built before these early returns, so a page with no image still
@@ -776,6 +772,8 @@ StartImageViewer = function(successCallback)
                 // stay as they were before.
                 if (SourcePage == null || PageNumber == 0) return;
                 if(!SourcePage.HasImage) return;
+                // SourcePage is dereferenced only after the null check above.
+                WLPageInfo wlPage = new WLPageInfo{LFPageInfo = SourcePage, ImageHeight = SourcePage.ImageHeight, ImageWidth = SourcePage.ImageWidth};
                 BuildPageInfo(wlPage);
                 // Child controls must exist before StickySpan and AttachmentSpan are used below.
                 EnsureChildControls();
