@@ -14,15 +14,15 @@ namespace WebLinkControls
     internal class JavascriptStrings : BaseIHttpHandlerClass
     {
         /// <summary>
-        /// Stored on the instance and overwritten by every request. IsReusable returning true lets
-        /// ASP.NET reuse one instance across requests, so concurrent requests share this field.
+        /// Stored on the instance and overwritten by every request. IsReusable returns false, so
+        /// ASP.NET does not reuse one instance across requests and they do not share this field.
         /// </summary>
         private string cultureName = string.Empty;
 
         #region ================================================ PUBLIC ====
         public override bool IsReusable
         {
-            get { return true; }
+            get { return false; }
         }
 
         public override void ProcessRequest(HttpContext context)
