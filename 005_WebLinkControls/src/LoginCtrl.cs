@@ -235,16 +235,17 @@ namespace WebLinkControls
 					Obnevio.RepositoryAccess.RepositoryRegistrationCollection repoRegistrations = Server.GetAllRepositories();
 					foreach(Obnevio.RepositoryAccess.RepositoryRegistration repoReg in repoRegistrations)
 					{
-						// The option value is the registration's server name. The ServerName
-						// getter then takes the text after the first "-" of this value.
-						DBSelect.Items.Add(new ListItem(repoReg.Name, repoReg.ServerName));
+						// The option value is the item's position, a "-", then the registration's
+						// server name. The ServerName getter then takes the text after the first
+						// "-" of this value.
+						DBSelect.Items.Add(new ListItem(repoReg.Name, DBSelect.Items.Count.ToString() + "-" + repoReg.ServerName));
 					}
 				}
 				else
 				{
 					foreach(DataBasePair pair in m_DBList)
 					{
-						DBSelect.Items.Add(new ListItem(pair.RepositoryName, pair.ServerName));
+						DBSelect.Items.Add(new ListItem(pair.RepositoryName, DBSelect.Items.Count.ToString() + "-" + pair.ServerName));
 					}
 				}
 			} 
