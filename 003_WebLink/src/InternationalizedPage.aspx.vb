@@ -57,7 +57,8 @@ Public Class InternationalizedPage
         Dim destination As String = Request.QueryString("dest")
         If Not String.IsNullOrEmpty(destination) Then
             destination = System.Uri.UnescapeDataString(destination)
-            Dim destinationQueryString As Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(destination)
+            Dim start As Integer = destination.IndexOf("?")
+            Dim destinationQueryString As Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(If(start >= 0, destination.Substring(start), destination))
             If Not String.IsNullOrEmpty(destinationQueryString("preview")) Then
                 previewKey = destinationQueryString("preview")
             End If

@@ -727,6 +727,7 @@ namespace WebLinkControls
                 catch (Exception)
                 { }
 
+                if (vd != null)
                 foreach(var loginEntry in vd.LoginEntries)
 			    {
                     // Row format is Database###DisplayName###D|L###true|false###DBID, for example
@@ -1230,7 +1231,8 @@ namespace WebLinkControls
             if (!complete && !String.IsNullOrEmpty(Page.Request.QueryString["dest"]))
             {
                 string destination = Uri.UnescapeDataString(Page.Request.QueryString["dest"]);
-                NameValueCollection nvc = HttpUtility.ParseQueryString(destination);
+                int start = destination.IndexOf("?");
+                NameValueCollection nvc = HttpUtility.ParseQueryString(start >= 0 ? destination.Substring(start) : destination);
                 if (nvc["dbid"] != null)
                 {
                     int.TryParse(nvc["dbid"].ToString(), out dbid);
