@@ -200,6 +200,7 @@ namespace WebLinkControls
             {
                 if (stream != null)
                 {
+                    stream.Dispose();
                     stream = null;
                 }
                 if (m_manualResetEvent != null)
