@@ -32,10 +32,10 @@ namespace WebLinkControls
     }
 
     /// <summary>
-    /// The tag template in ToolboxData is left exactly as it is.
+    /// The tag template in ToolboxData is the markup added when the control is dropped onto a page.
     /// </summary>
     [
-    ToolboxData("<{0}:MediaStreamLink runat=server></{0}:ElectFileLink>"),
+    ToolboxData("<{0}:MediaStreamLink runat=server></{0}:MediaStreamLink>"),
     Designer(typeof(MediaStreamLinkDesigner))
     ]
     public sealed class MediaStreamLink : DocumentDisplay
