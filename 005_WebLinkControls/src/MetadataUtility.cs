@@ -112,15 +112,17 @@ namespace WebLinkControls
             EntryListingSettings settings = new EntryListingSettings();
 			settings.AddColumn(SystemColumn.TemplateId);
 
-			SingleEntryListing list = new SingleEntryListing(entryID, settings, sess);
-			int templateID = -1;
-			// The listing is 1-based. A missing or DBNull template id gives -1.
-			object val = list.GetDatum(1, SystemColumn.TemplateId);
-			if (val != DBNull.Value && val != null)
+			using (SingleEntryListing list = new SingleEntryListing(entryID, settings, sess))
 			{
-				templateID = (int)val;
+				int templateID = -1;
+				// The listing is 1-based. A missing or DBNull template id gives -1.
+				object val = list.GetDatum(1, SystemColumn.TemplateId);
+				if (val != DBNull.Value && val != null)
+				{
+					templateID = (int)val;
+				}
+				return templateID;
 			}
-			return templateID;
 		}
 
 		public static TemplateInfo GetTemplateByEntryID(Session session, int entryID, WLConnection conn)
