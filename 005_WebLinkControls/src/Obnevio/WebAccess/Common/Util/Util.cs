@@ -181,12 +181,11 @@ namespace Obnevio.WebAccess.Common.Util
       if (other == null)
         return false;
 
-      // SequenceEqual calls the object Equals override, not this overload, so list items compare
-      // by reference; two lists of equal but distinct column objects are unequal unless the items
-      // are the same instances. A null list equals only another null list, and a non-null list
-      // against a null one throws from SequenceEqual.
+      // List items are compared pairwise with XmlSingleColumnInfo.Equals, so two lists of equal
+      // but distinct column objects are equal. A null list equals only another null list.
       return (FolderID == other.FolderID && (ReferenceEquals(Columns, other.Columns) ||
-        Columns != null && Columns.SequenceEqual(other.Columns)));
+        Columns != null && other.Columns != null && Columns.Count == other.Columns.Count &&
+        Columns.Zip(other.Columns, (a, b) => a == null ? b == null : a.Equals(b)).All(x => x)));
     }
   } // end XmlUniqueFolderLayout
 
@@ -219,7 +218,8 @@ namespace Obnevio.WebAccess.Common.Util
         return false;
 
       return ReferenceEquals(Columns, other.Columns) ||
-        Columns != null && Columns.SequenceEqual(other.Columns);
+        Columns != null && other.Columns != null && Columns.Count == other.Columns.Count &&
+        Columns.Zip(other.Columns, (a, b) => a == null ? b == null : a.Equals(b)).All(x => x);
     }
   }// end XmlAllFoldersLayout
 
@@ -253,7 +253,8 @@ namespace Obnevio.WebAccess.Common.Util
         return false;
 
       return (ReferenceEquals(Columns, other.Columns) ||
-        Columns != null && Columns.SequenceEqual(other.Columns));
+        Columns != null && other.Columns != null && Columns.Count == other.Columns.Count &&
+        Columns.Zip(other.Columns, (a, b) => a == null ? b == null : a.Equals(b)).All(x => x));
     }
   } // end XmlRecycleBinLayout
 
@@ -297,7 +298,8 @@ namespace Obnevio.WebAccess.Common.Util
         return false;
 
       return (ReferenceEquals(Columns, other.Columns) ||
-        Columns != null && Columns.SequenceEqual(other.Columns));
+        Columns != null && other.Columns != null && Columns.Count == other.Columns.Count &&
+        Columns.Zip(other.Columns, (a, b) => a == null ? b == null : a.Equals(b)).All(x => x));
     }
   }// end XmlSearchLayout
 
@@ -340,7 +342,8 @@ namespace Obnevio.WebAccess.Common.Util
         return false;
 
       return (ReferenceEquals(Columns, other.Columns) ||
-        Columns != null && Columns.SequenceEqual(other.Columns));
+        Columns != null && other.Columns != null && Columns.Count == other.Columns.Count &&
+        Columns.Zip(other.Columns, (a, b) => a == null ? b == null : a.Equals(b)).All(x => x));
     }
   } // end XmlRecentItemsLayout
 
@@ -380,7 +383,8 @@ namespace Obnevio.WebAccess.Common.Util
         return false;
 
       return (Name == other.Name && (ReferenceEquals(Columns, other.Columns) ||
-        Columns != null && Columns.SequenceEqual(other.Columns)));
+        Columns != null && other.Columns != null && Columns.Count == other.Columns.Count &&
+        Columns.Zip(other.Columns, (a, b) => a == null ? b == null : a.Equals(b)).All(x => x)));
     }
 
     /// <summary>
