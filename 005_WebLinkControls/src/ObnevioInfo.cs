@@ -31,8 +31,8 @@ namespace WebLinkControls
 
 
         /// <summary>
-        /// The isSource argument is accepted but never stored, so IsAuditLogSource stays false
-        /// through every chained constructor.
+        /// The isSource argument is stored in IsAuditLogSource, and every chained constructor
+        /// passes it through.
         /// </summary>
         public ObnevioInfo(String server, String repos, String user, String pw, Boolean useSSL, Boolean isSource)
         {
@@ -41,6 +41,7 @@ namespace WebLinkControls
             UserName = user;
             Password = pw;
             UseSSL = useSSL;
+            IsAuditLogSource = isSource;
         }
 
         public ObnevioInfo(String server, String repos, String user, String pw, String guid, Boolean useSSL, Boolean isSource)
