@@ -239,6 +239,7 @@ namespace WebLinkControls
                     }
                 }
 
+                entry.Dispose();
                 objPersist.Value = null;
 
             }
