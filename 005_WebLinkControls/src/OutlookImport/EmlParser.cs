@@ -296,7 +296,7 @@ namespace WebLinkControls.OutlookImport
         /// Each repetition adds one capture to groups 1 and 2, so the list is read pairwise by
         /// index in ParseList.
         /// </summary>
-        private static System.Text.RegularExpressions.Regex emailListRegex = new(@"(?:\s*([^<>]+)\s*<?([^<>]*)>?,?)+", System.Text.RegularExpressions.RegexOptions.Compiled);
+        private static System.Text.RegularExpressions.Regex emailListRegex = new(@"(?:\s*((?:""[^""]*""|[^<>,])+)\s*<?([^<>,]*)>?,?)+", System.Text.RegularExpressions.RegexOptions.Compiled);
 
         public static EmlAddress ParseAddress(string addressString)
         {
@@ -384,10 +384,10 @@ namespace WebLinkControls.OutlookImport
         }
 
         /// <summary>
-        /// Each encoded word is "=?charset?B-or-Q?text?=", and any text up to the next '=' is
-        /// skipped, so plain words between encoded words are lost from the decoded subject.
+        /// Each encoded word is "=?charset?B-or-Q?text?=", and group 5 keeps any text up to the
+        /// next '=', so plain words between encoded words stay in the decoded subject.
         /// </summary>
-        private static System.Text.RegularExpressions.Regex subjectUtf8Regex = new(@"(=\?([^=?]+)\?([QB])\?([^?]*)\?=[^=]*)+", System.Text.RegularExpressions.RegexOptions.Compiled);
+        private static System.Text.RegularExpressions.Regex subjectUtf8Regex = new(@"(=\?([^=?]+)\?([QB])\?([^?]*)\?=([^=]*))+", System.Text.RegularExpressions.RegexOptions.Compiled);
 
         public EmlParser()
         {
@@ -436,9 +436,10 @@ namespace WebLinkControls.OutlookImport
                         var match = subjectUtf8Regex.Match(header.RawValue);
                         if (match.Success)
                         {
-                            // Subject is reset before the encoded words are appended, so only
-                            // decoded words make up the result.
-                            eml.Subject = "";
+                            // Subject starts with the text before the first encoded word; plain
+                            // text after each word is kept unless it is only whitespace between
+                            // two encoded words.
+                            eml.Subject = header.RawValue.Substring(0, match.Index);
                             var groups = match.Groups;
                             for (int i = 0; i < groups[1].Captures.Count; ++i)
                             {
@@ -458,7 +459,12 @@ namespace WebLinkControls.OutlookImport
                                     string msg = new QuotedPrintableHeaderDecoder().Decode(new List<string>() { data2 }, encoder);
                                     eml.Subject += msg;
                                 }
+
+                                string between = groups[5].Captures[i].Value;
+                                if (i == groups[1].Captures.Count - 1 || between.Trim().Length > 0)
+                                    eml.Subject += between;
                             }
+                            eml.Subject += header.RawValue.Substring(match.Index + match.Length);
                         }
                         else
                         {
@@ -499,9 +505,13 @@ namespace WebLinkControls.OutlookImport
                 }
                 else if (header.Name == Keywords.MimeVersion)
                 {
-                    // Version.Parse throws on text such as "1.0 (comment)", and that exception
-                    // leaves this method uncaught.
-                    Version ver = Version.Parse(header.RawValue);
+                    // A trailing comment is stripped first, because Version.Parse throws on text
+                    // such as "1.0 (comment)".
+                    string strVersion = header.RawValue;
+                    int parens = strVersion.IndexOf('(');
+                    if (parens >= 0)
+                        strVersion = strVersion.Substring(0, parens);
+                    Version ver = Version.Parse(strVersion.Trim());
                     if (ver > SupportedMimeVersion)
                         throw new ArgumentException("email is unsupported version " + ver);
                 }
@@ -744,8 +754,7 @@ namespace WebLinkControls.OutlookImport
 
         public void ProcessEml(System.IO.StreamReader inStream, System.IO.StreamWriter outStream)
         {
-            // The counter starts at -1, so lines before the first separator use index -1, which
-            // fails the array lookup unless removeArray is empty.
+            // The counter starts at -1, so lines before the first separator are always kept.
             int nAttachCount = -1;
             // bHasRemovePart is computed but nothing below reads it.
             bool bHasRemovePart = !this.removeArray.All(v => v);
@@ -765,7 +774,7 @@ namespace WebLinkControls.OutlookImport
 
                 // A true entry drops every line of that part, its separator included; parts past
                 // the end of the array are always kept.
-                if (nAttachCount >= this.removeArray.Length || this.removeArray[nAttachCount] == false)
+                if (nAttachCount < 0 || nAttachCount >= this.removeArray.Length || this.removeArray[nAttachCount] == false)
                 {
                     outStream.WriteLine(line);
                 }
