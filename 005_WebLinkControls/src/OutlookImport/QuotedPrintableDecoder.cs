@@ -59,6 +59,11 @@ namespace WebLinkControls.OutlookImport
                 }
             }
 
+            if (buffer != null)
+            {
+                builder.Append(encoding.GetString(buffer.ToArray()));
+            }
+
             return builder.ToString();
         }
 
