@@ -294,12 +294,11 @@ namespace WebLinkControls
                 "\t\tvar pdfkey = xmldom.getElementsByTagName(\"key\").item(0).childNodes.item(0).nodeValue;\n";
 
             // When export reasons are configured and third-party access is audited, the click
-            // routes through ExportReason and the handler is closed inside this string, which is
-            // why this branch returns before the shared closing tag is appended.
+            // routes through ExportReason and the handler is closed inside this string, before
+            // the shared closing tag is appended.
             if (Connection.Session.SuccessAuditMask.HasFlag(AuditClasses.ThirdPartyAccess) && Connection.GetAuditReasons(Obnevio.RepositoryAccess.Audit.AuditEventType.Export).Count > 0)
             {
-                ClickHandler.Text += "ExportReason(\"" + TransitionalURL + "?Key=\" + pdfkey);};</script>\n";
-                return;
+                ClickHandler.Text += "ExportReason(\"" + TransitionalURL + "?Key=\" + pdfkey);};\n";
             }
             else if (AutoLaunch)
             {
