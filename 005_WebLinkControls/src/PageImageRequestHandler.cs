@@ -165,7 +165,7 @@ namespace WebLinkControls
 				// Always at least 1: the DPI ratio or its inverse, whichever is larger.
 				float actualScale = (dpiRatio >= 1) ? dpiRatio : (float)1.0 / dpiRatio;
 				int finalScale = (int)Math.Ceiling(scale * actualScale);
-				double overallScaleFactor = finalScale * 1.0 / scale;
+				double overallScaleFactor = finalScale * 1.0;
 				double thisImageResolution = page.ImageHeight * page.ImageWidth;
 				double resolutionCheck = thisImageResolution * (overallScaleFactor / 10000.0) * (overallScaleFactor / 10000.0);
 
