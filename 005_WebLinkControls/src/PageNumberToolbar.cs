@@ -506,6 +506,7 @@ namespace WebLinkControls
 					try
 					{
 						di = (DocumentInfo)Connection.OpenEntries.GetEntry(this.DocumentID, OpenOption.UseCached, ShortcutOption.FollowShortcut);
+						m_DocMgr.DocumentInfo = di;
 					}
 					catch (ObnevioRepositoryException lfe)
 					{								
