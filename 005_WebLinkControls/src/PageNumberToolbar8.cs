@@ -557,6 +557,7 @@ namespace WebLinkControls
                         // Shortcuts resolve to their target. An entry that is not a document fails
                         // the cast and reaches the general catch.
                         di = (DocumentInfo) Connection.OpenEntries.GetEntry(DocumentID, OpenOption.UseCached, ShortcutOption.FollowShortcut);
+                        m_DocMgr.DocumentInfo = di;
                     }
                     catch (ObnevioRepositoryException LER)
                     {
