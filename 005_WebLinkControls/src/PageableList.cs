@@ -223,11 +223,11 @@ namespace WebLinkControls
 		private void PageUpOrDown(int AmountToPageBy)
 		{
 			// The last-page sentinel is recognised after multiplication by MaxLength. The start
-			// becomes the first row after the last full page, e.g. 60 rows at 25 per page gives
+			// becomes the first row of the last page, e.g. 60 rows at 25 per page gives
 			// 51.
 			if (AmountToPageBy == (LAST_PAGE_ID * this.MaxLength))
 			{
-				this.StartIndex = (this.TotalChildren / this.MaxLength) * this.MaxLength + 1;
+				this.StartIndex = ((this.TotalChildren - 1) / this.MaxLength) * this.MaxLength + 1;
 			}
 			else
 			{
@@ -531,7 +531,7 @@ namespace WebLinkControls
 			this.NextLink.changeLink(String.Format(UrlFormat, (this.StartIndex + this.MaxLength)));
 
 			this.LastPageLink.changeVisibility(this.StartIndex + this.ChildrenDisplayed <= this.TotalChildren);
-			this.LastPageLink.changeLink(String.Format(UrlFormat, ((this.TotalChildren / this.MaxLength) * this.MaxLength + 1).ToString()));
+			this.LastPageLink.changeLink(String.Format(UrlFormat, (((this.TotalChildren - 1) / this.MaxLength) * this.MaxLength + 1).ToString()));
 
 			// The current page number only shows when there is more than one page.
 			this.CurrentPageMarker.Visible = this.PrevLink.isVisible() | this.NextLink.isVisible();

@@ -995,9 +995,9 @@ namespace WebLinkControls
                 if (resultCount > resultsPerPage)
                 {
                     writer.WriteAttributeString("FirstSet", linkCallback(1));
-                    // For example, 45 results at 20 per page gives (45/20)*20 + 1 = 41 with
+                    // For example, 45 results at 20 per page gives ((45-1)/20)*20 + 1 = 41 with
                     // integer division.
-                    int lastSetStartIndex = (((resultCount / resultsPerPage) * resultsPerPage) + 1);
+                    int lastSetStartIndex = ((((resultCount - 1) / resultsPerPage) * resultsPerPage) + 1);
                     writer.WriteAttributeString("LastSet", linkCallback(lastSetStartIndex));
                 }
 
