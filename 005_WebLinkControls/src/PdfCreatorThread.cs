@@ -122,6 +122,8 @@ namespace WebLinkControls
 
         internal void CreatePDF(DocumentInfo doc)
         {
+            WindowsImpersonationContext impersonationContext = null;
+            bool counted = false;
             try
             {
                 //Disable elapcsed time monitoring to avoid preemptive vdir reboot
@@ -129,10 +131,11 @@ namespace WebLinkControls
 
                 // Impersonation applies to the current thread for the rest of the export,
                 // including the temp file writes.
-                m_toImpersonate.Impersonate();
+                impersonationContext = m_toImpersonate.Impersonate();
                 // A nonzero count keeps the deleter from removing the shared parent directory
-                // while exports are running. The count is decremented only on the success path.
+                // while exports are running. The count is decremented on every path.
                 System.Threading.Interlocked.Increment(ref PDFDeleterThread.s_CreatingPDF);
+                counted = true;
 
                 //log info
                 WLConnection.LogError(WLLogLevel.Trace, 0, "Creating PDF for pages " + m_pageRange + " of document " + doc.Id);
@@ -212,6 +215,7 @@ namespace WebLinkControls
 
                 //check point
                 System.Threading.Interlocked.Decrement(ref PDFDeleterThread.s_CreatingPDF);
+                counted = false;
             }
             catch (ObnevioRepositoryException e)
             {
@@ -246,6 +250,16 @@ namespace WebLinkControls
 
                 //Enable elapsed time moniter after task completes
                 WLTaskManager.EndTaskProtection(String.Format("CreatePDF-{0}", Token));
+
+                if (counted)
+                {
+                    System.Threading.Interlocked.Decrement(ref PDFDeleterThread.s_CreatingPDF);
+                }
+
+                if (impersonationContext != null)
+                {
+                    impersonationContext.Undo();
+                }
             }
         }
 
