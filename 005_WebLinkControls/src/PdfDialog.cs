@@ -419,7 +419,7 @@ function hidePdfDialog()
                             string tmpWatermark = wmark[i];
 
                             if (defaultWatermarkIndex < 0 && tmpWatermark == strDefaultWatermark)
-                                defaultWatermarkIndex = i - 1;
+                                defaultWatermarkIndex = i;
 
                             WatermarkList.Items.Add(tmpWatermark);
                         }
@@ -434,9 +434,9 @@ function hidePdfDialog()
                             m_DocMgr.WatermarkIndexOffset = 1;
                         }
 
-                        // The first entry is always preselected, and DefaultWatermark takes its
+                        // The default entry is preselected, and DefaultWatermark takes its
                         // text.
-                        WatermarkList.SelectedIndex = 0;
+                        WatermarkList.SelectedIndex = defaultWatermarkIndex;
                         DefaultWatermark = WatermarkList.SelectedValue;
                         WatermarkSpan.Visible = true;
                     }
@@ -465,9 +465,10 @@ function hidePdfDialog()
                             + document.getElementById('" + StartPageBox.ClientID + @"').value
                             + '&EndPage=' + document.getElementById('" + EndPageBox.ClientID + @"').value;
 
+                        watermark -= " + this.m_DocMgr.WatermarkIndexOffset.ToString() + @";
                         if (watermark >= 0)
                         {
-                            pdfurl += '&Watermark=' + watermark + " + this.m_DocMgr.WatermarkIndexOffset.ToString() + @";
+                            pdfurl += '&Watermark=' + watermark;
                         }
 
                 		var xmlobj;
