@@ -479,7 +479,7 @@ namespace WebLinkControls
           {
             string watermarkText = watermarks[i];
             if (defaultWatermarkIndex < 0 && watermarkText == vWatermark)
-              defaultWatermarkIndex = i - 1;
+              defaultWatermarkIndex = i;
             this.WatermarkList.Items.Add(watermarkText);
           }
           // When the configured default is not among the server's watermarks, it is inserted at
@@ -491,8 +491,8 @@ namespace WebLinkControls
             defaultWatermarkIndex = 0;
             this.m_DocMgr.WatermarkIndexOffset = 1;
           }
-          // The first entry is always selected, and DefaultWatermark is updated to its text.
-          this.WatermarkList.SelectedIndex = 0;
+          // The default entry is selected, and DefaultWatermark is updated to its text.
+          this.WatermarkList.SelectedIndex = defaultWatermarkIndex;
           this.DefaultWatermark = this.WatermarkList.SelectedValue;
           this.WatermarkSpan.Visible = true;
         }
@@ -663,10 +663,10 @@ $(document).ready( function() {
         if (WatermarkIndex != null)
         {
           int index = -1;
-          if (int.TryParse(WatermarkIndex, out index) && index > 0)
+          if (int.TryParse(WatermarkIndex, out index) && index >= 0)
           {
             WatermarkCollection watermarks = connection.Session.GetWatermarks();
-            watermarkText = watermarks[index + 1];
+            watermarkText = watermarks[index];
           }
         }
 
