@@ -275,7 +275,7 @@ namespace WebLinkControls
                         }
                         m = m.NextMatch();
                     }
-                    Regex r2 = new Regex(@"%\(Field:[(.+)]\)");
+                    Regex r2 = new Regex(@"%\(Field:\[(.+?)\]\)");
                     m = r2.Match(strVal);
                     while (m.Success)
                     {
@@ -439,7 +439,7 @@ namespace WebLinkControls
                         }
                         m = m.NextMatch();
                     }
-                    Regex r2 = new Regex(@"%\(Field:[(.+)]\)");
+                    Regex r2 = new Regex(@"%\(Field:\[(.+?)\]\)");
                     m = r2.Match(strVal);
                     while (m.Success)
                     {
@@ -787,7 +787,7 @@ namespace WebLinkControls
                     if (m_op == ConstraintOperator.NotEqualTo)
                     {
                         formatString = escapeWildcards ?
-                            "({LF:Name=\"*\",Type=\"DB\"} - (\"*{0}*\"))" : "({LF:Name=\"*\",Type=\"DB\"} - (\"{0}\"))";
+                            "({{LF:Name=\"*\",Type=\"DB\"}} - (\"*{0}*\"))" : "({{LF:Name=\"*\",Type=\"DB\"}} - (\"{0}\"))";
                     }
                     else
                     {
