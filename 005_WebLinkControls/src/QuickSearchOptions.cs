@@ -179,6 +179,8 @@ namespace WebLinkControls
                     foreach (string qsOptionPair in qsOptionPairs)
                     {
                         string[] qsOptionValues = qsOptionPair.Split(":".ToCharArray());
+                        if (qsOptionValues.Length < 2)
+                            continue;
                         // Dictionary.Add throws on a duplicate key. A repeated key within the
                         // matching entry therefore throws here rather than overwriting the earlier
                         // value.
@@ -550,6 +552,13 @@ namespace WebLinkControls
             if (!AllowQuickSearchChanges && !AllowFuzzyChanges)
             {
                 Page.Request.Cookies.Remove(CookieName);
+                HttpCookie expiredCookie = new HttpCookie(CookieName);
+                expiredCookie.Expires = DateTime.Now.AddDays(-1);
+                if (Page.Request.Url.Host == "localhost")
+                {
+                    expiredCookie.Path = Page.Request.ApplicationPath;
+                }
+                Page.Response.Cookies.Add(expiredCookie);
                 return;
             }
 
@@ -571,11 +580,11 @@ namespace WebLinkControls
             {
                 // Produces, for example, "1_Letters_2". OnLoad splits on "_" and expects the type
                 // in position 1 and the amount in position 2.
-                fuzzyOpts = string.Format("{0}_{1}_{2}", "1", LETTERS_STRING, m_fuzzyLettersTextBox.Text);
+                fuzzyOpts = string.Format("{0}_{1}_{2}", "1", LETTERS_STRING, IsLettersTBValid() ? m_fuzzyLettersTextBox.Text.Trim() : m_defaultFuzzyLetters.ToString());
             }
             else
             {
-                fuzzyOpts = string.Format("{0}_{1}_{2}", "1", PERCENTAGE_STRING, m_fuzzyPercentageTextBox.Text);
+                fuzzyOpts = string.Format("{0}_{1}_{2}", "1", PERCENTAGE_STRING, IsPercentageTBValid() ? m_fuzzyPercentageTextBox.Text.Trim() : m_defaultFuzzyPercentage.ToString());
             }
             
             string qsOptions = string.Format("{5}:{0} {6}:{1} {7}:{2} {8}:{3} {9}:{4}",
