@@ -1269,6 +1269,8 @@ namespace WebLinkControls
 					int i = 0;
 					foreach (IEntryLinkInfo iinfo in entryLinkCollection)
 					{
+					  try
+					  {
 						EntryLinkInfo linkInfo = (EntryLinkInfo)iinfo;
 						EntryLinkTypeInfo entryLinkTypeInfo = EntryLinkType.GetInfo(linkInfo.EntryLinkTypeId, conn.Session);
 						DocumentRelationshipEntryInfo drei = new DocumentRelationshipEntryInfo();
@@ -1325,10 +1327,15 @@ namespace WebLinkControls
 							md.documentRelationships[i] = drei;
 						}
 						i++;
+					  }
+					  catch (Exception ex)
+					  {
+						Logger.WriteLogEntry(ex, WLLogLevel.Trace);
+					  }
 					}
-					// Relationships are sorted by name; a link that threw before being stored
-					// leaves a null slot that makes this sort throw into the trace catch.
-					md.documentRelationships = md.documentRelationships.OrderBy(x => x.name).ToArray();
+					// Relationships are sorted by name; a link that failed to load is skipped and
+					// leaves a null slot, which is left out here.
+					md.documentRelationships = md.documentRelationships.Where(x => x != null).OrderBy(x => x.name).ToArray();
 				}
 				catch (Exception ex)
 				{

@@ -496,14 +496,16 @@ namespace WebLinkControls
             strings["FOLDER"] = m_strings.GetString("STR_FOLDER");
             nav.AppendChild(XmlNodeHelper.CreateTranslationsNode(strings));
 
-            // Any error stops the loop, and the Link nodes written so far stay; LinkCount is then
-            // left out.
+            // An error on one link skips that link; any other error stops the listing, the Link
+            // nodes written so far stay and LinkCount is then left out.
             try
             {
                 EntryLinkCollection links = m_SourceDocument.GetEntryLinks(false);
                 int count = 0;
                 foreach (EntryLinkInfo link in links)
                 {
+                  try
+                  {
                     Dictionary<string, string> atts = null;
                     Dictionary<string, string> node = new Dictionary<string, string>();
                     EntryLinkTypeInfo linkType = EntryLinkType.GetInfo(link.EntryLinkTypeId, Connection.Session);
@@ -545,8 +547,8 @@ namespace WebLinkControls
                         ? ((DocumentInfo)otherEntry).MimeType
                         : ""));
 
-                    // LinkType labels the other entry's role, and LinkTypeFrom labels this
-                    // document's role.
+                    // LinkType labels this document's role, as the older control's relationship
+                    // column does, and LinkTypeFrom labels the other entry's role.
                     node.Add("LinkType", (thisIsSource ? linkType.SourceLabel : linkType.TargetLabel));
                     node.Add("LinkTypeFrom", (thisIsSource ? linkType.TargetLabel : linkType.SourceLabel));
                     node.Add("Description", linkType.Description);
@@ -559,6 +561,11 @@ namespace WebLinkControls
 
                     nav.AppendChild(XmlNodeHelper.CreateXmlNode("Link", (atts != null ? atts : null), node));
                     count++;
+                  }
+                  catch (Exception linkEx)
+                  {
+                    Logger.WriteLogEntry(linkEx, WLLogLevel.Verbose);
+                  }
                 }
 
                 nav.AppendChild(XmlNodeHelper.CreateXmlNode("LinkCount", null, count.ToString()));
