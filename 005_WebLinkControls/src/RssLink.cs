@@ -55,7 +55,11 @@ namespace WebLinkControls
             if (this.Visible)
             {
                 WLVirtualDirectory vd;
-                WLConfigHelper.GetConfiguration(WLConnectionManager.GetAccountId(Connection.Name)).TryGetWLVirtualDirectory(WLConfigHelper.GetVirtualDirectoryName(), out vd);
+                if (!WLConfigHelper.GetConfiguration(WLConnectionManager.GetAccountId(Connection.Name)).TryGetWLVirtualDirectory(WLConfigHelper.GetVirtualDirectoryName(), out vd) || vd == null)
+                {
+                    this.Visible = false;
+                    return;
+                }
                 // The control stays visible only when the login entry for this database has
                 // AutoLogin set; no matching entry hides it too.
                 foreach (LoginEntry entry in vd.LoginEntries)
