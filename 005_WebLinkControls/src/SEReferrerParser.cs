@@ -120,7 +120,7 @@ namespace WebLinkControls
         private static HashSet<string> getHighlightPhrases(string queryString, SEReferrerParser.SearchEngineReferrerType seType)
         {
             // get all the params into separate pieces
-            queryString = System.Uri.UnescapeDataString(queryString);
+            queryString = System.Uri.UnescapeDataString(queryString.Replace('+', ' '));
 
             HashSet<string> phraseValues = new HashSet<string>();
 
@@ -432,7 +432,7 @@ namespace WebLinkControls
                     {
                         combinedParts.Add(part);
                     }
-                    else if (part.StartsWith(leftSep))
+                    else if (part.StartsWith(leftSep) && !(part.EndsWith(rightSep) && part.Length >= leftSep.Length + rightSep.Length))
                     {
                         // Because a one-word group takes this branch only when it lacks the
                         // closing separator, groups span at least two parts.
@@ -441,7 +441,7 @@ namespace WebLinkControls
                     }
                     else
                     {
-                        // for end quote but not starting quote, add it as it is
+                        // for end quote but not starting quote, or a complete one-part group, add it as it is
                         combinedParts.Add(part);
                     }
                 }
