@@ -174,11 +174,12 @@ namespace WebLinkControls
                     {
                         HtmlAnchor helplink = new HtmlAnchor();
                         helplink.Attributes["class"] = @"WLIcon16 SearchHelpLink" + m_strings.GetString("STR_DIR_ATTRIBUTE").ToUpper();
-                        // The help link is wired to the click handler but never added to
+                        // The help link is wired to the click handler and added to
                         // buttonDiv.
                         helplink.ServerClick += this.HelpLink_ServerClick;
                         helplink.Attributes["role"] = "button";
                         helplink.Attributes["aria-label"] = m_strings.GetString(HelpButtonDescriptionKey);
+                        buttonDiv.Controls.Add(helplink);
                         // The close link exists only when the form allows customization, since
                         // closing removes the section from the form.
                         if (m_SearchForm.AllowCustomization)
