@@ -49,7 +49,8 @@ namespace WebLinkControls
 
             // JS w/ client ids not yet set until CreateChildControls has been called
             CriteriaDiv.Controls.Add(new LiteralControl("<script language=javascript>\n" +
-                                                "document.getElementById(\"" + DueForCutoffButton.ClientID + "\").click();\n" +
+                                                "if (document.getElementById(\"" + AlreadyCutoffButton.ClientID + "\").checked) document.getElementById(\"" + AlreadyCutoffButton.ClientID + "\").click();\n" +
+                                                "else document.getElementById(\"" + DueForCutoffButton.ClientID + "\").click();\n" +
                                                 "</script>"));
 
             // The ClientIDs are read only after the controls are added to CriteriaDiv, because
@@ -92,8 +93,8 @@ namespace WebLinkControls
         internal override void Reset()
         {
             this.EnsureChildControls();
-            // Reset selects the already-cut-off option, while the startup script clicks the
-            // due-for-cutoff button on the client, so the two defaults differ.
+            // Reset selects the already-cut-off option, and the startup script keeps that
+            // choice on the client.
             AlreadyCutoffButton.Checked = true;
             DueForCutoffButton.Checked = false;
             DueDate.Reset();
