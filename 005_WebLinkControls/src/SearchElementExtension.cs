@@ -111,10 +111,9 @@ namespace WebLinkControls
             string InternalSearch = "(";
             bool ExtensionBoxChecked = false;   // current way to guarantee return all electronic docs
 
-            // The extension text is used even when the ExtensionBox checkbox is unchecked; the
-            // checkbox only enables or disables the text box on the client. Empty pieces are
+            // The extension text is used only when the ExtensionBox checkbox is checked. Empty pieces are
             // dropped, so "pdf,,tif" yields two terms, but spaces around a piece are kept.
-            string[] Extensions = ExtensionTB.Text.Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries);
+            string[] Extensions = ExtensionBox.Checked ? ExtensionTB.Text.Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries) : new string[0];
             foreach(string Extension in Extensions)
             {
                 // Quotes are doubled as in the other panels, so for example pdf becomes
@@ -135,8 +134,8 @@ namespace WebLinkControls
         internal override void Reset()
         {
             this.EnsureChildControls();
-            // Reset leaves the extension text as it is, and the text still takes effect if the
-            // electronic option is chosen.
+            // Reset leaves the extension text as it is; the text takes effect again only if the
+            // extension checkbox is checked.
             NonElectronicButton.Checked = true;
             ElectronicButton.Checked = false;
             ExtensionBox.Checked = false;
