@@ -150,11 +150,12 @@ namespace WebLinkControls
 					bool hasTemplatesDefined = m_TemplatesInList.Count > 0;
 
 					// An empty template list leaves the drop-down untouched, so the check inside
-					// the loop always passes here. Unlike OnLoad, this path does not re-add the
-					// "no template" item at index 0.
+					// the loop always passes here. As in OnLoad, the "no template" item is
+					// re-added at index 0.
 					if (hasTemplatesDefined) 
 					{
 						m_TemplateName.Items.Clear();
+						m_TemplateName.Items.Add( new ListItem( m_strings.GetString("STR_NO_TEMPLATE_ASSIGNED"), "0"));
 						m_SearchForm.Connection.FieldCache.ResetTemplates();
 						List<WLTemplateInfo> allTemplates = m_SearchForm.Connection.FieldCache.GetAllTemplates(m_SearchForm.Connection.Session);
 					    
@@ -254,18 +255,17 @@ namespace WebLinkControls
 
 				//determine which field was changed
 				TemplateInfo template = Obnevio.RepositoryAccess.Template.GetInfo(Convert.ToInt32(m_TemplateName.SelectedValue), (m_SearchForm.Connection.Session));
-				var changedField = template.Fields[index];
+				int changedFieldId = changedBox.FieldID;
 
 				//collect the current field values
 				var fieldData = new FieldValueCollection();
 				for (var field = 0; field < template.FieldCount; field++)
 				{
-					// Assumes input at position n belongs to template field n. The display order
-					// puts group members together, so this holds only when grouped fields are
-					// already adjacent in the template.
+					// Each input is keyed by its own field name, since the display order puts
+					// group members together and may differ from the template order.
 					var input = (FieldInput)m_FieldDiv.Controls[field];
 					if (input.Value != null && input.Value.Count > 0)
-						fieldData[template.Fields[field].Name] = input.Value[0];
+						fieldData[input.Name] = input.Value[0];
 				}
 
 				// Each rule is queried with the values collected above, so a child list reflects
@@ -275,7 +275,7 @@ namespace WebLinkControls
 				//read the changed field and set the appropriate fields to gather their options
 				foreach (var rule in rules)
 				{
-					if (rule.ParentFields.Contains(changedField.Id))
+					if (rule.ParentFields.Contains(changedFieldId))
 					{
 						List<String> parentFieldValues;
 						try
@@ -299,10 +299,9 @@ namespace WebLinkControls
 
 						for (int fieldIndex = 0; fieldIndex < this.FieldCount; ++fieldIndex)
 						{
-							FieldInfo currentInfo = template.Fields[fieldIndex];
-							if (currentInfo.Id == rule.FieldId)
+							FieldInput boundInput = (FieldInput)m_FieldDiv.Controls[fieldIndex];
+							if (boundInput.FieldID == rule.FieldId)
 							{
-								FieldInput boundInput = (FieldInput)m_FieldDiv.Controls[fieldIndex];
 								boundInput.List = modifiedList;
 								// Reset the options at this point or it will use the value from SelectedIndex
 								boundInput.ResetOptions();
@@ -491,9 +490,8 @@ namespace WebLinkControls
 			else
 			{
 				strMyCmd = "{" + "[" + m_TemplateName.SelectedItem.Text + "]" + ":";
-				// Indexed by group id, so this assumes every group id is smaller than the
-				// template's field count. Larger ids would throw here.
-				int[] groupMembers = new int[this.FieldCount];
+				// Indexed by group id, so the array is sized by the largest group id shown.
+				int[] groupMembers = new int[m_FieldDiv.Controls.Cast<FieldInput>().Select(i => i.FieldGroupId).DefaultIfEmpty(0).Max() + 1];
 				int groups = 0;
 
 				foreach(FieldInput input in m_FieldDiv.Controls)
@@ -798,7 +796,7 @@ namespace WebLinkControls
 
 			//query the table to fetch the list and add them up
 			string queryString = String.Format("SELECT DISTINCT \"{0}\" from LFE.\"{1}\"", (columnBind ?? "").Replace("\"", "\"\""), (tableName ?? "").Replace("\"", "\"\""));
-			orderBy = orderBy.Replace("\"", "\"\"");
+			orderBy = (orderBy ?? "").Replace("\"", "\"\"");
 			if (!String.IsNullOrEmpty(orderBy))
 				queryString += String.Format(" ORDER BY \"{0}\"", orderBy);
 
