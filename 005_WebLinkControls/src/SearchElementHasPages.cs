@@ -52,11 +52,11 @@ namespace WebLinkControls
             CriteriaDiv.Controls.Add(HasTextPagesButton);
             CriteriaDiv.Controls.Add(OCRDropDown);
             CriteriaDiv.Controls.Add(HasTextPagesText);
-            // The script runs as the page loads and clicks the no-pages button, so the client
-            // starts on that option whatever the server restored; the drop-down is then disabled
-            // unless the OCR option is checked.
+            // The script runs as the page loads and clicks the no-pages button only when no option
+            // is checked, so the client keeps the option the server restored; the drop-down is then
+            // disabled unless the OCR option is checked.
             CriteriaDiv.Controls.Add(new LiteralControl("<script language=" + "javascript" + ">"
-                + "\ndocument.getElementById(\"" + NoPagesButton.ClientID + "\").click();"
+                + "\nif (!document.getElementById(\"" + HasPagesButton.ClientID + "\").checked && !document.getElementById(\"" + HasTextPagesButton.ClientID + "\").checked) document.getElementById(\"" + NoPagesButton.ClientID + "\").click();"
                 + "\ndocument.getElementById(\"" + OCRDropDown.ClientID + "\").disabled = !document.getElementById(\"" + HasTextPagesButton.ClientID + "\").checked;</script>"));
 
             // Only the third option enables the OCR drop-down, so its value is sent with the query
