@@ -104,7 +104,7 @@ namespace WebLinkControls
             m_independentFieldPrompt.Visible = true;
             m_fieldDropDown.Visible = true;
        		// The rebuild runs only when the list changed and a connection exists; with an empty
-       		// list the drop-down is left as it was.
+       		// list every field is offered.
        		if(hasChangedFieldsInList && m_SearchForm.Connection != null)
 			{
 		        try
@@ -113,7 +113,7 @@ namespace WebLinkControls
 
                     bool hasAvailableFields = m_FieldsInList.Count > 0;
 
-                    if (hasAvailableFields)
+                    if (hasChangedFieldsInList)
                     {
                         m_fieldDropDown.Items.Clear();
                         m_fieldDropDown.Items.Add(new ListItem(m_strings.GetString("STR_CHOOSE_FIELD"), "0"));
