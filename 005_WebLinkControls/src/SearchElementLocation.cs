@@ -73,9 +73,9 @@ namespace WebLinkControls
                     WLConfigUtility.Logger.WriteLogEntry(ex, WLConfigUtility.WLLogLevel.Error);
                 }
             }
-            // If loading failed or no connection existed, Locations stays null from view state and
-            // this loop throws.
-            foreach (string l in Locations)
+            // If no connection existed, Locations stays null in view state and no checkboxes
+            // are added.
+            foreach (string l in Locations ?? new List<string>())
             {
                 HtmlGenericControl div = new HtmlGenericControl("div");
                 div.Attributes["class"] = "SearchFormCheckbox";
