@@ -133,9 +133,9 @@ namespace WebLinkControls
 
 			// This runs on every request, not just the first, because checkboxes are created
 			// dynamically and must be rebuilt from view state each time for their posted state to
-			// load. If the first load had no connection, Relationships is null here and the loop
-			// throws.
-			foreach (KeyValuePair<string, string> pair in Relationships)
+			// load. If the first load had no connection, Relationships is null here and no
+			// checkboxes are built.
+			foreach (KeyValuePair<string, string> pair in Relationships ?? new Dictionary<string, string>())
 			{
 				HtmlGenericControl newDiv = new HtmlGenericControl("div");
 				newDiv.Attributes["class"] = "SearchFormCheckbox";
