@@ -116,7 +116,7 @@ namespace WebLinkControls
 			}
 			// Rebuilt on every request from view state, as the posted checkbox state depends on
 			// recreating the same controls; Tags is null here if the first load had no connection.
-			foreach (string tag in Tags)
+			foreach (string tag in Tags ?? new List<string>())
 			{
 			    HtmlGenericControl newDiv = new HtmlGenericControl("div");
 			    newDiv.Attributes["class"] = "SearchFormCheckbox";
