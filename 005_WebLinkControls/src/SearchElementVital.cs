@@ -296,8 +296,11 @@ namespace WebLinkControls
 					SearchCommand += "VitalRecordReviewCycle=\"" + ReviewPeriodSelect.Value.Replace("\"","\"\"") + "\"" + AndString;
 				}
 				// Drops the trailing comma. If the date filter is the only one checked and it
-				// produced nothing, this strips the colon and gives "{LFRM}".
-				SearchCommand = SearchCommand.Substring(0,SearchCommand.Length - AndString.Length) + "}";
+				// produced nothing, this falls back to "{LFRM:VitalRecord=Y}".
+				if(SearchCommand.EndsWith(AndString))
+					SearchCommand = SearchCommand.Substring(0,SearchCommand.Length - AndString.Length) + "}";
+				else
+					SearchCommand += "VitalRecord=Y}";
 			}
 			return SearchCommand;
 		}
