@@ -99,7 +99,7 @@ namespace WebLinkControls
 
       // Checkboxes are recreated on every load in the same dictionary order so posted checked
       // states map back to them.
-      foreach (KeyValuePair<int, string> vol in this.Volumes)
+      foreach (KeyValuePair<int, string> vol in this.Volumes ?? new Dictionary<int, string>())
       {
         HtmlGenericControl div = new HtmlGenericControl("div");
 
