@@ -69,10 +69,10 @@ namespace WebLinkControls
                     //and the Numerical Operators
                     //0x00D7-0x00D7 Sm(1)
                     //0x00F7-0x00F7 Sm(1)
-                    // { \u00A1-\u00BF } and { \u00D7-\u00D7 }and{ \u00F7-\u00FF }
+                    // { \u00A1-\u00BF } and { \u00D7-\u00D7 }and{ \u00F7-\u00F7 }
                     "\\u00A1-\\u00BF",
                     "\\u00D7-\\u00D7",
-                    "\\u00F7-\\u00FF",
+                    "\\u00F7-\\u00F7",
             };
             string[] genPunct =
             {
