@@ -66,16 +66,23 @@ namespace WebLinkControls
 
             WLVirtualDirectory vdir;
 
-            // The result of TryGetWLVirtualDirectory is not checked, so vdir is used even if the
-            // directory was not found.
-            WLConfigHelper.GetConfiguration(WLConnectionManager.GetAccountId(sess.Repository.Name))
+            // When TryGetWLVirtualDirectory does not find the directory, the Search keeps its
+            // default shortcut and fuzzy settings.
+            bool vdirFound = WLConfigHelper.GetConfiguration(WLConnectionManager.GetAccountId(sess.Repository.Name))
                 .TryGetWLVirtualDirectory(WLConfigHelper.GetVirtualDirectoryName(), out vdir);
 
-            res.WillIncludeShortcuts = vdir.ResolveShortcuts;
+            if (vdirFound)
+            {
+                res.WillIncludeShortcuts = vdir.ResolveShortcuts;
+            }
             // The stemming setting is read per user from the connection and defaults to false when
             // missing or unparsable.
             string stemSetting = UserSettings.GetUserSettings(conn).GetUserAttribute("[Settings]EnableStemming", false);
             res.IsStemmingEnabled = UserSettings.GetBooleanValue(stemSetting, false);
+            if (!vdirFound)
+            {
+                return res;
+            }
             FuzzySearchSettings settings = new FuzzySearchSettings(vdir);
             res.FuzzyType = settings.Fuzzy;
             // FuzzyFactor is set only for Letters and Percent; with Ranked it keeps the Search
