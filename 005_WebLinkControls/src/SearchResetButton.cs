@@ -132,7 +132,7 @@ function resetSearchForm(){
                 c.checked = !!c.defaultChecked;
             }
             else if (c.value || c.type == 'text') {
-                c.value = c.resetval || c.attributes['resetval'].value || '';
+                c.value = c.resetval || c.getAttribute('resetval') || '';
             }
         } catch (x) {
             return;
