@@ -43,7 +43,7 @@ namespace WebLinkControls
                     string title = Localize("SEARCH_FEED");
                     string link = string.Format("<link rel=\"alternate\" title=\"{0}\" href=\"{1}\" type=\"application/rss+xml\">",
                                 Page.Server.HtmlEncode(title),
-                                url
+                                Page.Server.HtmlEncode(url)
                         );
                     Page.Header.Controls.Add(new LiteralControl(link));
                 }
