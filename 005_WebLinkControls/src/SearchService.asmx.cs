@@ -1297,7 +1297,7 @@ namespace WebLinkControls
                     // EntryInfo is cast to DocumentInfo only in this branch, so the condition must
                     // stay limited to documents and document shortcuts. Any other entry type would
                     // make the cast throw.
-                    if (curRow.entryId == -2 || curRow.targetType == -2) //if document
+                    if (curRow.type == -2 || curRow.targetType == -2) //if document
                     {
                         var pageTotal = ((DocumentInfo)entryInfo).PageCount;
 
