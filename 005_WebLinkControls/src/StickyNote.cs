@@ -205,7 +205,7 @@ namespace WebLinkControls
 
         private System.Drawing.Image GetMaskedImage(string location, int red, int green, int blue)
         {
-            FileStream output = new FileStream(location, FileMode.Open);
+            FileStream output = new FileStream(location, FileMode.Open, FileAccess.Read, FileShare.Read);
             byte[] buffer = new byte[output.Length];
             output.Read(buffer, 0, (int)output.Length);
             output.Close();
