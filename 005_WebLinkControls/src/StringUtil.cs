@@ -39,7 +39,7 @@ namespace WebLinkControls
             {
                 counter += 1;
                 // With counter at 6 and input "報告.pdf" the name becomes "00007.pdf".
-                ret = string.Format("{0:00000}{1}", counter, Path.GetExtension(inVal));
+                ret = string.Format("{0:00000}{1}", counter, Path.GetExtension(ret));
             }
 
             return ret;
