@@ -381,7 +381,7 @@ namespace WebLinkControls {
                     }
                 }
 
-                if (CurrentOffset == TargetOffset) {
+                if (SectionIndex < CurrentLine.Controls.Count && CurrentOffset == TargetOffset) {
                     break;
                 }
 
