@@ -210,7 +210,7 @@ namespace WebLinkControls
                 if (UsePaging)
                 {
                     int OldPageNumber = PageNumber;
-                    if (FirstThumbIndex < 1)
+                    if (FirstThumbIndex <= 1)
                     {
                         PrevButton.Disabled = true;
                         PrevButton.Attributes["class"] = "ThumbDisplayPrevLink ThumbDisplayLinkInactive";
