@@ -233,7 +233,7 @@ namespace WebLinkControls {
 
                 // Next is disabled once the set reaches past the last page. For example, with 10
                 // pages, 4 thumbnails and FirstThumbIndex 7, 7 + 4 = 11 > 10.
-                if (this.FirstThumbIndex + this.ThumbCount > PageCache.GetPageCount()) {
+                if (PageCache == null || this.FirstThumbIndex + this.ThumbCount > PageCache.GetPageCount()) {
                     this.NextButton.Disabled = true;
                     this.NextButton.Attributes["class"] = "ThumbDisplayNextLink ThumbDisplayLinkInactive";
 					this.NextButton.Attributes["onclick"] = "return false;";
