@@ -341,6 +341,13 @@ namespace WebLinkControls
                         // GetBuffer returns the whole internal buffer, which can be longer than
                         // the bytes written.
                         returnVal = stream.GetBuffer();
+                        stream.Position = 0;
+                        using (Bitmap tiffBitmap = new Bitmap(stream))
+                        using (MemoryStream pngStream = new MemoryStream())
+                        {
+                            tiffBitmap.Save(pngStream, ImageFormat.Png);
+                            returnVal = pngStream.ToArray();
+                        }
                         return returnVal;
                     }
                 }
