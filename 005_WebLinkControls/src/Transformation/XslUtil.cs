@@ -93,10 +93,15 @@ namespace Transformation
                         if (embeddedXSL != null)
                         {
                             xt = GetTransform(embeddedXSL);
-                            xt.Transform(doc, writer);
-                            // The stream still holds any output from the failed first transform,
-                            // so that text is decoded again here.
-                            output += System.Text.Encoding.UTF8.GetString(stream.ToArray()).Substring(1);
+                            // A separate stream and writer keep the fallback output apart from
+                            // anything the failed first transform wrote.
+                            using (MemoryStream fallbackStream = new MemoryStream())
+                            using (XmlWriter fallbackWriter = XmlWriter.Create(fallbackStream, writerSettings))
+                            {
+                                xt.Transform(doc, fallbackWriter);
+                                fallbackWriter.Flush();
+                                output = System.Text.Encoding.UTF8.GetString(fallbackStream.ToArray()).Substring(1);
+                            }
                         }
                         else
                         {
