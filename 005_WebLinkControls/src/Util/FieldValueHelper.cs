@@ -76,28 +76,28 @@ namespace Util
 
             if (localeFormat == LocaleFormat.ShortDate)
             {
-                s = date.ToString(culture.DateTimeFormat.ShortDatePattern);
+                s = date.ToString(culture.DateTimeFormat.ShortDatePattern, culture);
             }
             else if (localeFormat == LocaleFormat.LongDate)
             {
-                s = date.ToString(culture.DateTimeFormat.LongDatePattern);
+                s = date.ToString(culture.DateTimeFormat.LongDatePattern, culture);
             }
             else if (localeFormat == LocaleFormat.ShortDateTime)
             {
                 // ShortDateTime uses the long time pattern, so seconds are shown.
-                s = string.Format("{0} {1}", date.ToString(culture.DateTimeFormat.ShortDatePattern), date.ToString(culture.DateTimeFormat.LongTimePattern));
+                s = string.Format("{0} {1}", date.ToString(culture.DateTimeFormat.ShortDatePattern, culture), date.ToString(culture.DateTimeFormat.LongTimePattern, culture));
             }
             else if (localeFormat == LocaleFormat.LongDateTime)
             {
-                s = date.ToString(culture.DateTimeFormat.FullDateTimePattern);
+                s = date.ToString(culture.DateTimeFormat.FullDateTimePattern, culture);
             }
             else if (localeFormat == LocaleFormat.ShortTime)
             {
-                s = date.ToString(culture.DateTimeFormat.ShortTimePattern);
+                s = date.ToString(culture.DateTimeFormat.ShortTimePattern, culture);
             }
             else if (localeFormat == LocaleFormat.LongTime)
             {
-                s = date.ToString(culture.DateTimeFormat.LongTimePattern);
+                s = date.ToString(culture.DateTimeFormat.LongTimePattern, culture);
             }
             return s;
         }
