@@ -391,9 +391,9 @@ namespace WebLinkControls
         private string m_xslFilePath;
         private string m_xslDefaultPath;
         /// <summary>
-        /// Static, so every instance shares it and each constructor replaces it.
+        /// Loaded by each instance, in the language of the request that creates it.
         /// </summary>
-        private static Internationalizer m_strings;
+        private Internationalizer m_strings;
         DocumentInfo m_SourceDocument; // cached before/in SetDocument
 
         #endregion

@@ -51,10 +51,9 @@ namespace WebLinkControls
         private string m_xslFilePath;
         private string m_xslDefaultPath;
         /// <summary>
-        /// Static but reassigned by every constructor, so all instances share the strings loaded
-        /// last.
+        /// Loaded by each instance, in the language of the request that creates it.
         /// </summary>
-        private static Internationalizer m_strings; // message strings and resource key names
+        private Internationalizer m_strings; // message strings and resource key names
 
         public TagDisplay8()
             : base()

@@ -43,11 +43,10 @@ namespace WebLinkControls
         private string m_xslFilePath;
         private string m_xslDefaultPath;
         private bool m_bUsingHijri = false;
-        private static Internationalizer m_strings;
+        private Internationalizer m_strings;
 
         /// <summary>
-        /// The strings field is static, so every new instance reloads it and replaces the table
-        /// that all instances share.
+        /// Each instance loads its own strings, in the language of the request that creates it.
         /// </summary>
         public VersionDisplay8()
         {
