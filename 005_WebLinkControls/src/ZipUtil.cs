@@ -85,7 +85,7 @@ namespace WebLinkControls
 					// as a file.
 					if (!sanitizedFileName.EndsWith("/"))
 					{
-						zip.AddFile(filename, sanitizedFileName.Replace(processedFileName, ""));
+						zip.AddFile(filename, Path.GetDirectoryName(sanitizedFileName));
 					}
 					else
 					{
