@@ -398,6 +398,26 @@ namespace WebLinkDesigner.Tests
         }
 
         [Fact]
+        public void AConnectionSaveThatFailsForAMissingPasswordLeavesTheRepositoriesForTheNextSave()
+        {
+            var designer = new Visitor(HostedSites.Designer);
+            // Auto login is asked for without the password, which the stored entry (auto login off) does not hold.
+            var entry = new { dbid = 0, database = "Sample", server = "localhost", user = "reader", password = "", passwordChanged = false, loginOption = 2, defaultDomain = "", displayName = "Sample" };
+            var result = Map(Call(designer, "ConfigurationService.ashx/SaveConnectionOptions", new
+            {
+                vdirName = "WebLink",
+                options = new { repositories = new[] { entry }, defaultDbid = 0, logLevel = 0 },
+                editIndexes = new[] { 0 }
+            }));
+            Assert.Equal(false, result["success"]);
+
+            var viewer = Map(Call(designer, "ConfigurationService.ashx/GetDocViewerOptions", new { vdirName = "WebLink" }));
+            Assert.Equal(true, Call(designer, "ConfigurationService.ashx/SaveDocViewerOptions", new { vdirName = "WebLink", options = viewer }));
+            var options = Map(Call(designer, "ConfigurationService.ashx/GetConnectionOptions", new { vdirName = "WebLink" }));
+            Assert.Equal("Sample", Map(Assert.Single((ArrayList)options["repositories"]))["database"]);
+        }
+
+        [Fact]
         public void ThePublicUsersDefaultPreferencesAreSavedOnTheTrusteeAndTheSiteFollowsThem()
         {
             Visitor designer = SignedInDesigner();
@@ -427,6 +447,7 @@ namespace WebLinkDesigner.Tests
             Assert.Matches("<input id=\"EdocLfDocOpen\" type=\"checkbox\" name=\"EdocLfDocOpen\" checked=\"checked\"", preferences.Body);
             Assert.Matches("<input id=\"PdfLfDocOpen\" type=\"checkbox\" name=\"PdfLfDocOpen\" />", preferences.Body);
         }
+
     }
 
     /// <summary>An SMTP server on this machine that takes one message and keeps its envelope and text.</summary>
