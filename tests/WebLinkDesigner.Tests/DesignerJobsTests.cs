@@ -156,6 +156,26 @@ namespace WebLinkDesigner.Tests
         }
 
         [Fact]
+        public void ASearchFormWhoseInputIsNotAfterItsLabelIsSavedAndLoadsBack()
+        {
+            Visitor designer = SignedInDesigner();
+            // The input comes first and the labelled text last, with nothing after it to pair with.
+            var input = new { type = 2, BindType = "Field", BindValue = "Customer", InputType = "Text", customList = new object[0] };
+            var saved = Map(Call(designer, "SearchFormService.ashx/SaveSearchForm", new
+            {
+                vdirName = "WebLink",
+                repoName = "Sample",
+                searchForm = new { id = "", name = "Customers reversed", description = "", formElements = new object[] { input, new { type = 1, label = "Customer name", labelFor = "Customer", customList = new object[0] } }, constraints = new object[0], constraintJoinType = "And", summary = "", sortOptions = new object[0] },
+                preview = false
+            }));
+            Assert.Null(saved["previewUrl"]);
+            var form = Map(Call(designer, "SearchFormService.ashx/GetSearchForm", new { vdirName = "WebLink", repoName = "Sample", searchFormId = saved["searchFormId"] }));
+            var elements = ((ArrayList)form["formElements"]).Cast<Dictionary<string, object>>().ToList();
+            Assert.Equal("Customer", elements[0]["BindValue"]);
+            Assert.Equal("Customer name", elements[1]["label"]);
+        }
+
+        [Fact]
         public void TheSortOptionsOfferTheRepositorysColumnsAndTheTemplatesFields()
         {
             Visitor designer = SignedInDesigner();
