@@ -468,6 +468,14 @@ namespace WebLinkDesigner.Tests
             Assert.Matches("<input id=\"PdfLfDocOpen\" type=\"checkbox\" name=\"PdfLfDocOpen\" />", preferences.Body);
         }
 
+        [Fact]
+        public void WithoutAutoLoginTheUserOptionsAreTheDefaults()
+        {
+            var options = Map(Call(SignedInDesigner(), "UserSettingsService.ashx/GetUserOptions", new { vdirName = "WebLink", repoName = "Sample", dbid = 0 }));
+            Assert.Null(options["publicUser"]);
+            Assert.Equal(true, options["openPdfAsDoc"]);
+            Assert.Equal("rgb(0, 197, 75)", options["imageSearchHitColor"]);
+        }
     }
 
     /// <summary>An SMTP server on this machine that takes one message and keeps its envelope and text.</summary>
