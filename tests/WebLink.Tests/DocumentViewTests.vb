@@ -208,6 +208,25 @@ Public Class DocumentViewTests
     End Sub
 
     <Fact>
+    Public Sub ElectronicFileServesSeveralRangesAsExactParts()
+        Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
+        Dim stored As Byte() = File.ReadAllBytes(Path.Combine(Sample, "files", "price-list.pdf"))
+        visitor.RequestHeaders.Add("Range: bytes=0-9,20-29")
+        Dim ranges As SiteResponse = visitor.Visit("ElectronicFile.aspx?pdfView=1&docid=15&dbid=0&repo=Sample")
+        Assert.Equal(206, ranges.Status)
+        Dim boundary As String = Regex.Match(ranges.Header("Content-Type"), "^multipart/byteranges; boundary=(.+)$").Groups(1).Value
+        Assert.NotEmpty(boundary)
+        ' Each part's data runs from the blank line after its headers to the line break before the next boundary
+        ' (Latin-1 keeps one character per byte).
+        Dim body As String = Encoding.GetEncoding("ISO-8859-1").GetString(ranges.Bytes)
+        Dim parts As MatchCollection = Regex.Matches(body, "Content-Range: bytes (\d+)-\d+/\d+\r\n\r\n([\s\S]*?)\r\n--" & Regex.Escape(boundary))
+        Assert.Equal({"0", "20"}, parts.Cast(Of Match)().Select(Function(p) p.Groups(1).Value).ToArray())
+        For Each part As Match In parts
+            Assert.Equal(stored.Skip(CInt(part.Groups(1).Value)).Take(10).ToArray(), Encoding.GetEncoding("ISO-8859-1").GetBytes(part.Groups(2).Value))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub MediaHandlerRefusesADocumentThatIsNoMedia()
         Dim answer As SiteResponse = Visitor.SignedIn("admin", "admin").Visit("mediahandler.ashx?id=15&dbid=0&repo=Sample")
         Assert.Equal(500, answer.Status)
