@@ -1,3 +1,5 @@
+using System.IO;
+using System.Linq;
 using System.Text;
 using WebLinkControls.OutlookImport;
 using Xunit;
@@ -20,6 +22,20 @@ namespace WebLinkControls.Tests
         {
             var bytes = new Base64Decoder().Decode(new[] { "SGVsbG", "8sIHdvcmxk" });
             Assert.Equal("Hello, world", Encoding.ASCII.GetString(bytes));
+        }
+
+        [Fact]
+        public void EmlHeadersGiveEveryRecipientAndTheWholeSubject()
+        {
+            string eml = "MIME-Version: 1.0 (Mailer 2.1)\r\n" +
+                "To: a@x.example, b@x.example\r\n" +
+                "Subject: Re: =?UTF-8?B?Q2Fmw6k=?= and =?UTF-8?B?Y3LDqG1l?= today\r\n" +
+                "\r\n" +
+                "body\r\n";
+            // a MIME-Version with a comment used to make the whole parse throw
+            IEmail mail = new EmlParser().Parse(new MemoryStream(Encoding.UTF8.GetBytes(eml)));
+            Assert.Equal(new[] { "a@x.example", "b@x.example" }, mail.Recipients.Select(r => r.Email));
+            Assert.Equal("Re: Café and crème today", mail.Subject);
         }
     }
 }
