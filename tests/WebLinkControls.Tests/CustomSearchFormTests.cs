@@ -30,10 +30,20 @@ namespace WebLinkControls.Tests
             "<BoundConstraint ConstraintInput='CreateDate' ComparisonType='EqualTo' />" +
             "</SearchConstraints><Summary /><SortOptions /></SearchForm></Weblink.SearchFormDesigner>";
 
-        private static XPathNavigator CompiledForm()
+        // a custom constraint naming a field input by its token, and a text search that must not match
+        private const string TokenDesigner =
+            "<Weblink.SearchFormDesigner Version='10'><SearchForm ID='Tokens' Name='Tokens' Description=''><SearchFormElements>" +
+            "<FormElementInput BindType='Field' BindValue='Field:[Amount]' InputType='Text' />" +
+            "<FormElementInput BindType='Basic' BindValue='Text' InputType='Text' /></SearchFormElements>" +
+            "<SearchConstraints Join='And'>" +
+            "<CustomConstraint ConstraintDefinition='{[]:[Amount]&gt;=\"%(Field:[Amount])\"}' />" +
+            "<BoundConstraint ConstraintInput='Text' ComparisonType='NotEqualTo' />" +
+            "</SearchConstraints><Summary /><SortOptions /></SearchForm></Weblink.SearchFormDesigner>";
+
+        private static XPathNavigator CompiledForm(string designerXml)
         {
             XmlDocument designer = new XmlDocument();
-            designer.LoadXml(Designer);
+            designer.LoadXml(designerXml);
             XmlDocument compiled = new SearchFormCompiler(new WLSearchForm("Sample", "Invoices", null)).Compile(designer);
             // read back as the service reads the compiled file: whitespace kept
             using (XmlReader reader = XmlReader.Create(new StringReader(compiled.OuterXml)))
@@ -57,7 +67,7 @@ namespace WebLinkControls.Tests
         [Fact]
         public void CompiledDesignerFormGivesTheInputsAndTheirQuery()
         {
-            XPathNavigator form = CompiledForm();
+            XPathNavigator form = CompiledForm(Designer);
 
             XPathNavigator ui = form.Clone();
             Assert.True(ui.MoveToChild("UI", ""));
@@ -93,6 +103,21 @@ namespace WebLinkControls.Tests
             var toQueryString = typeof(RootNode).GetMethod("ToQueryString", new[] { typeof(Dictionary<string, string[]>), typeof(IDictionary<string, string>) });
             // the empty date range drops out; two checked types are either one
             Assert.Equal("({[]:[Amount]>=\"5\"} & (({LF:Name=\"*\", Type=\"D\"})|({LF:Name=\"*\", Type=\"F\"})))", toQueryString.Invoke(root, new object[] { values, tokenMap }));
+        }
+
+        [Fact]
+        public void CustomConstraintTakesTheFieldTokenAndNotEqualTextBuilds()
+        {
+            XPathNavigator form = CompiledForm(TokenDesigner);
+            var values = new Dictionary<string, string[]> { { "FieldAmount", new[] { "7" } }, { "Text", new[] { "draft" } } };
+            var tokenMap = new Dictionary<string, string>();
+            CustomSearchParser.LoadTokenMap(form, tokenMap);
+            Assert.True(form.MoveToChild("Query", ""));
+            RootNode root = new RootNode();
+            CustomSearchParser.ParseSearch(form, root);
+            var toQueryString = typeof(RootNode).GetMethod("ToQueryString", new[] { typeof(Dictionary<string, string[]>), typeof(IDictionary<string, string>) });
+            // %(Field:[Amount]) is replaced by the amount posted; the text is taken out of all documents and folders
+            Assert.Equal("({[]:[Amount]>=\"7\"} & ({LF:Name=\"*\",Type=\"DB\"} - (\"*draft*\")))", toQueryString.Invoke(root, new object[] { values, tokenMap }));
         }
     }
 }
