@@ -119,5 +119,12 @@ namespace WebLinkControls.Tests
             // %(Field:[Amount]) is replaced by the amount posted; the text is taken out of all documents and folders
             Assert.Equal("({[]:[Amount]>=\"7\"} & ({LF:Name=\"*\",Type=\"DB\"} - (\"*draft*\")))", toQueryString.Invoke(root, new object[] { values, tokenMap }));
         }
+
+        [Fact]
+        public void TextSearchQuotesPunctuationButNotLatinLetters()
+        {
+            // the text search element filters each phrase this way; ÷ is punctuation, ü a letter of the word
+            Assert.Equal("Müller\"÷\"Meier", SearchFilterService.FilterTextSearchWithOperator("Müller÷Meier", true));
+        }
     }
 }
