@@ -156,6 +156,26 @@ namespace WebLinkDesigner.Tests
         }
 
         [Fact]
+        public void ASearchFormWhoseInputIsNotAfterItsLabelIsSavedAndLoadsBack()
+        {
+            Visitor designer = SignedInDesigner();
+            // The input comes first and the labelled text last, with nothing after it to pair with.
+            var input = new { type = 2, BindType = "Field", BindValue = "Customer", InputType = "Text", customList = new object[0] };
+            var saved = Map(Call(designer, "SearchFormService.ashx/SaveSearchForm", new
+            {
+                vdirName = "WebLink",
+                repoName = "Sample",
+                searchForm = new { id = "", name = "Customers reversed", description = "", formElements = new object[] { input, new { type = 1, label = "Customer name", labelFor = "Customer", customList = new object[0] } }, constraints = new object[0], constraintJoinType = "And", summary = "", sortOptions = new object[0] },
+                preview = false
+            }));
+            Assert.Null(saved["previewUrl"]);
+            var form = Map(Call(designer, "SearchFormService.ashx/GetSearchForm", new { vdirName = "WebLink", repoName = "Sample", searchFormId = saved["searchFormId"] }));
+            var elements = ((ArrayList)form["formElements"]).Cast<Dictionary<string, object>>().ToList();
+            Assert.Equal("Customer", elements[0]["BindValue"]);
+            Assert.Equal("Customer name", elements[1]["label"]);
+        }
+
+        [Fact]
         public void TheSortOptionsOfferTheRepositorysColumnsAndTheTemplatesFields()
         {
             Visitor designer = SignedInDesigner();
@@ -209,7 +229,7 @@ namespace WebLinkDesigner.Tests
                 Call(designer, "ConfigurationService.ashx/SaveEmailOptions", new
                 {
                     vdirName = "WebLink",
-                    options = new { smtpServer = "127.0.0.1:" + smtp.Port, replyAddress = "archive@example.com", providerString = "", smtpSsl = false, requireCredentials = false, username = "", password = "", passwordChanged = false, enableCaptcha = false, enforceMaxRecipients = true }
+                    options = new { enableEmail = true, smtpServer = "127.0.0.1:" + smtp.Port, replyAddress = "archive@example.com", providerString = "", smtpSsl = false, requireCredentials = false, username = "", password = "", passwordChanged = false, enableCaptcha = false, enforceMaxRecipients = true }
                 });
                 var options = Map(Call(designer, "ConfigurationService.ashx/GetEmailOptions", new { vdirName = "WebLink" }));
                 Assert.Equal("archive@example.com", options["replyAddress"]);
@@ -398,6 +418,26 @@ namespace WebLinkDesigner.Tests
         }
 
         [Fact]
+        public void AConnectionSaveThatFailsForAMissingPasswordLeavesTheRepositoriesForTheNextSave()
+        {
+            var designer = new Visitor(HostedSites.Designer);
+            // Auto login is asked for without the password, which the stored entry (auto login off) does not hold.
+            var entry = new { dbid = 0, database = "Sample", server = "localhost", user = "reader", password = "", passwordChanged = false, loginOption = 2, defaultDomain = "", displayName = "Sample" };
+            var result = Map(Call(designer, "ConfigurationService.ashx/SaveConnectionOptions", new
+            {
+                vdirName = "WebLink",
+                options = new { repositories = new[] { entry }, defaultDbid = 0, logLevel = 0 },
+                editIndexes = new[] { 0 }
+            }));
+            Assert.Equal(false, result["success"]);
+
+            var viewer = Map(Call(designer, "ConfigurationService.ashx/GetDocViewerOptions", new { vdirName = "WebLink" }));
+            Assert.Equal(true, Call(designer, "ConfigurationService.ashx/SaveDocViewerOptions", new { vdirName = "WebLink", options = viewer }));
+            var options = Map(Call(designer, "ConfigurationService.ashx/GetConnectionOptions", new { vdirName = "WebLink" }));
+            Assert.Equal("Sample", Map(Assert.Single((ArrayList)options["repositories"]))["database"]);
+        }
+
+        [Fact]
         public void ThePublicUsersDefaultPreferencesAreSavedOnTheTrusteeAndTheSiteFollowsThem()
         {
             Visitor designer = SignedInDesigner();
@@ -426,6 +466,15 @@ namespace WebLinkDesigner.Tests
             SiteResponse preferences = SignedInWebLinkVisitor("reader").Visit("MyWebLink.aspx?repo=Sample&dbid=0");
             Assert.Matches("<input id=\"EdocLfDocOpen\" type=\"checkbox\" name=\"EdocLfDocOpen\" checked=\"checked\"", preferences.Body);
             Assert.Matches("<input id=\"PdfLfDocOpen\" type=\"checkbox\" name=\"PdfLfDocOpen\" />", preferences.Body);
+        }
+
+        [Fact]
+        public void WithoutAutoLoginTheUserOptionsAreTheDefaults()
+        {
+            var options = Map(Call(SignedInDesigner(), "UserSettingsService.ashx/GetUserOptions", new { vdirName = "WebLink", repoName = "Sample", dbid = 0 }));
+            Assert.Null(options["publicUser"]);
+            Assert.Equal(true, options["openPdfAsDoc"]);
+            Assert.Equal("rgb(0, 197, 75)", options["imageSearchHitColor"]);
         }
     }
 
