@@ -617,7 +617,7 @@ namespace WebLinkControls
                 if (!IsNameCol)  // filter out the Name column (21201)
                 {
                     CheckBox selectedCheckbox = new CheckBox();
-                    // Page.Request.Unvalidated.Form HACK, see: TFS #21046, #36 (Persistent Cross Site Scripting Vulnerability)
+                    // Page.Request.Unvalidated.Form HACK (Persistent Cross Site Scripting Vulnerability)
                     XssHelper.SetCheckBoxValue(selectedCheckbox, strColValue);
                     selectedCheckbox.Text = Page.Server.HtmlEncode(strColName);
                     // The ID comes from the value, so the same column gets the same ID on every
@@ -677,7 +677,7 @@ namespace WebLinkControls
                             container.Attributes["role"] = "listitem";
                             ChooseCheckboxContainer.Controls.Add(container);
                             CheckBox chooseCheckbox = new CheckBox();
-                            // Page.Request.Unvalidated.Form HACK, see: TFS #21046, #36 (Persistent Cross Site Scripting Vulnerability)
+                            // Page.Request.Unvalidated.Form HACK (Persistent Cross Site Scripting Vulnerability)
                             XssHelper.SetCheckBoxValue(chooseCheckbox, DUMMY_COLUMN_NAME + template.Id);
                             chooseCheckbox.Text = Page.Server.HtmlEncode("-- " + Name + " --");
                             chooseCheckbox.ID = GetUniqueId(DUMMY_COLUMN_NAME + template.Id);
@@ -765,7 +765,7 @@ namespace WebLinkControls
                     container.Attributes["role"] = "listitem";
                     ChooseCheckboxContainer.Controls.Add(container);
                     CheckBox chooseCheckbox = new CheckBox();
-                    // Page.Request.Unvalidated HACK, see: TFS #21046, #36 (Persistent Cross Site Scripting Vulnerability)
+                    // Page.Request.Unvalidated HACK (Persistent Cross Site Scripting Vulnerability)
                     XssHelper.SetCheckBoxValue(chooseCheckbox, strColValue);
                     chooseCheckbox.Text = Page.Server.HtmlEncode(strColName);
                     chooseCheckbox.ID = GetUniqueId("c_" + strColValue);

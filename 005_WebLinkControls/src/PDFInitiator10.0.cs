@@ -72,10 +72,10 @@ namespace WebLinkControls
                 //If there is an image markup, get the opened image
                 var processedImage = mConnection.PageCache.GetPages(mConnection, entryId, OpenOption.UseCached);
 
-                // FIX FOR: FSAD-6158 Watermark Index Parameter Can Display Customized Watermark or Fail with Index not in Bounds Exception
+                // The Watermark index parameter picks one of the repository's watermarks; an index
+                // out of bounds must not fail.
                 bool watermarkSupportedByCurrentRepoServer = !mConnection.Session.Repository.GetServer().Features.Contains("Watermark");
                 string fromWatermarkParameter = "";
-                //FIX FOR: FSAD-12697 PDF Watermark
                 if (!watermarkSupportedByCurrentRepoServer && WatermarkIndex != null)
                 {
                     int watermarkIndex = -1;
@@ -111,8 +111,6 @@ namespace WebLinkControls
                     }
                 }
                 fromWatermarkParameter = string.IsNullOrEmpty(fromWatermarkParameter) ? "" : fromWatermarkParameter;
-                //ENDFIX: FSAD-12697
-                //ENDFIX: FSAD-6158
 
                 if (processedImage == null)
                     return;
@@ -122,14 +120,12 @@ namespace WebLinkControls
                 EntryInfo entry = mConnection.OpenEntries.GetEntry(processedImage.GetDocID(), OpenOption.UseCached, ShortcutOption.FollowShortcut);
                 string entryName = SanitizeFileName(entry.Name);
 
-                // FIX FOR: FSAD-8944 - Trailing dot (periods) not allowed on Export/PDF
                 if (entryName.EndsWith("."))
                 {
                     // Trailing dots are removed because Windows drops them from file names, which
                     // would change the path of the .pdf.
                     entryName = entryName.TrimEnd('.');
                 }
-                // ENDFIX: FSAD-8944
 
                 //Get server version information here and pass in w/ params
                 var server = mConnection.Session.Repository.GetServer();

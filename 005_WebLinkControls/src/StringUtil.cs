@@ -22,19 +22,18 @@ namespace WebLinkControls
             // If the name cannot be parsed as a path, the full input is cleaned instead.
             try { ret = Path.GetFileName(inVal); }
             catch (Exception Ex) { Logger.WriteLogEntry(Ex, WLLogLevel.ERROR); }
-            //FIX FOR: FSAD-8909, removes illegal windows characters like / \ : * ?
+            // removes illegal windows characters like / \ : * ?
             //fsd 3.17.2 removes only illegal characters Path.GetInvalidFileNameChars()
             ret = RemoveIllegalFileNameChar(ret);
 
-            // fixes FSAD-13372 accent does not show in download folder zip
-            // first coverts accent characters to non accent.
+            // An accent does not show in the download folder zip, so this first coverts accent
+            // characters to non accent.
             ret = ret.Normalize(NormalizationForm.FormD);
             // Decomposing and then removing combining marks turns é into e.
             ret = Regex.Replace(ret, @"[\u0300-\u036F]", "");
             // if significant characters are no longer with in ASCII range [ \u0000-\u007F ], rename document name as number.
-            // fixes FSAD-13363, FSAD-13374 does not download Japanese characters nor special characters
-            // fixes FSAD-13363, CJK character set doesn't show in zip file.
-            // fixes FSAD-13156, Downloaded Chinese documents weren't able to be opened
+            // Japanese, Chinese and other CJK or special characters would not download, show in the
+            // zip file or open.
             if (Regex.IsMatch(ret, @"[^\u0000-\u007F]"))
             {
                 counter += 1;
@@ -43,7 +42,6 @@ namespace WebLinkControls
             }
 
             return ret;
-            //ENDFIX
         }
 
         /// <summary>

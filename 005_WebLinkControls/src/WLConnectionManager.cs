@@ -980,7 +980,7 @@ namespace WebLinkControls
                         // test to see if we have been logged in
                         var PasswordHasExpired = sess.PasswordHasExpired;
 
-                        // hack to solve APPS-17003
+                        // hack for an expired password when no password is given
                         bool PasswordHasExpiredAndNoPassword = false;
                         if (!String.IsNullOrEmpty(username) && String.IsNullOrEmpty(password))
                         {
