@@ -74,9 +74,9 @@ namespace WebLinkControls
 
                 // The Watermark index parameter picks one of the repository's watermarks; an index
                 // out of bounds must not fail.
-                bool watermarkSupportedByCurrentRepoServer = !mConnection.Session.Repository.GetServer().Features.Contains("Watermark");
+                bool watermarkUnsupportedByCurrentRepoServer = !mConnection.Session.Repository.GetServer().Features.Contains("Watermark");
                 string fromWatermarkParameter = "";
-                if (!watermarkSupportedByCurrentRepoServer && WatermarkIndex != null)
+                if (!watermarkUnsupportedByCurrentRepoServer && WatermarkIndex != null)
                 {
                     int watermarkIndex = -1;
                     if (int.TryParse(WatermarkIndex, out watermarkIndex))

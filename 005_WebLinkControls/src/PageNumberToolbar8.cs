@@ -489,10 +489,10 @@ namespace WebLinkControls
         private void UpdateControlsPage()
         {
             // Find the controls
-            int OldPageNumber = 0;
+            int CurrentPageNumber = 0;
             if (m_Page != null)
             {
-                OldPageNumber = m_Page.PageNumber;
+                CurrentPageNumber = m_Page.PageNumber;
             }
             foreach (string ControlID in this.ControlsToCommand)
             {
@@ -501,7 +501,7 @@ namespace WebLinkControls
                 {
                     ctrl.Disconnected += NextControl_Disconnected;
                     ctrl.Connection = this.Connection;
-                    ctrl.SetPage(m_Page, OldPageNumber);
+                    ctrl.SetPage(m_Page, CurrentPageNumber);
                 }
             }
         }
