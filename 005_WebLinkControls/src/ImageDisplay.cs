@@ -329,13 +329,10 @@ StartImageViewer = function(successCallback)
             if (m_DocMgr != null && m_DocMgr.DocumentInfo != null)
             {
                 DocumentPageCache Cache = m_Connection.PageCache.GetPages(m_Connection, m_DocMgr.DocumentInfo.Id, OpenOption.UseCached);
-                // Loop visits pages 1 through GetPageCount, and only the current page's values
-                // are recorded.
-                for (int PageOn = 1; PageOn <= Cache.GetPageCount(); PageOn++)
+                // Only the current page's values are recorded.
+                if (PageNumber >= 1 && PageNumber <= Cache.GetPageCount())
                 {
-                    if (PageOn != PageNumber) continue;
-                    WLPageInfo wlPage = Cache.GetPage(PageOn);
-                    BuildPageInfo(wlPage);
+                    BuildPageInfo(Cache.GetPage(PageNumber));
                 }
             }
             // When no page was recorded, the client still gets an object, with Empty set to true.
