@@ -94,6 +94,13 @@ namespace WebLinkControls.Tests
                 { "CreateDate_Begin", new[] { "" } },
                 { "CreateDate_End", new[] { "" } }
             };
+            // the empty date range drops out; two checked types are either one
+            Assert.Equal("({[]:[Amount]>=\"5\"} & (({LF:Name=\"*\", Type=\"D\"})|({LF:Name=\"*\", Type=\"F\"})))", QueryOf(form, values));
+        }
+
+        /// <summary>The query that the compiled form's Query section builds from the posted values.</summary>
+        private static object QueryOf(XPathNavigator form, Dictionary<string, string[]> values)
+        {
             var tokenMap = new Dictionary<string, string>();
             CustomSearchParser.LoadTokenMap(form, tokenMap);
             Assert.True(form.MoveToChild("Query", ""));
@@ -101,8 +108,7 @@ namespace WebLinkControls.Tests
             CustomSearchParser.ParseSearch(form, root);
             // the overload on posted values (the test project compiles without System.Web, which the other names)
             var toQueryString = typeof(RootNode).GetMethod("ToQueryString", new[] { typeof(Dictionary<string, string[]>), typeof(IDictionary<string, string>) });
-            // the empty date range drops out; two checked types are either one
-            Assert.Equal("({[]:[Amount]>=\"5\"} & (({LF:Name=\"*\", Type=\"D\"})|({LF:Name=\"*\", Type=\"F\"})))", toQueryString.Invoke(root, new object[] { values, tokenMap }));
+            return toQueryString.Invoke(root, new object[] { values, tokenMap });
         }
 
         [Fact]
@@ -110,14 +116,8 @@ namespace WebLinkControls.Tests
         {
             XPathNavigator form = CompiledForm(TokenDesigner);
             var values = new Dictionary<string, string[]> { { "FieldAmount", new[] { "7" } }, { "Text", new[] { "draft" } } };
-            var tokenMap = new Dictionary<string, string>();
-            CustomSearchParser.LoadTokenMap(form, tokenMap);
-            Assert.True(form.MoveToChild("Query", ""));
-            RootNode root = new RootNode();
-            CustomSearchParser.ParseSearch(form, root);
-            var toQueryString = typeof(RootNode).GetMethod("ToQueryString", new[] { typeof(Dictionary<string, string[]>), typeof(IDictionary<string, string>) });
             // %(Field:[Amount]) is replaced by the amount posted; the text is taken out of all documents and folders
-            Assert.Equal("({[]:[Amount]>=\"7\"} & ({LF:Name=\"*\",Type=\"DB\"} - (\"*draft*\")))", toQueryString.Invoke(root, new object[] { values, tokenMap }));
+            Assert.Equal("({[]:[Amount]>=\"7\"} & ({LF:Name=\"*\",Type=\"DB\"} - (\"*draft*\")))", QueryOf(form, values));
         }
 
         [Fact]
