@@ -235,7 +235,7 @@ Public Class Browse9
     ''' </summary>
     Private Sub SetBrowserStartID(FolderID As Integer)
         Dim FolderEntry As EntryInfo = m_Conn.OpenEntries.GetEntry(FolderID, OpenOption.Normal, ShortcutOption.TargetFolder)
-        If Not (IsNothing(FolderEntry) Or FolderEntry.EntryType = EntryType.Folder Or FolderEntry.EntryType = EntryType.Document) Then
+        If IsNothing(FolderEntry) OrElse Not (FolderEntry.EntryType = EntryType.Folder Or FolderEntry.EntryType = EntryType.Document) Then
             SetBrowserStartID(m_Conn.RootFolderId)
             Return
         End If
@@ -299,7 +299,8 @@ Public Class Browse9
         ' Check if the folder is a shortcut
         If Not SelectedFolder Is Nothing AndAlso SelectedFolder.EntryType = EntryType.Shortcut Then
             Dim shortcutInfo As ShortcutInfo = CType(SelectedFolder, ShortcutInfo)
-            FolderID = m_Conn.OpenEntries.GetEntry(shortcutInfo.TargetId, OpenOption.Normal, ShortcutOption.TargetFolder).Id
+            SelectedFolder = m_Conn.OpenEntries.GetEntry(shortcutInfo.TargetId, OpenOption.Normal, ShortcutOption.TargetFolder)
+            FolderID = SelectedFolder.Id
         End If
         Dim selectedColumns As ArrayList = ColumnSelect8.GetSelectedColumns(Me.Page, m_Conn, "BrowseColumns", TryCast(SelectedFolder, FolderInfo))
 
