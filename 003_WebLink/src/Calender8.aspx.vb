@@ -37,7 +37,7 @@ Public Class Calender8
             Dim CurrentYear As Integer = Integer.Parse(DateTime.Now.ToString("yyyy"))
 
             ' The year list bounds every date the dropdowns can select.
-            For i = 1753 To 2100
+            For i = Integer.Parse(New DateTime(1753, 1, 1).ToString("yyyy")) To Integer.Parse(New DateTime(2100, 12, 31).ToString("yyyy"))
                 dropDownYear.Items.Add(New ListItem(i.ToString(), i))
 
             Next
