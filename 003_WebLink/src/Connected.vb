@@ -118,7 +118,7 @@ Public Class Connected
             End If
 
             If WLConnectionManager.CloudMode Then
-                Return "repo=" + repo
+                Return "repo=" + Uri.EscapeDataString(repo)
             End If
 
             Dim dbid As String = Me.GetSafeDbidFromQuery()
@@ -225,18 +225,20 @@ Public Class Connected
     End Function
 
     Public Shared Function GetLoginPath(ByRef Request As System.Web.HttpRequest, ByRef Server As System.Web.HttpServerUtility) As String
-        If IsNothing(loginInputs) Then
-            loginInputs = New Specialized.StringCollection()
+        SyncLock GetType(Connected)
+            If IsNothing(loginInputs) Then
+                loginInputs = New Specialized.StringCollection()
 
-            loginInputs.Add("dbid")
-            loginInputs.Add("repo")
-            loginInputs.Add("showlogin")
-            loginInputs.Add("searchname")
-            loginInputs.Add("searchcommand")
-            loginInputs.Add("id")
-            loginInputs.Add("startid")
-            loginInputs.Add("preview")
-        End If
+                loginInputs.Add("dbid")
+                loginInputs.Add("repo")
+                loginInputs.Add("showlogin")
+                loginInputs.Add("searchname")
+                loginInputs.Add("searchcommand")
+                loginInputs.Add("id")
+                loginInputs.Add("startid")
+                loginInputs.Add("preview")
+            End If
+        End SyncLock
 
         Dim returnUrl As String = String.Empty
         ' For document or folder paths only the path is returned, and the query is dropped.
