@@ -21,9 +21,11 @@ Partial Public Class CustomSearch
                 Response.Redirect(GetHomePageUrl())
                 Exit Sub
             End If
-        Catch ex As Exception
-            ' Any exception from the rights check ends the load here, so the base Page_Load at the
-            ' end does not run.
+        Catch ex As Exception When Not TypeOf ex Is System.Threading.ThreadAbortException
+            ' Any exception from the rights check is logged and the error page is shown, so the
+            ' base Page_Load at the end does not run.
+            Logger.WriteLogEntry(ex, WLLogLevel.Error)
+            Server.Transfer("Error.aspx")
             Exit Sub
         End Try
 
