@@ -131,7 +131,7 @@ Partial Public Class DocView9
 
             Dim referrerSearch As Obnevio.RepositoryAccess.Search = Nothing
 
-            If vdInfo.HighlightSearchEngineParameters _
+            If vdInfo IsNot Nothing AndAlso vdInfo.HighlightSearchEngineParameters _
                 AndAlso WebLinkControls.SEReferrerParser.isSearchEngineReferrer(Request.UrlReferrer) Then
                 Dim idstr As String = Request.QueryString("id")
                 ' A non-numeric id makes CInt throw, which the outer handler turns into the error
