@@ -76,7 +76,7 @@ Public Class DocViewM
             Dim search As Obnevio.RepositoryAccess.Search = Nothing
             ' Search highlighting only applies when the configuration allows it and the referrer
             ' is recognised as a search engine.
-            If currentConfig.HighlightSearchEngineParameters AndAlso SEReferrerParser.isSearchEngineReferrer(Request.UrlReferrer) Then
+            If Not IsNothing(currentConfig) AndAlso currentConfig.HighlightSearchEngineParameters AndAlso SEReferrerParser.isSearchEngineReferrer(Request.UrlReferrer) Then
                 'parse the referrer and create a LF search.
                 Dim strDocID As String = Request.QueryString("id")
                 Dim strSearchQuery As String = SEReferrerParser.getLFSearchQuery(Request.UrlReferrer, CInt(strDocID))
