@@ -168,7 +168,7 @@ Partial Public Class DocViewer
     Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         CrawlerPreRender.CurrentPage = "DocView"
         If Request.RawUrl.Contains("Page1") Then
-            Response.Redirect("~/DocView.aspx?dbid=" & Uri.EscapeDataString(Request.QueryString("dbid")) & "&id=" & Uri.EscapeDataString(Request.QueryString("id")) & "&page=" & Uri.EscapeDataString(Request.QueryString("page")))
+            Response.Redirect("~/DocView.aspx?dbid=" & Uri.EscapeDataString(If(Request.QueryString("dbid"), "")) & "&id=" & Uri.EscapeDataString(If(Request.QueryString("id"), "")) & "&page=" & Uri.EscapeDataString(If(Request.QueryString("page"), "")))
         End If
     End Sub
 
