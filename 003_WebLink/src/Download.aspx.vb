@@ -18,7 +18,7 @@ Public Class Download
     End Sub
 
     Protected Overrides Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim destUrl As String = GetLocalRedirectUrl(Page.ResolveUrl(Request.QueryString("dest")))
+        Dim destUrl As String = If(Request.QueryString("dest") Is Nothing, Nothing, GetLocalRedirectUrl(Page.ResolveUrl(Request.QueryString("dest"))))
         If destUrl IsNot Nothing Then
             ' Encoding keeps quotes or backslashes in the path from ending the script string
             ' early.
