@@ -173,7 +173,7 @@ Partial Public Class EmailDocument
             For Each recipient As String In recipients
                 email.To.Add(New MailAddress(recipient))
             Next
-            email.SubjectEncoding = System.Text.Encoding.UTF7
+            email.SubjectEncoding = System.Text.Encoding.UTF8
             If Len(EmailAddress.Text) > 0 Then
                 EmailAddress.Text = "(" & EmailAddress.Text & ")"
             End If
@@ -245,6 +245,11 @@ Partial Public Class EmailDocument
                 Else
                     Throw
                 End If
+            Finally
+                If m_smtp IsNot Nothing Then
+                    m_smtp.Dispose()
+                End If
+                email.Dispose()
             End Try
 
             EmailBody.Style(HtmlTextWriterStyle.Display) = "none"
