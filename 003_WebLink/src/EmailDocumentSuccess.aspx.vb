@@ -39,7 +39,7 @@ Public Class EmailDocumentSuccess
         Dim iEntryId As String = Integer.Parse(Request.QueryString("id"))
         Dim Doc = CType(m_Conn.OpenEntries.GetEntry(iEntryId, OpenOption.Browse, ShortcutOption.Target), DocumentInfo)
 
-        Return String.Format("{0}://{1}{2}?{3}={4}", Request.Url.Scheme, GetBasePath(), "DocView.aspx", "id", Doc.Id.ToString())
+        Return String.Format("{0}://{1}{2}?{3}={4}", Request.Url.Scheme, GetBasePath(), "DocView.aspx", "id", If(Doc IsNot Nothing, Doc.Id.ToString(), iEntryId))
     End Function
 
     Protected Function GetBasePath() As String
