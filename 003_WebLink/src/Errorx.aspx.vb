@@ -12,6 +12,13 @@ Partial Class _Error
 
     Private Sub Page_Init(sender As Object, e As EventArgs) Handles Me.Init
         Try
+            If WebLinkControls.WLConnectionManager.CloudMode AndAlso WebLinkControls.WLSession.GetSessionObject(Session).ConnectionManager IsNot Nothing Then
+                Try
+                    conn = WebLinkControls.WLConnectionManager.GetConnectionHelper(Session, Request, True)
+                Catch ex As Exception
+                    WLConfigUtility.Logger.WriteLogEntry(ex, WLConfigUtility.WLLogLevel.ERROR)
+                End Try
+            End If
             If WebLinkControls.WLConnectionManager.CloudMode AndAlso conn IsNot Nothing AndAlso conn.Name IsNot Nothing Then
                 m_customizationHelper = New WLConfigUtility.CustomizationHelper(WebLinkControls.WLConnectionManager.GetAccountId(conn.Name), True, WLConfigUtility.WLConfigHelper.GetVirtualDirectoryName())
             Else
@@ -32,7 +39,7 @@ Partial Class _Error
 
         ' A message left on the connection manager replaces both default lines. It is then
         ' cleared, so it shows only once.
-        If Not String.IsNullOrEmpty(currentSession.ConnectionManager.ErrorMsg) Then
+        If currentSession.ConnectionManager IsNot Nothing AndAlso Not String.IsNullOrEmpty(currentSession.ConnectionManager.ErrorMsg) Then
             ErrorMsg.InnerText = currentSession.ConnectionManager.ErrorMsg
             ErrorMsg2.InnerText = String.Empty
             currentSession.ConnectionManager.ErrorMsg = String.Empty
