@@ -298,6 +298,7 @@ Public Class [Global]
     Public Sub Application_AuthenticateRequest(sender As Object, e As EventArgs)
         Dim wfAuthModule As WSFederationAuthenticationModule = System.IdentityModel.Services.FederatedAuthentication.WSFederationAuthenticationModule
         If Not IsNothing(wfAuthModule) Then
+            RemoveHandler wfAuthModule.AuthorizationFailed, AddressOf HandleAuthFailed
             AddHandler wfAuthModule.AuthorizationFailed, AddressOf HandleAuthFailed
         End If
     End Sub
