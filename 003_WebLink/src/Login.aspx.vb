@@ -169,8 +169,8 @@ Public Class Login
                            Not String.IsNullOrEmpty(myVD.ServerURL) Then
                             TheLoginInterface.AutoLogin = True
 
-                            Dim lfdsPath As String = myVD.ServerURL + "LFDS/LoginLFDS.aspx"
                             Dim serverUrl As Uri = New Uri(myVD.ServerURL)
+                            Dim lfdsPath As String = serverUrl.GetLeftPart(UriPartial.Path).TrimEnd("/"c) + "/LFDS/LoginLFDS.aspx"
                             Dim queryUrl As System.Collections.Specialized.NameValueCollection = HttpUtility.ParseQueryString(serverUrl.Query)
 
                             If String.IsNullOrEmpty(queryUrl.Get("dest")) Then
@@ -372,8 +372,11 @@ Public Class Login
             ' Read by TheLoginInterface_LoggedIn to choose a redirect over Server.Transfer.
             manualLogin = True
             TheLoginInterface.Login()
+        Catch ex As System.Threading.ThreadAbortException
+            'do nothing
         Catch ex As Exception
             Dim temp As String = ex.Message
+            Logger.WriteLogEntry(ex, WLLogLevel.EXCEPTION)
         End Try
     End Sub
 
@@ -406,9 +409,9 @@ Public Class Login
 
         Dim qs = String.Join("&", ar.AllKeys.Where(Function(k) KeepKey(k)).Select(Function(k) k & "=" & Uri.EscapeDataString(ar(k))).ToArray())
         If String.IsNullOrEmpty(qs) Then
-            Return url.AbsolutePath
+            Return "/" & url.AbsolutePath.TrimStart("/"c)
         Else
-            Return url.AbsolutePath + "?" + qs
+            Return "/" & url.AbsolutePath.TrimStart("/"c) + "?" + qs
         End If
     End Function
 
@@ -445,7 +448,7 @@ Public Class Login
                     'this captures the case where a download link to an email is clicked W/O a current WA session
                     Dim refBuilder As UriBuilder = New UriBuilder(Request.UrlReferrer.AbsoluteUri)
                     Dim parsedRefQuery As System.Collections.Specialized.NameValueCollection = HttpUtility.ParseQueryString(refBuilder.Query)
-                    requestedURL = String.Format("{0}&repo={1}&ref={2}&preview={3}", requestedURL, e.Connection.Name, parsedRefQuery.Get("ref"), parsedRefQuery.Get("preview"))
+                    requestedURL = String.Format("{0}{1}repo={2}&ref={3}&preview={4}", requestedURL, If(requestedURL.IndexOf("?") = -1, "?", "&"), e.Connection.Name, parsedRefQuery.Get("ref"), parsedRefQuery.Get("preview"))
                 ElseIf requestedURL.IndexOf("?") = -1 Then
                     requestedURL &= "?repo=" & e.Connection.Name
                 Else
@@ -486,7 +489,7 @@ Public Class Login
 
         ' Each pattern is prefixed with the application path, is unanchored and is
         ' case-insensitive. With "/WebLink", one alternative is "/WebLink/Electronic\.aspx".
-        Dim linkPattern As String = "(" & String.Join(")|(", downloadLinks.Select(Function(s) Request.ApplicationPath & s).ToArray()) & ")"
+        Dim linkPattern As String = "(" & String.Join(")|(", downloadLinks.Select(Function(s) Request.ApplicationPath.TrimEnd("/"c) & s).ToArray()) & ")"
 
         Return System.Text.RegularExpressions.Regex.IsMatch(url, linkPattern, RegexOptions.IgnoreCase)
     End Function
