@@ -449,7 +449,10 @@ Public Class Search
             TheSearchRssLink.Command = Search.Command
             ' Document 0 resets the context list for the new search.
             TheContextList.SetDocumentID(0, Search)
+        Catch ex As ObnevioRepositoryException
+            AddErrorBox(GetLocalizedMessage(ex, m_strings))
         Catch ex As Exception
+            ' A search the form could not run arrives as Nothing, and the form has already alerted why.
         End Try
 
         ' Only the additional columns are stored. They are merged with the selected columns again
@@ -468,7 +471,7 @@ Public Class Search
             DisplaySearchResults(TheSearchForm.Run(), TheSearchForm.GetAdditionalDisplayColumns())
         Else
             ' This runs after Page_Load has reset errScript, so the alert is not cleared.
-            errScript.Text = "<script>alert('" & TheSearchForm.AllowSearchErrMsg & "');</script>"
+            errScript.Text = "<script>alert('" & TheSearchForm.AllowSearchErrMsg.JSEscape & "');</script>"
         End If
     End Sub
 
