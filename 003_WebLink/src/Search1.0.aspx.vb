@@ -94,6 +94,9 @@ Partial Public Class Search10
             ' If anything above throws, strJSON keeps its previous value and the error page is
             ' shown instead.
             strJSON = JSON.Serialize(params)
+        Catch ex As System.Threading.ThreadAbortException
+            ' Response.Redirect ends the request by aborting the thread; let it pass through.
+            Throw
         Catch ex As Exception
             WLConnection.LogError(WLLogLevel.Fatal, 0, ex)
             ' The failure is logged at Fatal level before the transfer.
