@@ -469,7 +469,7 @@ namespace WebLinkControls
                  };
 
                 if (Regex.IsMatch(Request.UrlReferrer.PathAndQuery,
-                        "(" + string.Join(")|(", (from s in validPageReferers select Request.ApplicationPath + s).ToArray()) + ")",
+                        "(" + string.Join(")|(", (from s in validPageReferers select Request.ApplicationPath.TrimEnd('/') + s).ToArray()) + ")",
                         RegexOptions.IgnoreCase)
                     )
                     formattedBackLink = string.Format("window.location.assign('{0}');", HttpUtility.JavaScriptStringEncode(Request.UrlReferrer.PathAndQuery));
