@@ -448,11 +448,11 @@ Public Class Login
                     'this captures the case where a download link to an email is clicked W/O a current WA session
                     Dim refBuilder As UriBuilder = New UriBuilder(Request.UrlReferrer.AbsoluteUri)
                     Dim parsedRefQuery As System.Collections.Specialized.NameValueCollection = HttpUtility.ParseQueryString(refBuilder.Query)
-                    requestedURL = String.Format("{0}{1}repo={2}&ref={3}&preview={4}", requestedURL, If(requestedURL.IndexOf("?") = -1, "?", "&"), e.Connection.Name, parsedRefQuery.Get("ref"), parsedRefQuery.Get("preview"))
+                    requestedURL = String.Format("{0}{1}repo={2}&ref={3}&preview={4}", requestedURL, If(requestedURL.IndexOf("?") = -1, "?", "&"), Uri.EscapeDataString(e.Connection.Name), parsedRefQuery.Get("ref"), parsedRefQuery.Get("preview"))
                 ElseIf requestedURL.IndexOf("?") = -1 Then
-                    requestedURL &= "?repo=" & e.Connection.Name
+                    requestedURL &= "?repo=" & Uri.EscapeDataString(e.Connection.Name)
                 Else
-                    requestedURL &= "&repo=" & e.Connection.Name
+                    requestedURL &= "&repo=" & Uri.EscapeDataString(e.Connection.Name)
                 End If
             End If
         End If

@@ -268,7 +268,7 @@ namespace WebLinkControls
                     attCollection.Add("AnnFileSize", PrettyPrintFileSize(currAnn.AttachmentLength));
                     attCollection.Add("AnnFileSizeRaw", currAnn.AttachmentLength.ToString());
                     attCollection.Add("AnnLinkRef",
-                        System.Web.VirtualPathUtility.ToAbsolute(GetAttachmentUrl(docId, pageNum, attachmentCount, WLConnectionManager.CloudMode ? "repo=" + repository : "dbid=" + dbid)));
+                        System.Web.VirtualPathUtility.ToAbsolute(GetAttachmentUrl(docId, pageNum, attachmentCount, WLConnectionManager.CloudMode ? "repo=" + Uri.EscapeDataString(repository) : "dbid=" + dbid)));
 
                     // Need to convert the position to be on reference to the Top Left Corner
                     Pair<int, int> displayPosition = GetAnnPosition(curPage, currAnn.Position.X, currAnn.Position.Y, rotation);

@@ -183,7 +183,7 @@ namespace WebLinkControls
                     // just "repo=x".
                     if (!string.IsNullOrEmpty(dbid))
                         p += "&";
-                    p += "repo=" + repo;
+                    p += "repo=" + Uri.EscapeDataString(repo);
                 }
                 string p2 = "";
                 string preview = this.Page.Request.QueryString["preview"];

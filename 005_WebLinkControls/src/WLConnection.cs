@@ -493,15 +493,15 @@ namespace WebLinkControls
             get
             {
                 // In cloud mode the URL carries only the repository name. Otherwise it looks like
-                // "dbid=" + DBID + "&repo=" + Name.
+                // "dbid=" + DBID + "&repo=" + the escaped Name.
                 if (WLConnectionManager.CloudMode)
                 {
                     // To keep the URL smaller
-                    return "repo=" + Name;
+                    return "repo=" + Uri.EscapeDataString(Name);
                 }
                 else
                 {
-                    return "dbid=" + DBID + "&repo=" + Name;
+                    return "dbid=" + DBID + "&repo=" + Uri.EscapeDataString(Name);
                 }
             }
         }
