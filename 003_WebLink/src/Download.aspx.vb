@@ -7,6 +7,13 @@ Public Class Download
 
     Private Sub Page_Init(sender As Object, e As EventArgs) Handles Me.Init
         Try
+            If WebLinkControls.WLConnectionManager.CloudMode AndAlso WebLinkControls.WLSession.GetSessionObject(Session).ConnectionManager IsNot Nothing Then
+                Try
+                    conn = WebLinkControls.WLConnectionManager.GetConnectionHelper(Session, Request, True)
+                Catch ex As Exception
+                    WLConfigUtility.Logger.WriteLogEntry(ex, WLConfigUtility.WLLogLevel.ERROR)
+                End Try
+            End If
             If WebLinkControls.WLConnectionManager.CloudMode AndAlso conn IsNot Nothing AndAlso conn.Name IsNot Nothing Then
                 m_customizationHelper = New WLConfigUtility.CustomizationHelper(WebLinkControls.WLConnectionManager.GetAccountId(conn.Name), True, WLConfigUtility.WLConfigHelper.GetVirtualDirectoryName())
             Else
@@ -18,7 +25,7 @@ Public Class Download
     End Sub
 
     Protected Overrides Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim destUrl As String = GetLocalRedirectUrl(Page.ResolveUrl(Request.QueryString("dest")))
+        Dim destUrl As String = If(Request.QueryString("dest") Is Nothing, Nothing, GetLocalRedirectUrl(Page.ResolveUrl(Request.QueryString("dest"))))
         If destUrl IsNot Nothing Then
             ' Encoding keeps quotes or backslashes in the path from ending the script string
             ' early.
