@@ -114,7 +114,7 @@ Public Class Search
         'Script for the click event of the link that pops up the window. Attach Script
         SetUpAboutLinkScript(AboutLink)
 
-        'F#<48874>:Now that the page style is set to be absolute positioning, set the background the same as before.
+        'Now that the page style is set to be absolute positioning, set the background the same as before.
         TheLeftPanel.Attributes("style") = "background-image: url(" & m_customizationHelper.GetLeftPaneBgSrc & ")"
 
         ' check for most recent search before handing the one the user just asked for
@@ -130,7 +130,7 @@ Public Class Search
             NoResultsYet.InnerText = m_strings.GetString("STR_NO_RESULTS_YET_HEADING")
             NoResultsYetExplanation.InnerText = m_strings.GetString("STR_NO_RESULTS_YET_EXPLANATION")
 
-            'F#<137927>:Make sure we load the text values using the CoreStrings file.
+            'Make sure we load the text values using the CoreStrings file.
             RunButton.Value = m_strings.GetString("STR_SEARCH")
             ResetButton.Value = m_strings.GetString("STR_RESET")
             PrefsLink.InnerText = m_strings.GetString("STR_MY_WEBLINK")
@@ -319,7 +319,7 @@ Public Class Search
     ''' the user has the search right.
     ''' </summary>
     Protected Function CheckSearchFeatureRight() As Boolean
-        'F#<68459>:Check if user has the right to search with when it is not cloud mode.
+        'Check if user has the right to search with when it is not cloud mode.
         If (Not IsNothing(m_Conn.Session)) AndAlso (Not m_Conn.Session.HasAllFeatureRights(FeatureRights.SearchRepository) And Not WLConnectionManager.CloudMode()) Then
             Return False
         End If
@@ -480,13 +480,13 @@ Public Class Search
     ' When the user clicks on a 'business object' or a folder, display it
 
     Private Sub TheSearchResultsBrowser_SelectedEntry(ByVal sender As Object, ByVal args As SelectedEntryEventArgs) Handles MySearchResultsBrowser.SelectedEntry
-        'F#<135116>:Abstract out the connection check, so we treat the eDoc and document the same way.
+        'Abstract out the connection check, so we treat the eDoc and document the same way.
         If args.SelectedEntryType = CType(-2, EntryType) Then
 
             ' Entry type -2 is opened as a document, using the target ID when it is nonzero.
             Dim ID As Integer = args.SelectedEntryID
             If args.TargetEntryID <> 0 Then
-                'F#<138538>:The redirect ID is already defined on the event args no need to query it from the UI component.
+                'The redirect ID is already defined on the event args no need to query it from the UI component.
                 ID = args.TargetEntryID
             End If
 
@@ -516,7 +516,7 @@ Public Class Search
             Dim ID As Integer
             ' The target is used only when it is set and differs from the selected ID.
             If ((args.TargetEntryID <> 0) And (args.TargetEntryID <> args.SelectedEntryID)) Then
-                'F#<138538>:The redirect ID is already defined on the event args no need to query it from the UI component.
+                'The redirect ID is already defined on the event args no need to query it from the UI component.
                 ID = args.TargetEntryID
             Else
                 ID = args.SelectedEntryID

@@ -1022,7 +1022,7 @@ namespace WebLinkControls
         private void CategorySelect_SelectedIndexChanged(object sender, EventArgs e)
         {
             SetSelectedTab();
-            //cant remove this line due to TFS#1108
+            // Reads the selected columns first: the choices rebuilt below leave them out.
             GetCurrentlySelectedColumns();
             PopulateColumnChoices();
         }

@@ -142,7 +142,7 @@ namespace WebLinkControls
 			m_EntrySorter.ShowFolders = ShowFolders;
 			m_EntrySorter.ShowNonFolders = ShowNonFolders;
 
-            // ticket #1141587 - Default sort column should be more than id
+            // Default sort column should be more than id
 			m_EntrySorter.DefaultSortColumn = DefaultSortColumn;
 			m_EntrySorter.DefaultSortDirection = DefaultSortDirection;
 			m_EntrySorter.DefaultSortField = DefaultSortField;
