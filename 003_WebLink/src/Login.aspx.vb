@@ -375,7 +375,6 @@ Public Class Login
         Catch ex As System.Threading.ThreadAbortException
             'do nothing
         Catch ex As Exception
-            Dim temp As String = ex.Message
             Logger.WriteLogEntry(ex, WLLogLevel.EXCEPTION)
         End Try
     End Sub
