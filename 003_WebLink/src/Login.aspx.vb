@@ -131,11 +131,11 @@ Public Class Login
                         Throw New Exception("Need repo parameter for anonymous login")
                     End If
                 Else
-                    Dim accoundId As String = WLConnectionManager.GetAccountId()
+                    Dim accountId As String = WLConnectionManager.GetAccountId()
                     ' Refreshed first so edits to the configuration are seen on this request.
-                    WLConfigHelper.GetConfiguration(accoundId).Refresh()
+                    WLConfigHelper.GetConfiguration(accountId).Refresh()
                     Dim myVD As WLVirtualDirectory = Nothing
-                    If WLConfigHelper.GetConfiguration(accoundId).TryGetWLVirtualDirectory(WLConfigHelper.GetVirtualDirectoryName, myVD) Then
+                    If WLConfigHelper.GetConfiguration(accountId).TryGetWLVirtualDirectory(WLConfigHelper.GetVirtualDirectoryName, myVD) Then
 
                         'Get DBID
                         Dim intDBID As Integer = CType(TheLoginInterface.GetDBID(), Integer)
