@@ -7,13 +7,7 @@ Public Class Download
 
     Private Sub Page_Init(sender As Object, e As EventArgs) Handles Me.Init
         Try
-            If WebLinkControls.WLConnectionManager.CloudMode AndAlso WebLinkControls.WLSession.GetSessionObject(Session).ConnectionManager IsNot Nothing Then
-                Try
-                    conn = WebLinkControls.WLConnectionManager.GetConnectionHelper(Session, Request, True)
-                Catch ex As Exception
-                    WLConfigUtility.Logger.WriteLogEntry(ex, WLConfigUtility.WLLogLevel.ERROR)
-                End Try
-            End If
+            conn = GetCloudConnection()
             If WebLinkControls.WLConnectionManager.CloudMode AndAlso conn IsNot Nothing AndAlso conn.Name IsNot Nothing Then
                 m_customizationHelper = New WLConfigUtility.CustomizationHelper(WebLinkControls.WLConnectionManager.GetAccountId(conn.Name), True, WLConfigUtility.WLConfigHelper.GetVirtualDirectoryName())
             Else

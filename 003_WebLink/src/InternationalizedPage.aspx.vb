@@ -111,6 +111,20 @@ Public Class InternationalizedPage
         Return originalPath
     End Function
 
+    ''' <summary>
+    ''' The session's connection for this request in cloud mode, else Nothing. A failure to get it is logged.
+    ''' </summary>
+    Protected Function GetCloudConnection() As WebLinkControls.WLConnection
+        If WebLinkControls.WLConnectionManager.CloudMode AndAlso WebLinkControls.WLSession.GetSessionObject(Session).ConnectionManager IsNot Nothing Then
+            Try
+                Return WebLinkControls.WLConnectionManager.GetConnectionHelper(Session, Request, True)
+            Catch ex As Exception
+                WLConfigUtility.Logger.WriteLogEntry(ex, WLConfigUtility.WLLogLevel.ERROR)
+            End Try
+        End If
+        Return Nothing
+    End Function
+
     Public Function GetCurrentDBID() As String
         ' Returns String.Empty, never Nothing, when DBID is absent or empty.
         If Not String.IsNullOrEmpty(Request.QueryString("DBID")) Then
