@@ -400,7 +400,8 @@ Public Class Login
         ' The path is made absolute only so Uri can split it. The result keeps only AbsolutePath
         ' and the filtered query, never the host. For example,
         ' "/WebLink/browse.aspx?dbid=1&repo=R&fol=5" with keys dbid and repo gives
-        ' "/WebLink/browse.aspx?fol=5".
+        ' "/WebLink/browse.aspx?fol=5". Leading slashes are cut to one, as a browser reads "//" as
+        ' the start of another host.
         Dim url As New Uri(String.Format("{0}://{1}{2}", Request.Url.Scheme, Request.Url.Authority, path))
         Dim ar As System.Collections.Specialized.NameValueCollection = HttpUtility.ParseQueryString(url.Query)
         ' This must be set before the query below calls KeepKey.
