@@ -115,10 +115,9 @@ namespace WebLinkControls
                     m_customizationHelper = new WLConfigUtility.CustomizationHelper(accountId, WLConfigHelper.UseWebStorage, "");
                     m_customizationHelper.LoadVDir("", true, accountId);
 
-                    // Unless this is done for the preview feature (pdfView), 
-                    // make sure they have the "export" right
-                    if (string.IsNullOrEmpty(Request.QueryString["pdfView"])
-                        && !conn.Session.HasAllFeatureRights(FeatureRights.Export))
+                    // Make sure they have the "export" right. The preview feature (pdfView) is
+                    // sent the whole file as well, so it needs the right too.
+                    if (!conn.Session.HasAllFeatureRights(FeatureRights.Export))
                     {
                         edocErrorMsg = string.Format(m_strings.GetString("STR_EDOC_EXPORT_PERMISSION_DENIED_FORMATTER"), conn.Session.UserName);
                         WLSession.SetErrorMessage(Session, edocErrorMsg);

@@ -205,6 +205,10 @@ Public Class DocumentViewTests
         Assert.Equal(206, range.Status)
         Assert.Equal("bytes 0-9/" & stored.Length, range.Header("Content-Range"))
         Assert.Equal(stored.Take(10).ToArray(), range.Bytes)
+
+        ' A user without the export right is sent neither the file nor its preview.
+        Dim viewer As Visitor = Visitor.SignedIn("viewer", "viewer")
+        Assert.Equal("User viewer does not have permission to export the electronic file.", viewer.Visit("ElectronicFile.aspx?pdfView=1&docid=15&dbid=0&repo=Sample").Body)
     End Sub
 
     <Fact>
