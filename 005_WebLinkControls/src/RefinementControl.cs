@@ -64,11 +64,13 @@ namespace WebLinkControls
                     var asDate = DateTime.Parse(arg.Value);
                     return String.Format("{{LF:Created >= \"{0} 12:00:00 AM\", Created < \"{1} 12:00:00 AM\"}}", asDate.Date.ToShortDateString(), asDate.Date.AddDays(1).ToShortDateString());
                 case Obnevio.RepositoryAccess.SystemColumn.EntryDocumentId:
-                    return String.Format("{{[{0}]}}", arg.Value);
+                    // The id is taken as a number, so a posted value cannot add to the query.
+                    return String.Format("{{[{0}]}}", int.Parse(arg.Value));
                 case Obnevio.RepositoryAccess.SystemColumn.EntryCreator:
-                    return String.Format("{{LF:Creator=\"{0}\"}}", arg.Value);
+                    // Quotes in a value are doubled, as the search syntax reads them.
+                    return String.Format("{{LF:Creator=\"{0}\"}}", arg.Value.Replace("\"", "\"\""));
                 case Obnevio.RepositoryAccess.SystemColumn.EntryVolume:
-                    return String.Format("{{LF:volname=\"{0}\"}}", arg.Value);
+                    return String.Format("{{LF:volname=\"{0}\"}}", arg.Value.Replace("\"", "\"\""));
 
             }
             // Only the four columns requested in GetParams can be refined. Any other field name
