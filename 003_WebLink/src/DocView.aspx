@@ -13,7 +13,7 @@
                 <wl:NavigationControl ID="NavigationControl" runat="server" />
                 <div id="TopRightLinks" runat="server" class="TopRightLinks">
                     <a id="PrefsLink" runat="server" href="MyWebLink.aspx"></a>
-                    <wl:HelpLink ID="HelpLink" runat="server" />
+                    <wl:HelpLink ID="HelpLink" HelpId="DocView" runat="server" />
                     <a id="AboutLink" runat="server" href="About.aspx"></a>
                     <a id="LogoffLink" runat="server" href="Login.aspx?showlogin=yes"></a>
                 </div>

@@ -16,7 +16,7 @@
             </div>
             <div id="TopRightLinks" runat="server" class="TopRightLinks">
                 <a id="PrefsLink" runat="server" href="MyWebLink.aspx"></a>
-                <wl:HelpLink ID="HelpLink" runat="server" />
+                <wl:HelpLink ID="HelpLink" HelpId="Search" runat="server" />
                 <a id="AboutLink" runat="server" href="About.aspx"></a>
                 <a id="LogoffLink" runat="server" href="Login.aspx?showlogin=yes"></a>
             </div>

@@ -27,8 +27,8 @@ namespace WebLinkControls
         {
             base.OnLoad(e);
 
-            // Help opens in a new window; strings are loaded in OnLoad so HelpRoot can use them in
-            // OnPreRender.
+            // Help opens in a new window; strings are loaded in OnLoad so OnPreRender can look up the
+            // topic.
             Target = "_blank";
             m_strings = new Internationalizer();
             m_strings.LoadStrings();
@@ -38,8 +38,8 @@ namespace WebLinkControls
         {
             base.OnPreRender(e);
 
-            // Every help link points to the help root path; HelpId does not change the URL.
-            HRef = this.HelpRoot;
+            // The link opens the topic of HelpId, e.g. HELP_TARGET_SEARCH for HelpLinkEnum.Search.
+            HRef = m_strings.GetString("HELP_TARGET_" + HelpId.ToString().ToUpperInvariant());
         }
 
         #endregion

@@ -43,6 +43,8 @@ Public Class SearchTests
     Public Sub NameSearchFindsTheDocumentsWithMatchingNames()
         Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
         Dim form As SiteResponse = SearchFormWith(visitor, "Name")
+        ' The masthead's help link opens the topic of the search page.
+        Assert.Contains("<a id=""HelpLink"" href=""help/search.htm"" target=""_blank"">", form.Body)
         Dim nameBox As String = InputAfter(form, "Find entries whose name contains:")
         Dim folders As String = Regex.Match(form.Body, "name=""([^""]+)"" checked=""checked"" /><label for=""[^""]+"">Folder</label>").Groups(1).Value
         Dim shortcuts As String = Regex.Match(form.Body, "name=""([^""]+)"" checked=""checked"" /><label for=""[^""]+"">Shortcut</label>").Groups(1).Value
