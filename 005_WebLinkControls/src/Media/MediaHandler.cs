@@ -146,13 +146,15 @@ namespace WebLinkControls.Media
             }
         }
         /// <summary>
-        /// The stream is disposed before it is handed to the caching worker.
+        /// The response reads a stream of its own, as the range path does, so the stream passed
+        /// in reaches the caching worker unread and open.
         /// </summary>
         private void WriteLFStreamData(WLConnection conn, int docid, EFileInfo eFileInfo, ObnevioReadStream stream, HttpResponse response)
         {
-            using (stream)
+            string extension;
+            using (System.IO.Stream responseStream = ((DocumentInfo)conn.OpenEntries.GetEntry(docid, OpenOption.UseCached, ShortcutOption.FollowShortcut)).ReadEdoc(out extension))
             {
-                HttpResponseHelper.WriteStreamToResponse(stream, response, ELECT_FILE_CHUNK);
+                HttpResponseHelper.WriteStreamToResponse(responseStream, response, ELECT_FILE_CHUNK);
             }
             AsyncCacheMediaFile(conn, docid, eFileInfo, stream);
         }
