@@ -140,6 +140,7 @@ namespace Obnevio.WebAccess.Common.Util
             internalColumnDisplayXML.allFoldersState = XmlAllColumnDisplays.GetAllInternalFolderStates(layouts, this.AllFolders);
             internalColumnDisplayXML.rbState = XmlAllColumnDisplays.GetInternalRecycleBinState(layouts, this.RecycleBin);
             internalColumnDisplayXML.searchState = XmlAllColumnDisplays.GetInternalSearchState(layouts, this.Search);
+            internalColumnDisplayXML.recentItemsState = XmlAllColumnDisplays.GetInternalRecentItemsState(layouts, this.RecentItems);
             return internalColumnDisplayXML.Serialize();
         }
 
@@ -169,6 +170,12 @@ namespace Obnevio.WebAccess.Common.Util
                 xmlDisplays.AllFolders = XmlAllColumnDisplays.GetXmlAllFolderColumnDisplayState(layoutLookTable, internalColumnDisplayXML.allFoldersState);
                 xmlDisplays.RecycleBin = XmlAllColumnDisplays.GetXmlRecycleBinColumnDisplayState(layoutLookTable, internalColumnDisplayXML.rbState);
                 xmlDisplays.Search = XmlAllColumnDisplays.GetXmlSearchColumnDisplayState(layoutLookTable, internalColumnDisplayXML.searchState);
+                // As for the other views, a missing state or an unknown layout id leaves it null.
+                InternalRecentItemsState riState = internalColumnDisplayXML.recentItemsState;
+                if (riState != null && layoutLookTable.ContainsKey(riState.layoutid))
+                {
+                    xmlDisplays.RecentItems = new XmlRecentItemsLayout(layoutLookTable[riState.layoutid].ColumnDisplay.Select((x) => new XmlSingleColumnInfo(x)).ToList());
+                }
             }
             catch (Exception ex)
             {
