@@ -124,12 +124,13 @@ namespace WebLinkControls
                     var sortColumn = wlVirtualDirectory.SearchResultsSortColumn;
                     // Enum.TryParse is case-sensitive here and also accepts numeric strings.
                     var isValidSortColumn = Enum.TryParse(sortColumn, out sortedBy);
+                    // An empty or unknown column adds no choice and keeps the default sort column.
                     if (isValidSortColumn)
                     {
                         sortedByText = EntrySorter.GetColumnName(sortedBy, m_strings);
+                        sortableFields.Add(new ListItem(sortedByText, "C:" + sortedBy.ToString()));
+                        DefaultSortColumn = sortedBy;
                     }
-                    sortableFields.Add(new ListItem(sortedByText, "C:" + sortedBy.ToString()));
-                    DefaultSortColumn = sortedBy;
                     // Sort Direction
                     var sortDirection = wlVirtualDirectory.SearchResultsSortDirection;
                     // Only an exact "D" gives descending; any other value, including null, gives

@@ -458,11 +458,12 @@ namespace WebLinkControls
                 //SearchResultsColumnsAndFieldsToShow
                 var newSort = virtualDirectoryInConfigFile.SearchResultsSortColumn;
 
-                // When the configured text does not parse, TryParse sets the default column to the
-                // enum's default value, not SC_MODIFIED.
-                Enum.TryParse<SystemColumn>(newSort, out m_DefaultSortColumn);
+                // When the configured text does not parse, the default column stays SC_MODIFIED.
+                SystemColumn configuredSort;
+                if (Enum.TryParse<SystemColumn>(newSort, out configuredSort))
+                    m_DefaultSortColumn = configuredSort;
 
-                if (object.Equals(m_DefaultSortDirection, "D"))
+                if (object.Equals(virtualDirectoryInConfigFile.SearchResultsSortDirection, "D"))
                 {
                     this.m_DefaultSortDirection = SortDirection.sdDescending;
                 }

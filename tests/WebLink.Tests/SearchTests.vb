@@ -137,6 +137,23 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub TheConfiguredSortOfTheResultsIsFollowed()
+        Dim quickSearch As New Dictionary(Of String, String) From {{"searchBox", "invoice"}, {"searchLoc", "1"}, {"searchFolderID", "1"}}
+        ' With no column configured the sort menu offers no blank choice.
+        Using New VirtualDirectorySettings("SearchResultsSortColumn", "")
+            Dim results As SiteResponse = Visitor.SignedIn("admin", "admin").Visit("Search.aspx", quickSearch)
+            Assert.Contains("<li title=""Relevance"" ", results.Body)
+            Assert.DoesNotContain("<li title="""" ", results.Body)
+        End Using
+        ' The grid follows the configured direction.
+        Using New VirtualDirectorySettings("EnableSearchGridView", "True", "SearchResultsSortColumn", "Name", "SearchResultsSortDirection", "D")
+            Dim results As SiteResponse = Visitor.SignedIn("admin", "admin").Visit("Search.aspx", quickSearch)
+            Assert.Equal({"Invoices", "Invoice 1002", "Invoice 1001", "Invoice 1001"},
+                         Regex.Matches(results.Body, "<span>([^<]+)</span><span class=""EntryRowIconText"">").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheLastSearchIsShownAgainOnTheNextVisit()
         Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
         Dim results As SiteResponse = visitor.Visit("Search.aspx?searchcommand=" & Uri.EscapeDataString("{LF:Name=""Invoice*"", type=""D""}"))
