@@ -1021,7 +1021,7 @@ namespace WebLinkControls
                     PostConnectionValidation(repoName, user);
 
                     // assign the correct foreign key to the LFXSession
-                    if ((!CloudMode && String.IsNullOrEmpty(dbid)) || dbid.Equals("-1"))
+                    if ((!CloudMode && String.IsNullOrEmpty(dbid)) || String.Equals(dbid, "-1"))
                     {
                         // search dbid in query string
                         dbid = request.QueryString["DBID"];
@@ -1278,7 +1278,10 @@ namespace WebLinkControls
             }
             catch (Exception exp)
             {
+                // Any other failure, such as a missing bootstrap token, fails the login too, so
+                // Connect does not keep a session that never logged in.
                 Logger.WriteLogEntry(exp, WLLogLevel.Error);
+                throw;
             }
         }
 
