@@ -274,8 +274,13 @@ namespace WebLinkControls
                     }
                 }
             }
-            catch
-            { }
+            catch (Exception ex)
+            {
+                // A page with only some of its marks would be sent as if it were whole, so the
+                // failure ends the request instead.
+                Logger.WriteLogEntry(ex, WLLogLevel.Error);
+                throw;
+            }
         }
 
         /// <summary>
