@@ -35,6 +35,8 @@ namespace WebLinkControls.Tests
             // a MIME-Version with a comment used to make the whole parse throw
             IEmail mail = new EmlParser().Parse(new MemoryStream(Encoding.UTF8.GetBytes(eml)));
             Assert.Equal(new[] { "a@x.example", "b@x.example" }, mail.Recipients.Select(r => r.Email));
+            // a recipient with no display name is named by the address
+            Assert.Equal(new[] { "a@x.example", "b@x.example" }, ((Eml)mail).To);
             Assert.Equal("Re: Café and crème today", mail.Subject);
         }
     }

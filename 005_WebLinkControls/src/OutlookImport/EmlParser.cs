@@ -145,9 +145,10 @@ namespace WebLinkControls.OutlookImport
     {
         public string Subject { get; set; }
         /// <summary>
-        /// To yields display names while the CC and BCC arrays yield addresses.
+        /// To yields display names, or the address where a recipient has none, while the CC and
+        /// BCC arrays yield addresses.
         /// </summary>
-        public IEnumerable<string> To => this.Recipients.Where(recip => recip.Type == RecipientType.To).Select(addr => addr.DisplayName);
+        public IEnumerable<string> To => this.Recipients.Where(recip => recip.Type == RecipientType.To).Select(addr => string.IsNullOrEmpty(addr.DisplayName) ? addr.Email : addr.DisplayName);
 
         public string[] BCCEmailAddress => this.Recipients.Where(recip => recip.Type == RecipientType.BCC).Select(recip => recip.Email).ToArray();
         public string[] CCEmailAddress => this.Recipients.Where(recip => recip.Type == RecipientType.CC).Select(recip => recip.Email).ToArray();
