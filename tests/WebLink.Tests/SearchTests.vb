@@ -23,6 +23,11 @@ Public Class SearchTests
         Return Regex.Matches(page.Body, "class=""SearchResultLink"" href=""(?:DocView|Browse)\.aspx\?id=(\d+)").Cast(Of Match)().Select(Function(m) Integer.Parse(m.Groups(1).Value)).ToList()
     End Function
 
+    ''' <summary>The names of the entries in the grid of results, in their order.</summary>
+    Private Shared Function GridNames(page As SiteResponse) As List(Of String)
+        Return Regex.Matches(page.Body, "<span>([^<]+)</span><span class=""EntryRowIconText"">").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+    End Function
+
     ''' <summary>Search.aspx with the blocks of the advanced form chosen in its "Customize search" list (by their names).</summary>
     Private Shared Function SearchFormWith(visitor As Visitor, ParamArray blocks As String()) As SiteResponse
         Dim page As SiteResponse = visitor.Visit("Search.aspx")
@@ -148,8 +153,7 @@ Public Class SearchTests
         ' The grid follows the configured direction.
         Using New VirtualDirectorySettings("EnableSearchGridView", "True", "SearchResultsSortColumn", "Name", "SearchResultsSortDirection", "D")
             Dim results As SiteResponse = Visitor.SignedIn("admin", "admin").Visit("Search.aspx", quickSearch)
-            Assert.Equal({"Invoices", "Invoice 1002", "Invoice 1001", "Invoice 1001"},
-                         Regex.Matches(results.Body, "<span>([^<]+)</span><span class=""EntryRowIconText"">").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
+            Assert.Equal({"Invoices", "Invoice 1002", "Invoice 1001", "Invoice 1001"}, GridNames(results))
         End Using
     End Sub
 
@@ -182,15 +186,14 @@ Public Class SearchTests
                 Dim visitor As Visitor = Visitor.SignedIn("admin", "admin")
                 Dim form As SiteResponse = visitor.Visit("Search.aspx")
                 Dim results As SiteResponse = RunSearch(visitor, form, New Dictionary(Of String, String) From {{InputAfter(form, "Search for:"), "invoice"}})
-                Dim names = Function(page As SiteResponse) Regex.Matches(page.Body, "<span>([^<]+)</span><span class=""EntryRowIconText"">").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
                 Assert.Contains("id=""TheSearchResultsBrowserGrid""", results.Body)
-                Assert.Equal({"Invoice 1001", "Invoice 1001", "Invoice 1002", "Invoices"}, names(results))
+                Assert.Equal({"Invoice 1001", "Invoice 1001", "Invoice 1002", "Invoices"}, GridNames(results))
                 ' Sorting by the name they are sorted by: descending, kept in the SearchPreferences cookie for the next search.
                 Dim nameSort As String = Regex.Match(results.Body, "id=""(TheSearchResultsBrowserGrid_ctl\d+_SortLink\d+)"" href=""[^""]*"">Name</a>").Groups(1).Value.Replace("_", "$")
                 results = visitor.Visit("Search.aspx", PostBack(results, nameSort))
-                Assert.Equal({"Invoices", "Invoice 1002", "Invoice 1001", "Invoice 1001"}, names(results))
+                Assert.Equal({"Invoices", "Invoice 1002", "Invoice 1001", "Invoice 1001"}, GridNames(results))
                 Dim later As SiteResponse = visitor.Visit("Search.aspx?searchcommand=" & Uri.EscapeDataString("{LF:Name=""*"", type=""D""}"))
-                Assert.Equal({"Welcome letter", "Price list", "Order confirmation 5521", "Meeting minutes", "Invoice 1002", "Invoice 1001", "Delivery note 1001"}, names(later))
+                Assert.Equal({"Welcome letter", "Price list", "Order confirmation 5521", "Meeting minutes", "Invoice 1002", "Invoice 1001", "Delivery note 1001"}, GridNames(later))
             End Sub)
     End Sub
 
